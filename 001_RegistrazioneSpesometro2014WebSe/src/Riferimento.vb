@@ -60,3 +60,108 @@ Public Class RestituisciDatasetCompletedEventArgs
         End Get
     End Property
 End Class
+
+<System.Diagnostics.DebuggerStepThroughAttribute(),  _
+ System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.0.30319.36392"),  _
+ System.ComponentModel.DesignerCategoryAttribute("code")>  _
+Public Class CodiceAttivazioneCompletedEventArgs
+    Inherits System.ComponentModel.AsyncCompletedEventArgs
+    
+    Private results() As Object
+    
+    Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
+        MyBase.New(exception, cancelled, userState)
+        Me.results = results
+    End Sub
+    
+    Public ReadOnly Property Result() As String
+        Get
+            Me.RaiseExceptionIfNecessary
+            Return CType(Me.results(0),String)
+        End Get
+    End Property
+End Class
+
+<System.Diagnostics.DebuggerStepThroughAttribute(),  _
+ System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.0.30319.36392"),  _
+ System.ComponentModel.DesignerCategoryAttribute("code")>  _
+Public Class AttivaLicenzaCompletedEventArgs
+    Inherits System.ComponentModel.AsyncCompletedEventArgs
+    
+    Private results() As Object
+    
+    Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
+        MyBase.New(exception, cancelled, userState)
+        Me.results = results
+    End Sub
+    
+    Public ReadOnly Property Result() As String
+        Get
+            Me.RaiseExceptionIfNecessary
+            Return CType(Me.results(0),String)
+        End Get
+    End Property
+End Class
+
+<System.Diagnostics.DebuggerStepThroughAttribute(),  _
+ System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.0.30319.36392"),  _
+ System.ComponentModel.DesignerCategoryAttribute("code")>  _
+Public Class VerificaLicenzaCompletedEventArgs
+    Inherits System.ComponentModel.AsyncCompletedEventArgs
+    
+    Private results() As Object
+    
+    Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
+        MyBase.New(exception, cancelled, userState)
+        Me.results = results
+    End Sub
+    
+    Public ReadOnly Property Result() As Boolean
+        Get
+            Me.RaiseExceptionIfNecessary
+            Return CType(Me.results(0),Boolean)
+        End Get
+    End Property
+End Class
+
+<System.Diagnostics.DebuggerStepThroughAttribute(),  _
+ System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.0.30319.36392"),  _
+ System.ComponentModel.DesignerCategoryAttribute("code")>  _
+Public Class PubblicaGUIDClienteCompletedEventArgs
+    Inherits System.ComponentModel.AsyncCompletedEventArgs
+    
+    Private results() As Object
+    
+    Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
+        MyBase.New(exception, cancelled, userState)
+        Me.results = results
+    End Sub
+    
+    Public ReadOnly Property Result() As Boolean
+        Get
+            Me.RaiseExceptionIfNecessary
+            Return CType(Me.results(0),Boolean)
+        End Get
+    End Property
+End Class
+
+<System.Diagnostics.DebuggerStepThroughAttribute(),  _
+ System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.0.30319.36392"),  _
+ System.ComponentModel.DesignerCategoryAttribute("code")>  _
+Public Class DisattivazioneLicenzaCompletedEventArgs
+    Inherits System.ComponentModel.AsyncCompletedEventArgs
+    
+    Private results() As Object
+    
+    Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
+        MyBase.New(exception, cancelled, userState)
+        Me.results = results
+    End Sub
+    
+    Public ReadOnly Property Result() As Boolean
+        Get
+            Me.RaiseExceptionIfNecessary
+            Return CType(Me.results(0),Boolean)
+        End Get
+    End Property
+End Class

@@ -172,7 +172,7 @@ namespace LanviRa {
         }
 
         public void SalvaGUID() {
-            Interaction.SaveSetting("Spesometro2014", "Costanti", "GUID", NLicenza);
+            Interaction.SaveSetting("Spesometro2014", "Costanti", "GUID", GUID);
         }
 
         public string RecuperaGUID() {

@@ -32,7 +32,7 @@ Module basImportaMondoAbacoParc
 
         On Error GoTo GestisciError
 
-        If ApriDBMondoAbaco() = False Then Exit Sub
+        If ApriDBMondoAbacoParcellazione() = False Then Exit Sub
 
         Dim PATHDESKTOP As String = System.Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory)
 
@@ -1263,7 +1263,7 @@ Module basImportaMondoAbacoParc
         End If
 
         ' The connection is closed after the last query, so a later import depends on
-        ' ApriDBMondoAbaco at its start.
+        ' ApriDBMondoAbacoParcellazione at its start.
         BaseMondoAbacoParcellazione.Close()
 
         ' Exit Sub keeps the normal path from falling into the handler below.
@@ -1285,7 +1285,7 @@ GestisciError:
 
         On Error GoTo GestisciError
 
-        If ApriDBMondoAbaco() = False Then Exit Sub
+        If ApriDBMondoAbacoParcellazione() = False Then Exit Sub
 
         Dim PATHDESKTOP As String = System.Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory)
 
@@ -2122,7 +2122,7 @@ GestisciError:
         End If
 
         ' The connection is closed after the last section, so a later import reopens it through
-        ' ApriDBMondoAbaco.
+        ' ApriDBMondoAbacoParcellazione.
         BaseMondoAbacoParcellazione.Close()
 
         Exit Sub
