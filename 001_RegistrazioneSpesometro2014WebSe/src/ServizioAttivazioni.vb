@@ -1,9 +1,3 @@
-Option Strict Off
-Option Explicit On
-
-Imports System.Web.Services
-Imports System.Web.Services.Protocols
-
 ''' <summary>
 ''' Client of the activation web service. The address comes from the application setting
 ''' ServizioAttivazioniUrl of the program that uses this library.
@@ -33,10 +27,7 @@ Public Class ServizioAttivazioni
     End Function
 
     Public Sub CodiceAttivazioneAsync(ByVal CodiceMacchina As String, Optional ByVal userState As Object = Nothing)
-        Me.InvokeAsync("CodiceAttivazione", New Object() {CodiceMacchina}, Sub(arg As Object)
-                                                                             Dim e As InvokeCompletedEventArgs = CType(arg, InvokeCompletedEventArgs)
-                                                                             RaiseEvent CodiceAttivazioneCompleted(Me, New CodiceAttivazioneCompletedEventArgs(e.Results, e.Error, e.Cancelled, e.UserState))
-                                                                         End Sub, userState)
+        Chiama("CodiceAttivazione", New Object() {CodiceMacchina}, Sub(e) RaiseEvent CodiceAttivazioneCompleted(Me, New CodiceAttivazioneCompletedEventArgs(e.Results, e.Error, e.Cancelled, e.UserState)), userState)
     End Sub
 
     <SoapDocumentMethodAttribute("http://tempuri.org/AttivaLicenza", RequestNamespace:="http://tempuri.org/", ResponseNamespace:="http://tempuri.org/", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=SoapParameterStyle.Wrapped)>  _
@@ -45,10 +36,7 @@ Public Class ServizioAttivazioni
     End Function
 
     Public Sub AttivaLicenzaAsync(ByVal CodiceMacchina As String, ByVal CodiceAttivazione As String, Optional ByVal userState As Object = Nothing)
-        Me.InvokeAsync("AttivaLicenza", New Object() {CodiceMacchina, CodiceAttivazione}, Sub(arg As Object)
-                                                                                            Dim e As InvokeCompletedEventArgs = CType(arg, InvokeCompletedEventArgs)
-                                                                                            RaiseEvent AttivaLicenzaCompleted(Me, New AttivaLicenzaCompletedEventArgs(e.Results, e.Error, e.Cancelled, e.UserState))
-                                                                                        End Sub, userState)
+        Chiama("AttivaLicenza", New Object() {CodiceMacchina, CodiceAttivazione}, Sub(e) RaiseEvent AttivaLicenzaCompleted(Me, New AttivaLicenzaCompletedEventArgs(e.Results, e.Error, e.Cancelled, e.UserState)), userState)
     End Sub
 
     <SoapDocumentMethodAttribute("http://tempuri.org/VerificaLicenza", RequestNamespace:="http://tempuri.org/", ResponseNamespace:="http://tempuri.org/", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=SoapParameterStyle.Wrapped)>  _
@@ -57,10 +45,7 @@ Public Class ServizioAttivazioni
     End Function
 
     Public Sub VerificaLicenzaAsync(ByVal CodiceMacchina As String, ByVal NLicenza As String, Optional ByVal userState As Object = Nothing)
-        Me.InvokeAsync("VerificaLicenza", New Object() {CodiceMacchina, NLicenza}, Sub(arg As Object)
-                                                                                     Dim e As InvokeCompletedEventArgs = CType(arg, InvokeCompletedEventArgs)
-                                                                                     RaiseEvent VerificaLicenzaCompleted(Me, New VerificaLicenzaCompletedEventArgs(e.Results, e.Error, e.Cancelled, e.UserState))
-                                                                                 End Sub, userState)
+        Chiama("VerificaLicenza", New Object() {CodiceMacchina, NLicenza}, Sub(e) RaiseEvent VerificaLicenzaCompleted(Me, New VerificaLicenzaCompletedEventArgs(e.Results, e.Error, e.Cancelled, e.UserState)), userState)
     End Sub
 
     <SoapDocumentMethodAttribute("http://tempuri.org/PubblicaGUIDCliente", RequestNamespace:="http://tempuri.org/", ResponseNamespace:="http://tempuri.org/", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=SoapParameterStyle.Wrapped)>  _
@@ -69,10 +54,7 @@ Public Class ServizioAttivazioni
     End Function
 
     Public Sub PubblicaGUIDClienteAsync(ByVal GUID As String, Optional ByVal userState As Object = Nothing)
-        Me.InvokeAsync("PubblicaGUIDCliente", New Object() {GUID}, Sub(arg As Object)
-                                                                     Dim e As InvokeCompletedEventArgs = CType(arg, InvokeCompletedEventArgs)
-                                                                     RaiseEvent PubblicaGUIDClienteCompleted(Me, New PubblicaGUIDClienteCompletedEventArgs(e.Results, e.Error, e.Cancelled, e.UserState))
-                                                                 End Sub, userState)
+        Chiama("PubblicaGUIDCliente", New Object() {GUID}, Sub(e) RaiseEvent PubblicaGUIDClienteCompleted(Me, New PubblicaGUIDClienteCompletedEventArgs(e.Results, e.Error, e.Cancelled, e.UserState)), userState)
     End Sub
 
     <SoapDocumentMethodAttribute("http://tempuri.org/DisattivazioneLicenza", RequestNamespace:="http://tempuri.org/", ResponseNamespace:="http://tempuri.org/", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=SoapParameterStyle.Wrapped)>  _
@@ -81,10 +63,7 @@ Public Class ServizioAttivazioni
     End Function
 
     Public Sub DisattivazioneLicenzaAsync(ByVal CodiceMacchina As String, ByVal NLicenza As String, Optional ByVal userState As Object = Nothing)
-        Me.InvokeAsync("DisattivazioneLicenza", New Object() {CodiceMacchina, NLicenza}, Sub(arg As Object)
-                                                                                           Dim e As InvokeCompletedEventArgs = CType(arg, InvokeCompletedEventArgs)
-                                                                                           RaiseEvent DisattivazioneLicenzaCompleted(Me, New DisattivazioneLicenzaCompletedEventArgs(e.Results, e.Error, e.Cancelled, e.UserState))
-                                                                                       End Sub, userState)
+        Chiama("DisattivazioneLicenza", New Object() {CodiceMacchina, NLicenza}, Sub(e) RaiseEvent DisattivazioneLicenzaCompleted(Me, New DisattivazioneLicenzaCompletedEventArgs(e.Results, e.Error, e.Cancelled, e.UserState)), userState)
     End Sub
 
     <SoapDocumentMethodAttribute("http://tempuri.org/RestituisciDataset", RequestNamespace:="http://tempuri.org/", ResponseNamespace:="http://tempuri.org/", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=SoapParameterStyle.Wrapped)>  _
@@ -93,9 +72,11 @@ Public Class ServizioAttivazioni
     End Function
 
     Public Sub RestituisciDatasetAsync(ByVal GUID As String, Optional ByVal userState As Object = Nothing)
-        Me.InvokeAsync("RestituisciDataset", New Object() {GUID}, Sub(arg As Object)
-                                                                    Dim e As InvokeCompletedEventArgs = CType(arg, InvokeCompletedEventArgs)
-                                                                    RaiseEvent RestituisciDatasetCompleted(Me, New RestituisciDatasetCompletedEventArgs(e.Results, e.Error, e.Cancelled, e.UserState))
-                                                                End Sub, userState)
+        Chiama("RestituisciDataset", New Object() {GUID}, Sub(e) RaiseEvent RestituisciDatasetCompleted(Me, New RestituisciDatasetCompletedEventArgs(e.Results, e.Error, e.Cancelled, e.UserState)), userState)
+    End Sub
+
+    ' Starts the call; when it completes, Completata raises the operation's event.
+    Private Sub Chiama(ByVal Operazione As String, ByVal Parametri As Object(), ByVal Completata As Action(Of InvokeCompletedEventArgs), ByVal userState As Object)
+        Me.InvokeAsync(Operazione, Parametri, Sub(arg) Completata(CType(arg, InvokeCompletedEventArgs)), userState)
     End Sub
 End Class

@@ -1,8 +1,5 @@
 ' Stand-in for the licence server of the activation web service. It listens on this machine only
 ' (127.0.0.1) and answers every SOAP call with a fault: no licence is ever issued or confirmed.
-Imports System.Net
-Imports System.Text
-
 Public Module ServizioAttivazioniRifiuta
     Private Const Rifiuto As String = "<?xml version=""1.0"" encoding=""utf-8""?>" &
         "<soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/""><soap:Body><soap:Fault>" &

@@ -1,5 +1,3 @@
-Imports LanviRa
-
 Public Class LicenzaTest
 
     <Fact>

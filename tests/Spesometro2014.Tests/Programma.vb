@@ -1,5 +1,3 @@
-Imports Mono.Data.Sqlite
-
 ''' <summary>
 ''' Runs Spesometro2014 as its user does: databases made from the schema and the stand-ins' SQL
 ''' files, the start through Sub Main, the forms driven through their own buttons.

@@ -1,5 +1,3 @@
-Imports System.Reflection
-
 ' The tests share the program's connections and message boxes: they run one at a time.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 

@@ -1,5 +1,3 @@
-Imports RegistrazioneSpesometro2014.WebServiceServizioAttivazioni
-
 Public Class ServizioAttivazioniTest
     Private ReadOnly Arrivati As New Concurrent.ConcurrentDictionary(Of String, System.ComponentModel.AsyncCompletedEventArgs)
     Private ReadOnly Risultati As New Concurrent.ConcurrentDictionary(Of String, Func(Of Object))

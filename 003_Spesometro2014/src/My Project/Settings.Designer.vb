@@ -1,6 +1,3 @@
-Option Strict Off
-Option Explicit On
-
 Namespace My
 
     ''' <summary>
