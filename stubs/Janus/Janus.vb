@@ -44,12 +44,16 @@ Namespace Janus.Windows.EditControls
 
         Public Property VisualStyle As Janus.Windows.UI.VisualStyle
 
+        Private mAllineamento As TextAlignment
+
+        ''' <summary>Where the text stands, the image staying on the left.</summary>
         Public Property TextHorizontalAlignment As TextAlignment
             Get
-                Return If(TextAlign = ContentAlignment.MiddleRight, TextAlignment.Far, If(TextAlign = ContentAlignment.MiddleLeft, TextAlignment.Near, TextAlignment.Center))
+                Return mAllineamento
             End Get
             Set(ByVal value As TextAlignment)
-                TextAlign = If(value = TextAlignment.Far, ContentAlignment.MiddleRight, If(value = TextAlignment.Near, ContentAlignment.MiddleLeft, ContentAlignment.MiddleCenter))
+                mAllineamento = value
+                TextAlign = {ContentAlignment.MiddleLeft, ContentAlignment.MiddleCenter, ContentAlignment.MiddleRight}(value)
                 ImageAlign = ContentAlignment.MiddleLeft
             End Set
         End Property
