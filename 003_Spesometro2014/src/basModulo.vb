@@ -63,10 +63,14 @@ Module basModulo
         MsgBox("Controllare i dati importati nei quadri prima di generare la comunicazione.", MsgBoxStyle.Information, "Spesometro 2014")
     End Sub
 
-    ''' <summary>Opens the file with the program the system has for it.</summary>
+    ''' <summary>Opens the file with the program the system has for it (on Unix, the desktop's opener xdg-open).</summary>
     Public Sub ApriLink(ByVal Percorso As String)
         Try
-            Process.Start(New ProcessStartInfo(Percorso) With {.UseShellExecute = True})
+            If Environment.OSVersion.Platform = PlatformID.Unix Then
+                Process.Start("xdg-open", """" & Percorso.Replace("\", "/") & """")
+            Else
+                Process.Start(New ProcessStartInfo(Percorso) With {.UseShellExecute = True})
+            End If
         Catch
             GestioneERRORE("ApriLink")
         End Try
