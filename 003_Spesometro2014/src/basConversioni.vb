@@ -61,8 +61,8 @@ ERR_Conversioni:
     End Function
     ''' <summary>
     ''' Statements before the Try block are not guarded here, so their errors reach the handler in
-    ''' Conversioni. Inside the Try block, the first exception skips every later resize, create and
-    ''' ID_ANA step with no report.
+    ''' Conversioni. Inside the Try block, the first exception is reported and skips every later
+    ''' resize, create and ID_ANA step.
     ''' </summary>
     Private Sub Conversione()
         Dim Apri As Boolean
@@ -196,6 +196,7 @@ ERR_Conversioni:
             End If
 
         Catch Errore
+            GestioneERRORE("Conversione")
         End Try
     End Sub
     ''' <summary>
@@ -232,6 +233,7 @@ ERR_Conversioni:
         Dim esito As Boolean = True
         Try
             rs.Open("SELECT TOP 1 * FROM " & NOME & "", Base, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
+            rs.Close()
         Catch Errore As Exception
             esito = False
         End Try

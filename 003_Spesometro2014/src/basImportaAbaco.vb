@@ -152,7 +152,7 @@ Module basImportaAbaco
                         End If
                         rec2.MoveNext()
                     End While
-                    rec2.MoveFirst()
+                    If Intra = True Then rec2.MoveFirst()
 
                     If Intra = True Then
                         If Not (rec2.EOF) Then
@@ -1262,7 +1262,6 @@ errore:
 
                     NumeroOperazioni = 0
                     Corrispettivi = 0
-                    rec2.Close()
 
                     If IsDBNull(rec1.Fields("CodiceFiscale").Value) = False Then
                         Dato(1) = VBL(TogliSpazi(rec1.Fields("CodiceFiscale").Value), 16)
@@ -1472,6 +1471,7 @@ errore:
                                 Application.DoEvents()
 
                             End If
+                            recAnag.Close()
 
                         End If
                     End If
@@ -1644,20 +1644,20 @@ errore:
                                     Dato(14) = VBL(rec1.Fields("NDoc").Value, 10)
                                 End If
 
-                                ' As in FN, the row passes Dato(13) and then Dato(15) and
-                                ' Dato(16).
+                                ' Unlike FN, the row passes Dato(14), the document number.
                                 Dato(15) = VBL(TogliSpazi(ImponibileAcquisto), 9)
                                 Dato(16) = VBL(TogliSpazi(ImpostaAcquisto), 9)
 
                                 ' aggiungo alla griglia aggregata 
                                 frmModello.AggiungiRiga(ReportM, False, Dato(1), Dato(2), Dato(3), Dato(4), Dato(5), Dato(6), _
                                                         Dato(7), Dato(8), Dato(9), Dato(10), Dato(11), _
-                                                        Dato(12), Dato(13), Dato(15), Dato(16))
+                                                        Dato(12), Dato(13), Dato(14), Dato(15), Dato(16))
 
 
                                 Application.DoEvents()
 
                             End If
+                            recAnag.Close()
 
                         End If
                     End If

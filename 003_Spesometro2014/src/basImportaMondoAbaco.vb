@@ -306,6 +306,7 @@ Module basImportaMondoAbaco
 
                     End If
 
+                    bIvaDaConsiderare = False
                     If IsDBNull(rstTipoPartita.Fields("CodIVA2").Value) = False Then
                         If CodiceIVADaconsiderare(rstTipoPartita.Fields("CodIVA2").Value) = True Then bIvaDaConsiderare = True
                     End If
@@ -321,6 +322,7 @@ Module basImportaMondoAbaco
                         End If
                     End If
 
+                    bIvaDaConsiderare = False
                     If IsDBNull((rstTipoPartita.Fields("CodIVA3").Value)) = False Then
                         If CodiceIVADaconsiderare(rstTipoPartita.Fields("CodIVA3").Value) = True Then bIvaDaConsiderare = True
                     End If
@@ -336,6 +338,7 @@ Module basImportaMondoAbaco
                         End If
                     End If
 
+                    bIvaDaConsiderare = False
                     If IsDBNull(rstTipoPartita.Fields("CodIVA4").Value) = False Then
                         If CodiceIVADaconsiderare(rstTipoPartita.Fields("CodIVA4").Value) = True Then bIvaDaConsiderare = True
                     End If
@@ -351,6 +354,7 @@ Module basImportaMondoAbaco
                         End If
                     End If
 
+                    bIvaDaConsiderare = False
                     If IsDBNull(rstTipoPartita.Fields("CodIVA5").Value) = False Then
                         If CodiceIVADaconsiderare(rstTipoPartita.Fields("CodIVA5").Value) = True Then bIvaDaConsiderare = True
                     End If
@@ -533,6 +537,7 @@ ProssimoRecordTestateFA:
 
                         End If
 
+                        bIvaDaConsiderare = False
                         If IsDBNull((rstTipoPartita.Fields("CodIVA2").Value)) = False Then
                             If CodiceIVADaconsiderare(rstTipoPartita.Fields("CodIVA2").Value) = True Then bIvaDaConsiderare = True
                         End If
@@ -549,6 +554,7 @@ ProssimoRecordTestateFA:
 
                         End If
 
+                        bIvaDaConsiderare = False
                         If IsDBNull((rstTipoPartita.Fields("CodIVA3").Value)) = False Then
                             If CodiceIVADaconsiderare(rstTipoPartita.Fields("CodIVA3").Value) = True Then bIvaDaConsiderare = True
                         End If
@@ -565,6 +571,7 @@ ProssimoRecordTestateFA:
 
                         End If
 
+                        bIvaDaConsiderare = False
                         If IsDBNull((rstTipoPartita.Fields("CodIVA4").Value)) = False Then
                             If CodiceIVADaconsiderare(rstTipoPartita.Fields("CodIVA4").Value) = True Then bIvaDaConsiderare = True
                         End If
@@ -581,6 +588,7 @@ ProssimoRecordTestateFA:
 
                         End If
 
+                        bIvaDaConsiderare = False
                         If IsDBNull((rstTipoPartita.Fields("CodIVA5").Value)) = False Then
                             If CodiceIVADaconsiderare(rstTipoPartita.Fields("CodIVA5").Value) = True Then bIvaDaConsiderare = True
                         End If
@@ -1616,7 +1624,7 @@ Errore:
                 If AnaEsteraNoBL_e_NoIntra(rstTestate.Fields("CODICEANA").Value, "F") Then GoTo ProssimoRecordE
 
                 '  Poi tutti gli esteri
-                Dim sPIVA As String = PIVAAna(CodAnaAzienda, "F")
+                Dim sPIVA As String = PIVAAna(rstTestate.Fields("CODICEANA").Value, "F")
 
                 '  per lo sconosciuto IMPONIBILE e IMPOSTA sono = a ZERO.
                 Dim Imponibile&
@@ -2026,6 +2034,7 @@ ProssimoRecordE:
                     Application.DoEvents()
 
                 End If
+                rstAnag.Close()
 
 
             End If
@@ -2158,12 +2167,12 @@ ProssimoRecordE1:
                     Dato(15) = VBL(TogliSpazi(Imponibile&), 9)          'importo delle operazioni al netto dell'IVA
                     Dato(16) = VBL(TogliSpazi(Imposta&), 9)             'ammontare dell'IVA
 
-                    ' Same shape as the FN row: cell 14 is skipped, and the two amounts follow
-                    ' cell 13.
-                    frmModello.AggiungiRiga(rptc, False, Dato(1), Dato(2), Dato(3), Dato(4), Dato(5), Dato(6), Dato(7), Dato(8), Dato(9), Dato(10), Dato(11), Dato(12), Dato(13), Dato(15), Dato(16))
+                    ' Unlike the FN row, cell 14, the document number, is passed.
+                    frmModello.AggiungiRiga(rptc, False, Dato(1), Dato(2), Dato(3), Dato(4), Dato(5), Dato(6), Dato(7), Dato(8), Dato(9), Dato(10), Dato(11), Dato(12), Dato(13), Dato(14), Dato(15), Dato(16))
                     Application.DoEvents()
 
                 End If
+                rstAnag.Close()
 
 
             End If

@@ -296,6 +296,7 @@ Module basImportaMondoAbacoParc
                         End If
 
 
+                        DATACONSIDERATA = False
                         '''RIGO2
                         If Not IsDBNull(rsLetturaTestata.Fields("CodIVA2").Value) Then
                             If CodiceIVADaconsiderare(rsLetturaTestata.Fields("CodIVA2").Value) = True Then
@@ -314,6 +315,7 @@ Module basImportaMondoAbacoParc
                         End If
 
 
+                        DATACONSIDERATA = False
                         '''RIGO3
                         If Not IsDBNull(rsLetturaTestata.Fields("CodIVA3").Value) Then
                             If CodiceIVADaconsiderare(rsLetturaTestata.Fields("CodIVA3").Value) = True Then
@@ -331,6 +333,7 @@ Module basImportaMondoAbacoParc
                             End If
                         End If
 
+                        DATACONSIDERATA = False
                         '''RIGO4
                         If Not IsDBNull(rsLetturaTestata.Fields("CodIVA4").Value) Then
                             If CodiceIVADaconsiderare(rsLetturaTestata.Fields("CodIVA4").Value) = True Then
@@ -349,6 +352,7 @@ Module basImportaMondoAbacoParc
                         End If
 
 
+                        DATACONSIDERATA = False
                         '''RIGO5
                         If Not IsDBNull(rsLetturaTestata.Fields("CodIVA5").Value) Then
                             If CodiceIVADaconsiderare(rsLetturaTestata.Fields("CodIVA5").Value) = True Then
@@ -516,6 +520,7 @@ Module basImportaMondoAbacoParc
                                 End If
                             End If
 
+                            DATACONSIDERATA = False
                             '''RIGO2
                             If Not IsDBNull(rsLetturaTestata.Fields("CodIVA2").Value) Then
                                 If CodiceIVADaconsiderare(rsLetturaTestata.Fields("CodIVA2").Value) = True Then
@@ -533,6 +538,7 @@ Module basImportaMondoAbacoParc
                                 End If
                             End If
 
+                            DATACONSIDERATA = False
                             '''RIGO3
                             If Not IsDBNull(rsLetturaTestata.Fields("CodIVA3").Value) Then
                                 If CodiceIVADaconsiderare(rsLetturaTestata.Fields("CodIVA3").Value) = True Then
@@ -550,6 +556,7 @@ Module basImportaMondoAbacoParc
                                 End If
                             End If
 
+                            DATACONSIDERATA = False
                             '''RIGO4
                             If Not IsDBNull(rsLetturaTestata.Fields("CodIVA4").Value) Then
                                 If CodiceIVADaconsiderare(rsLetturaTestata.Fields("CodIVA4").Value) = True Then
@@ -567,6 +574,7 @@ Module basImportaMondoAbacoParc
                                 End If
                             End If
 
+                            DATACONSIDERATA = False
                             '''RIGO5
                             If Not IsDBNull(rsLetturaTestata.Fields("CodIVA5").Value) Then
                                 If CodiceIVADaconsiderare(rsLetturaTestata.Fields("CodIVA5").Value) = True Then
@@ -1548,7 +1556,7 @@ GestisciError:
                 ' Foreign suppliers reach this branch. Those whose state has the BL or IntraUE
                 ' flag get no FR row.
                 If AnaEsteraNoBL_e_NoIntra(rsClientiFornitori.Fields("CODICEANA").Value, "F") = False Then
-                    PIVA = PIVAAna(CodAnaAzienda, "F")
+                    PIVA = PIVAAna(rsClientiFornitori.Fields("CODICEANA").Value, "F")
 
                     'Calcolo Imponibile e imposta 
                     TotF1 = 0
@@ -1959,6 +1967,7 @@ GestisciError:
                         frmModello.AggiungiRiga(rptcFA, False, Dato(1), Dato(2), Dato(3), Dato(4), Dato(5), Dato(6), Dato(7), Dato(8), Dato(9), Dato(10), Dato(11), Dato(12), Dato(13), Dato(15), Dato(16))
                         System.Windows.Forms.Application.DoEvents()
                     End If
+                    RSCLIENTIFN.Close()
 
                 End If
             End If
@@ -2088,10 +2097,11 @@ GestisciError:
                         'IMPOSTE
                         Dato(16) = VBL(TogliSpazi(TotF2), 9)
 
-                        ' As in FN, slot 14 is skipped and sixteen values are passed.
-                        frmModello.AggiungiRiga(rptcFA, False, Dato(1), Dato(2), Dato(3), Dato(4), Dato(5), Dato(6), Dato(7), Dato(8), Dato(9), Dato(10), Dato(11), Dato(12), Dato(13), Dato(15), Dato(16))
+                        ' Unlike FN, slot 14, the document number, is passed.
+                        frmModello.AggiungiRiga(rptcFA, False, Dato(1), Dato(2), Dato(3), Dato(4), Dato(5), Dato(6), Dato(7), Dato(8), Dato(9), Dato(10), Dato(11), Dato(12), Dato(13), Dato(14), Dato(15), Dato(16))
                         System.Windows.Forms.Application.DoEvents()
                     End If
+                    RSCLIENTIFN.Close()
 
                 End If
             End If

@@ -170,10 +170,10 @@ Public Class frmImportAziendaAbaco
                             ' For a person, RagioneSociale holds the first name in characters 1 to
                             ' 60 and the surname from character 61 on. A 75-character value gives
                             ' a 60-character first name and a 15-character surname.
-                            Nome = UCase(Mid(rsana.Fields("RagioneSociale").Value, 1, 60))
-                            Cognome = UCase(Mid(rsana.Fields("RagioneSociale").Value, 61, Len(rsana.Fields("RagioneSociale").Value)))
+                            Nome = UCase(Mid(rsana.Fields("RagioneSociale").Value & "", 1, 60))
+                            Cognome = UCase(Mid(rsana.Fields("RagioneSociale").Value & "", 61, Len(rsana.Fields("RagioneSociale").Value & "")))
                         Else
-                            RagSoc = UCase(rsana.Fields("RagioneSociale").Value)
+                            RagSoc = UCase(rsana.Fields("RagioneSociale").Value & "")
                         End If
 
                         ' Cleared before every save so no value from an earlier row is left in
@@ -202,7 +202,7 @@ Public Class frmImportAziendaAbaco
                         rsazMondoAbaco.Open("SELECT * FROM AZIENDE WHERE CodiceAna=" & Val(Riga.Cells(3).Value) & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
                         If Not rsazMondoAbaco.EOF Then
                             Dim RagSoc As String = ""
-                            RagSoc = UCase(rsazMondoAbaco.Fields("RagioneSociale").Value)
+                            RagSoc = UCase(rsazMondoAbaco.Fields("RagioneSociale").Value & "")
                             CodAnaAzienda = ""
 
                             SalvaAB_AZIENDE(rsazMondoAbaco.Fields("CodiceFiscale").Value, rsazMondoAbaco.Fields("PartitaIVA").Value, "", rsazMondoAbaco.Fields("Email").Value, rsazMondoAbaco.Fields("Telefono1").Value, rsazMondoAbaco.Fields("Fax").Value, False, "", "", "", "", "", "", RagSoc, "", "", "", "", "", "", "", "", "", "", "", "", "", "", False, rsazMondoAbaco.Fields("CodiceAna").Value, True, False)
@@ -227,7 +227,7 @@ Public Class frmImportAziendaAbaco
                         rsazMondoAbaco.Open("SELECT * FROM AZIENDE WHERE CodiceAna=" & Val(Riga.Cells(3).Value) & "", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
                         If Not rsazMondoAbaco.EOF Then
                             Dim RagSoc As String = ""
-                            RagSoc = UCase(rsazMondoAbaco.Fields("RagioneSociale").Value)
+                            RagSoc = UCase(rsazMondoAbaco.Fields("RagioneSociale").Value & "")
                             CodAnaAzienda = ""
                             SalvaAB_AZIENDE(rsazMondoAbaco.Fields("CodiceFiscale").Value, rsazMondoAbaco.Fields("PartitaIVA").Value, "", rsazMondoAbaco.Fields("Email").Value, rsazMondoAbaco.Fields("Telefono1").Value, rsazMondoAbaco.Fields("Fax").Value, False, "", "", "", "", "", "", RagSoc, "", "", "", "", "", "", "", "", "", "", "", "", "", "", False, rsazMondoAbaco.Fields("CodiceAna").Value, False, True)
                         End If

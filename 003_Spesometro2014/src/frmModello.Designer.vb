@@ -339,7 +339,7 @@ Partial Class frmModello
         'rptcSE
         '
         Me.rptcSE.AllowEdit = Janus.Windows.GridEX.InheritableBoolean.[False]
-        rptcSE_DesignTimeLayout.LayoutString = "Sel.|Cognome|Nome|Data nascita|Comune nascita|Provincia nascita|Stato estero domicilio|Denominazione|Città sede legale|Stato estero sede legale|Indirizzo sede legale|Codice IVA estero|Data documento|Data registrazione|Imponibile|Imposta"
+        rptcSE_DesignTimeLayout.LayoutString = "Sel.|Cognome|Nome|Data nascita|Comune nascita|Provincia nascita|Stato estero domicilio|Denominazione|Città sede legale|Stato estero sede legale|Indirizzo sede legale|Codice IVA estero|Data documento|Data registrazione|N. documento|Imponibile|Imposta"
         Me.rptcSE.DesignTimeLayout = rptcSE_DesignTimeLayout
         Me.rptcSE.Dock = System.Windows.Forms.DockStyle.Fill
         Me.rptcSE.Name = "rptcSE"

@@ -91,7 +91,8 @@ Public Class frmModello
             Case "rptcFR" : Primo = 8 : Ultimo = 9
             Case "rptcNE" : Primo = 6 : Ultimo = 7
             Case "rptcNR" : Primo = 4 : Ultimo = 5
-            Case "rptcFN", "rptcSE" : Primo = 14 : Ultimo = 15
+            Case "rptcFN" : Primo = 14 : Ultimo = 15
+            Case "rptcSE" : Primo = 15 : Ultimo = 16
         End Select
         Dim Totali As String = "Righe: " & Griglia.RowCount
         For Colonna = Primo To Ultimo

@@ -68,12 +68,11 @@ Namespace ADODB
 
         ''' <summary>Reads every row of Source: a SELECT, or a table name with or without brackets.</summary>
         Public Sub Open(ByVal Source As String, ByVal ActiveConnection As Connection, Optional ByVal CursorType As CursorTypeEnum = CursorTypeEnum.adOpenKeyset, Optional ByVal LockType As LockTypeEnum = LockTypeEnum.adLockReadOnly)
-            Close()
+            If Connessione IsNot Nothing Then Close()
             If Not Regex.IsMatch(Source, "^\s*SELECT\s", RegexOptions.IgnoreCase) Then
                 Source = "SELECT * FROM [" & Source.Trim().Trim("["c, "]"c) & "]"
             End If
             Tabella = Regex.Match(Source, "\bFROM\s+\[?(\w+)", RegexOptions.IgnoreCase).Groups(1).Value
-            Connessione = ActiveConnection
             Using Comando As SqliteCommand = ActiveConnection.NuovoComando(Source), Lettore As SqliteDataReader = Comando.ExecuteReader()
                 Dim Schema As DataTable = Lettore.GetSchemaTable()
                 For i = 0 To Lettore.FieldCount - 1
@@ -87,9 +86,13 @@ Namespace ADODB
                     Righe.Add(Valori)
                 End While
             End Using
+            Connessione = ActiveConnection
         End Sub
 
+        ''' <summary>Closes the recordset; closing one that is not open fails, as in ADO.</summary>
         Public Sub Close()
+            If Connessione Is Nothing Then Throw New InvalidOperationException("Operazione non consentita se l'oggetto è chiuso.")
+            Connessione = Nothing
             Colonne.Clear()
             Righe.Clear()
             Posizione = 0

@@ -30,6 +30,14 @@ Friend Module Programma
         Return Percorso
     End Function
 
+    ''' <summary>Runs a statement on one of the databases.</summary>
+    Public Sub Esegui(ByVal Database As String, ByVal Sql As String)
+        Using Connessione As New SqliteConnection("Data Source=" & Database), Comando As New SqliteCommand(Sql, Connessione)
+            Connessione.Open()
+            Comando.ExecuteNonQuery()
+        End Using
+    End Sub
+
     ''' <summary>The rows of a query on Spesometro2014's database, each as "value|value|...".</summary>
     Public Function Leggi(ByVal Sql As String) As List(Of String)
         Dim Righe As New List(Of String)
@@ -85,18 +93,25 @@ Friend Module Programma
 
     ''' <summary>
     ''' Imports every company the three sources list, through frmImportAziendaAbaco; gives the
-    ''' rows that it listed.
+    ''' rows that it listed. A failure of the import closes the form and fails the test.
     ''' </summary>
     Public Function ImportaAziende(ByVal Modello As frmModello) As List(Of String)
         Dim Elenco As List(Of String) = Nothing
+        Dim Errore As Exception = Nothing
         QuandoSiApre(Of frmImportAziendaAbaco)(Sub(Importazione)
                                                    Elenco = Righe(Importazione.rptcListaAziende)
                                                    For Each Riga As DataGridViewRow In Importazione.rptcListaAziende.Rows
                                                        Riga.Cells(0).Value = True
                                                    Next
-                                                   Importazione.cmdCreaNuova.PerformClick()
+                                                   Try
+                                                       Importazione.cmdCreaNuova.PerformClick()
+                                                   Catch ex As Exception
+                                                       Errore = ex
+                                                       Importazione.Close()
+                                                   End Try
                                                End Sub)
         Modello.cmdImportaAziende.PerformClick()
+        If Errore IsNot Nothing Then Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(Errore).Throw()
         Return Elenco
     End Function
 
