@@ -19,14 +19,9 @@ Friend Module Programma
 
     Private Function Crea(ByVal Cartella As String, ByVal Nome As String, ByVal ParamArray Script() As String) As String
         Dim Percorso = IO.Path.Combine(Cartella, Nome)
-        Using Connessione As New SqliteConnection("Data Source=" & Percorso)
-            Connessione.Open()
-            For Each File In Script
-                Using Comando As New SqliteCommand(IO.File.ReadAllText(IO.Path.Combine(IO.Path.GetDirectoryName(New Uri(GetType(Programma).Assembly.CodeBase).LocalPath), File)), Connessione)
-                    Comando.ExecuteNonQuery()
-                End Using
-            Next
-        End Using
+        For Each File In Script
+            Esegui(Percorso, IO.File.ReadAllText(IO.Path.Combine(IO.Path.GetDirectoryName(New Uri(GetType(Programma).Assembly.CodeBase).LocalPath), File)))
+        Next
         Return Percorso
     End Function
 
