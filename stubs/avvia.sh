@@ -5,14 +5,14 @@
 set -e
 qui=$(cd "$(dirname "$0")" && pwd)
 dati=$(mkdir -p "${1:-prova}" && cd "${1:-prova}" && pwd)
-dotnet build "$qui/../003_Spesometro2014/src/Spesometro2014.vbproj" -v q -nologo
+dotnet build "$qui/../Spesometro2014/Spesometro2014.vbproj" -v q -nologo
 cd "$dati"
-[ -f Spesometro2014.db ] || sqlite3 Spesometro2014.db < "$qui/../003_Spesometro2014/src/Spesometro2014.sql"
+[ -f Spesometro2014.db ] || sqlite3 Spesometro2014.db < "$qui/../Spesometro2014/Spesometro2014.sql"
 [ -f AbacoEnterprise.db ] || sqlite3 AbacoEnterprise.db < "$qui/AbacoEnterprise.sql"
 [ -f MondoAbacoFatturazione.db ] || cat "$qui/MondoAbaco.sql" "$qui/MondoAbacoFatturazione.sql" | sqlite3 MondoAbacoFatturazione.db
 [ -f MondoAbacoParcellazione.db ] || cat "$qui/MondoAbaco.sql" "$qui/MondoAbacoParcellazione.sql" | sqlite3 MondoAbacoParcellazione.db
 mkdir -p "$HOME/Desktop"
-programma="$qui/../003_Spesometro2014/src/bin/Debug/net48/Spesometro2014.exe"
+programma="$qui/../Spesometro2014/bin/Debug/net48/Spesometro2014.exe"
 if [ -n "$DISPLAY" ]; then
   MONO_IOMAP=all mono "$programma"
 else
