@@ -79,9 +79,8 @@ Module basImportaMondoAbaco
         rptc = frmModello.rptcFA
         ' Gives one row per distinct combination of CODICEANA, PARTITAIVA and CODICEFISCALE on the
         ' year's sales headers. CodAnaAzienda and sAnno are concatenated unquoted, so both must be
-        ' numeric text. The last two arguments open a keyset cursor (1) with read-only locking
-        ' (1).
-        rstTestate.Open("SELECT CODICEANA, PARTITAIVA, CODICEFISCALE FROM TESTATEDOC WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DataFattura)=" & sAnno & " GROUP BY CODICEANA, PARTITAIVA, CODICEFISCALE ORDER BY CODICEANA", BaseMondoAbacoFatturazione, 1, 1)
+        ' numeric text.
+        rstTestate.Open("SELECT CODICEANA, PARTITAIVA, CODICEFISCALE FROM TESTATEDOC WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DataFattura)=" & sAnno & " GROUP BY CODICEANA, PARTITAIVA, CODICEFISCALE ORDER BY CODICEANA", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
         If rstTestate.EOF = False Then
             ' MoveLast then MoveFirst walk the keyset cursor so that RecordCount holds the real
@@ -170,7 +169,7 @@ Module basImportaMondoAbaco
                 ' Selects sales documents of types '1', '2' and '4' for this client. Type '2' goes
                 ' to NumFattA and the Aggiungi totals; the detailed import puts the same type in
                 ' the NE grid. Every other type goes to NumFattF and the F totals.
-                rstTipoPartita.Open("SELECT * FROM TESTATEDOC WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DataFattura)=" & sAnno & " AND CODICEANA=" & rstTestate.Fields("CODICEANA").Value & " AND (TIPODOC='1' OR TIPODOC='2' OR TIPODOC='4')", BaseMondoAbacoFatturazione, 1, 1)
+                rstTipoPartita.Open("SELECT * FROM TESTATEDOC WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DataFattura)=" & sAnno & " AND CODICEANA=" & rstTestate.Fields("CODICEANA").Value & " AND (TIPODOC='1' OR TIPODOC='2' OR TIPODOC='4')", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
                 bIvaDaConsiderare = False
 
@@ -280,7 +279,7 @@ Module basImportaMondoAbaco
                 ' sales group, not on CODICEANA. Purchase headers' CODICEANA is looked up in
                 ' FORNITORI elsewhere in this module. SqlTesto turns a null into '', and in SQL
                 ' that matches an empty string in the column but not a NULL.
-                rstTipoPartita.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)=" & sAnno & " AND CODICEFISCALE='" & SqlTesto(rstTestate.Fields("CODICEFISCALE").Value) & "'  AND PARTITAIVA='" & SqlTesto(rstTestate.Fields("PARTITAIVA").Value) & "' AND (TIPODOC='A' OR TIPODOC='N')", BaseMondoAbacoFatturazione, 1, 1)
+                rstTipoPartita.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)=" & sAnno & " AND CODICEFISCALE='" & SqlTesto(rstTestate.Fields("CODICEFISCALE").Value) & "'  AND PARTITAIVA='" & SqlTesto(rstTestate.Fields("PARTITAIVA").Value) & "' AND (TIPODOC='A' OR TIPODOC='N')", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
                 Do Until rstTipoPartita.EOF
 
@@ -437,7 +436,7 @@ ProssimoRecordTestateFA:
         rstTestate = New ADODB.Recordset
         ' Uses the same grouping as the first pass. This pass adds rows for parties that have
         ' purchases but no FA row yet.
-        rstTestate.Open("SELECT CODICEANA, PARTITAIVA, CODICEFISCALE FROM TESTATEDOC WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DataFattura)=" & sAnno & " GROUP BY CODICEANA, PARTITAIVA, CODICEFISCALE ORDER BY CODICEANA", BaseMondoAbacoFatturazione, 1, 1)
+        rstTestate.Open("SELECT CODICEANA, PARTITAIVA, CODICEFISCALE FROM TESTATEDOC WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DataFattura)=" & sAnno & " GROUP BY CODICEANA, PARTITAIVA, CODICEFISCALE ORDER BY CODICEANA", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
         If rstTestate.EOF = False Then
             rstTestate.MoveLast()
@@ -509,7 +508,7 @@ ProssimoRecordTestateFA:
                     AggiungiImpostaA = 0
 
                     rstTipoPartita = New ADODB.Recordset
-                    rstTipoPartita.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)=" & sAnno & " AND CODICEFISCALE='" & SqlTesto(rstTestate.Fields("CODICEFISCALE").Value) & "'  AND PARTITAIVA='" & SqlTesto(rstTestate.Fields("PARTITAIVA").Value) & "' AND (TIPODOC='A' OR TIPODOC='N')", BaseMondoAbacoFatturazione, 1, 1)
+                    rstTipoPartita.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)=" & sAnno & " AND CODICEFISCALE='" & SqlTesto(rstTestate.Fields("CODICEFISCALE").Value) & "'  AND PARTITAIVA='" & SqlTesto(rstTestate.Fields("PARTITAIVA").Value) & "' AND (TIPODOC='A' OR TIPODOC='N')", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
                     Do Until rstTipoPartita.EOF
 
@@ -679,7 +678,7 @@ ProssimoRecordB:
         ' From here on, rows go to the BL grid. The FA totals were computed just above, before
         ' rptc is switched.
         rptc = frmModello.rptcBL
-        rstTestate.Open("SELECT CODICEANA, PARTITAIVA, CODICEFISCALE FROM TESTATEDOC WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DataFattura)=" & sAnno & " GROUP BY CODICEANA, PARTITAIVA, CODICEFISCALE ORDER BY CODICEANA", BaseMondoAbacoFatturazione, 1, 1)
+        rstTestate.Open("SELECT CODICEANA, PARTITAIVA, CODICEFISCALE FROM TESTATEDOC WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DataFattura)=" & sAnno & " GROUP BY CODICEANA, PARTITAIVA, CODICEFISCALE ORDER BY CODICEANA", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
         If rstTestate.EOF = False Then
             rstTestate.MoveLast()
@@ -712,7 +711,7 @@ ProssimoRecordB:
                 rstAnag = New ADODB.Recordset
                 ' The CLIENTI row supplies the name, city, state and address. If no row exists,
                 ' these cells keep the empty values set by SvuotaDato.
-                rstAnag.Open("SELECT * FROM CLIENTI WHERE CodiceAna=" & rstTestate.Fields("codiceana").Value & "", BaseMondoAbacoFatturazione, 1, 1)
+                rstAnag.Open("SELECT * FROM CLIENTI WHERE CodiceAna=" & rstTestate.Fields("codiceana").Value & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
                 If rstAnag.EOF = False Then
 
@@ -785,7 +784,7 @@ ProssimoRecordB:
                 ' Same sales query as in the FA pass. Type '2' goes to NumNC and the FR totals,
                 ' and other types go to the FE totals. Further down, purchase type 'N' goes to DF
                 ' and type 'A' goes to NE.
-                rstTipoPartita.Open("SELECT * FROM TESTATEDOC WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DataFattura)=" & sAnno & " AND CODICEANA=" & rstTestate.Fields("CODICEANA").Value & " AND (TIPODOC='1' OR TIPODOC='2' OR TIPODOC='4')", BaseMondoAbacoFatturazione, 1, 1)
+                rstTipoPartita.Open("SELECT * FROM TESTATEDOC WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DataFattura)=" & sAnno & " AND CODICEANA=" & rstTestate.Fields("CODICEANA").Value & " AND (TIPODOC='1' OR TIPODOC='2' OR TIPODOC='4')", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
                 Dim bIvaDaConsiderare As Boolean
 
@@ -890,7 +889,7 @@ ProssimoRecordB:
                 rstTipoPartita = New ADODB.Recordset
                 ' Purchases are matched by the fiscal code and VAT number of the client group, as
                 ' in the FA pass.
-                rstTipoPartita.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)=" & sAnno & " AND CODICEFISCALE='" & SqlTesto(rstTestate.Fields("CODICEFISCALE").Value) & "'  AND PARTITAIVA='" & SqlTesto(rstTestate.Fields("PARTITAIVA").Value) & "' AND (TIPODOC='A' OR TIPODOC='N')", BaseMondoAbacoFatturazione, 1, 1)
+                rstTipoPartita.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)=" & sAnno & " AND CODICEFISCALE='" & SqlTesto(rstTestate.Fields("CODICEFISCALE").Value) & "'  AND PARTITAIVA='" & SqlTesto(rstTestate.Fields("PARTITAIVA").Value) & "' AND (TIPODOC='A' OR TIPODOC='N')", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
                 Do Until rstTipoPartita.EOF
 
@@ -1036,7 +1035,7 @@ ProssimoRecordClientiBL:
 
         rstTestate = New ADODB.Recordset
         ' Supplier pass. Groups are taken from the purchase headers.
-        rstTestate.Open("SELECT CODICEANA, PARTITAIVA, CODICEFISCALE FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DataFattura)=" & sAnno & " GROUP BY CODICEANA, PARTITAIVA, CODICEFISCALE ORDER BY CODICEANA", BaseMondoAbacoFatturazione, 1, 1)
+        rstTestate.Open("SELECT CODICEANA, PARTITAIVA, CODICEFISCALE FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DataFattura)=" & sAnno & " GROUP BY CODICEANA, PARTITAIVA, CODICEFISCALE ORDER BY CODICEANA", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
         If rstTestate.EOF = False Then
             rstTestate.MoveLast()
@@ -1067,7 +1066,7 @@ ProssimoRecordClientiBL:
                 SvuotaDato()
 
                 rstAnagFor = New ADODB.Recordset
-                rstAnagFor.Open("SELECT * FROM FORNITORI WHERE CodiceAna=" & rstTestate.Fields("codiceana").Value & "", BaseMondoAbacoFatturazione, 1, 1)
+                rstAnagFor.Open("SELECT * FROM FORNITORI WHERE CodiceAna=" & rstTestate.Fields("codiceana").Value & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
                 If rstAnagFor.EOF = False Then
 
@@ -1142,7 +1141,7 @@ ProssimoRecordClientiBL:
                 If CercaRAGSOCInItem(rptc, 7, Dato(7)) Is Nothing Then
 
                     rstTipoPartita = New ADODB.Recordset
-                    rstTipoPartita.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)=" & sAnno & " AND CODICEFISCALE='" & SqlTesto(rstTestate.Fields("CODICEFISCALE").Value) & "'  AND PARTITAIVA='" & SqlTesto(rstTestate.Fields("PARTITAIVA").Value) & "' AND (TIPODOC='A' OR TIPODOC='N')", BaseMondoAbacoFatturazione, 1, 1)
+                    rstTipoPartita.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)=" & sAnno & " AND CODICEFISCALE='" & SqlTesto(rstTestate.Fields("CODICEFISCALE").Value) & "'  AND PARTITAIVA='" & SqlTesto(rstTestate.Fields("PARTITAIVA").Value) & "' AND (TIPODOC='A' OR TIPODOC='N')", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
                     Do Until rstTipoPartita.EOF
 
@@ -1373,7 +1372,7 @@ Errore:
         ' Takes types '1', '4', '7' and '8'. FN below reads the same set and keeps only foreign
         ' clients. Each of these documents therefore lands in FE or in FN, or in neither when the
         ' client's state is flagged BL or IntraUE.
-        rstTestate.Open("SELECT * FROM TESTATEDOC WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAFATTURA)=" & sAnno & " AND (TIPODOC='1' OR TIPODOC='4'  OR TIPODOC='7'  OR TIPODOC='8')", BaseMondoAbacoFatturazione, 1, 1)
+        rstTestate.Open("SELECT * FROM TESTATEDOC WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAFATTURA)=" & sAnno & " AND (TIPODOC='1' OR TIPODOC='4'  OR TIPODOC='7'  OR TIPODOC='8')", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
         If rstTestate.EOF = False Then
             rstTestate.MoveLast()
@@ -1521,7 +1520,7 @@ Errore:
         rptc = frmModello.rptcFR
         ' Selects purchase invoices (type 'A'). Domestic suppliers take the first branch and
         ' foreign ones the second.
-        rstTestate.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)='" & sAnno & "' AND TIPODOC='A'", BaseMondoAbacoFatturazione, 1, 1)
+        rstTestate.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)='" & sAnno & "' AND TIPODOC='A'", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
         If rstTestate.EOF = False Then
             rstTestate.MoveLast()
@@ -1710,7 +1709,7 @@ ProssimoRecordE:
         '********************************************
         rptc = frmModello.rptcNE
         ' Takes only type '2' sales documents, and below only for domestic clients.
-        rstTestate.Open("SELECT * FROM TESTATEDOC WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAFATTURA)=" & sAnno & " AND TIPODOC='2'", BaseMondoAbacoFatturazione, 1, 1)
+        rstTestate.Open("SELECT * FROM TESTATEDOC WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAFATTURA)=" & sAnno & " AND TIPODOC='2'", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
         If rstTestate.EOF = False Then
             rstTestate.MoveLast()
@@ -1818,7 +1817,7 @@ ProssimoRecordE:
         rptc = frmModello.rptcNR
         ' Received notes (type 'N') from domestic suppliers. SE below reads the same set and keeps
         ' the foreign ones.
-        rstTestate.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)='" & sAnno & "' AND TIPODOC='N'", BaseMondoAbacoFatturazione, 1, 1)
+        rstTestate.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)='" & sAnno & "' AND TIPODOC='N'", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
         If rstTestate.EOF = False Then
             rstTestate.MoveLast()
@@ -1914,7 +1913,7 @@ ProssimoRecordE:
         rptc = frmModello.rptcFN
         ' The same document set as FE, restricted below to foreign clients that are not flagged BL
         ' or IntraUE.
-        rstTestate.Open("SELECT * FROM TESTATEDOC WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAFATTURA)=" & sAnno & " AND (TIPODOC='1' OR TIPODOC='4'  OR TIPODOC='7'  OR TIPODOC='8')", BaseMondoAbacoFatturazione, 1, 1)
+        rstTestate.Open("SELECT * FROM TESTATEDOC WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAFATTURA)=" & sAnno & " AND (TIPODOC='1' OR TIPODOC='4'  OR TIPODOC='7'  OR TIPODOC='8')", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
         If rstTestate.EOF = False Then
             rstTestate.MoveLast()
@@ -1941,7 +1940,7 @@ ProssimoRecordE:
 
                 rstAnag = New ADODB.Recordset
                 rstAnagPIVA = New ADODB.Recordset
-                rstAnag.Open("SELECT * FROM CLIENTI WHERE CodiceAna=" & rstTestate.Fields("codiceana").Value & "", BaseMondoAbacoFatturazione, 1, 1)
+                rstAnag.Open("SELECT * FROM CLIENTI WHERE CodiceAna=" & rstTestate.Fields("codiceana").Value & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
                 ' AnaEstera returned True for this code, so a CLIENTI row exists. The check still
                 ' guards the field reads below.
@@ -2054,7 +2053,7 @@ ProssimoRecordE1:
         rptc = frmModello.rptcSE
         ' The same record set as NR (type 'N'), restricted below to foreign suppliers that are not
         ' flagged BL or IntraUE.
-        rstTestate.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)='" & sAnno & "' AND TIPODOC='N'", BaseMondoAbacoFatturazione, 1, 1)
+        rstTestate.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)='" & sAnno & "' AND TIPODOC='N'", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
         If rstTestate.EOF = False Then
             rstTestate.MoveLast()
@@ -2081,7 +2080,7 @@ ProssimoRecordE1:
 
                 rstAnag = New ADODB.Recordset
                 rstAnagPIVA = New ADODB.Recordset
-                rstAnag.Open("SELECT * FROM FORNITORI WHERE CodiceAna=" & rstTestate.Fields("codiceana").Value & "", BaseMondoAbacoFatturazione, 1, 1)
+                rstAnag.Open("SELECT * FROM FORNITORI WHERE CodiceAna=" & rstTestate.Fields("codiceana").Value & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
                 If rstAnag.EOF = False Then
 
@@ -2227,9 +2226,9 @@ Errore:
         PIVAAna = ""
         Select Case Tipo
             Case "C"
-                rstTestate.Open("SELECT PartitaIVA FROM CLIENTI WHERE CodiceAna=" & CodiceAna & "", BaseMondoAbacoFatturazione, 1, 1)
+                rstTestate.Open("SELECT PartitaIVA FROM CLIENTI WHERE CodiceAna=" & CodiceAna & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
             Case "F"
-                rstTestate.Open("SELECT PartitaIVA FROM FORNITORI WHERE CodiceAna=" & CodiceAna & "", BaseMondoAbacoFatturazione, 1, 1)
+                rstTestate.Open("SELECT PartitaIVA FROM FORNITORI WHERE CodiceAna=" & CodiceAna & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
         End Select
         If rstTestate.EOF = False Then
             If Not IsDBNull(rstTestate.Fields("PartitaIVA").Value) Then
@@ -2256,9 +2255,9 @@ Errore:
         CFAAna = ""
         Select Case Tipo
             Case "C"
-                rstTestate.Open("SELECT CodiceFiscale FROM CLIENTI WHERE CodiceAna=" & CodiceAna & "", BaseMondoAbacoFatturazione, 1, 1)
+                rstTestate.Open("SELECT CodiceFiscale FROM CLIENTI WHERE CodiceAna=" & CodiceAna & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
             Case "F"
-                rstTestate.Open("SELECT CodiceFiscale FROM FORNITORI WHERE CodiceAna=" & CodiceAna & "", BaseMondoAbacoFatturazione, 1, 1)
+                rstTestate.Open("SELECT CodiceFiscale FROM FORNITORI WHERE CodiceAna=" & CodiceAna & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
         End Select
         If rstTestate.EOF = False Then
             If Not IsDBNull(rstTestate.Fields("CodiceFiscale").Value) Then
@@ -2287,9 +2286,9 @@ Errore:
         AnaEstera = False
         Select Case Tipo
             Case "C"
-                rstTestate.Open("SELECT CODICESTERO FROM CLIENTI WHERE CodiceAna=" & CodiceAna & "", BaseMondoAbacoFatturazione, 1, 1)
+                rstTestate.Open("SELECT CODICESTERO FROM CLIENTI WHERE CodiceAna=" & CodiceAna & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
             Case "F"
-                rstTestate.Open("SELECT CODICESTERO FROM FORNITORI WHERE CodiceAna=" & CodiceAna & "", BaseMondoAbacoFatturazione, 1, 1)
+                rstTestate.Open("SELECT CODICESTERO FROM FORNITORI WHERE CodiceAna=" & CodiceAna & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
         End Select
         If rstTestate.EOF = False Then
             If Not IsDBNull(rstTestate.Fields("CODICESTERO").Value) Then
@@ -2322,14 +2321,14 @@ Errore:
         AnaEsteraNoBL_e_NoIntra = False
         Select Case Tipo
             Case "C"
-                rstTestate.Open("SELECT CODICESTERO FROM CLIENTI WHERE CodiceAna=" & CodiceAna & "", BaseMondoAbacoFatturazione, 1, 1)
+                rstTestate.Open("SELECT CODICESTERO FROM CLIENTI WHERE CodiceAna=" & CodiceAna & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
             Case "F"
-                rstTestate.Open("SELECT CODICESTERO FROM FORNITORI WHERE CodiceAna=" & CodiceAna & "", BaseMondoAbacoFatturazione, 1, 1)
+                rstTestate.Open("SELECT CODICESTERO FROM FORNITORI WHERE CodiceAna=" & CodiceAna & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
         End Select
         If rstTestate.EOF = False Then
             If Not IsDBNull(rstTestate.Fields("CODICESTERO").Value) Then
                 If Len(rstTestate.Fields("CODICESTERO").Value) > 0 Then
-                    rstStatiEsteri.Open("SELECT * FROM StatiEsteri WHERE ID=" & rstTestate.Fields("CODICESTERO").Value & "", BaseMondoAbacoFatturazione, 1, 1)
+                    rstStatiEsteri.Open("SELECT * FROM StatiEsteri WHERE ID=" & rstTestate.Fields("CODICESTERO").Value & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
                     If rstStatiEsteri.EOF = False Then
                         If rstStatiEsteri.Fields("BL").Value Then
                             AnaEsteraNoBL_e_NoIntra = True
@@ -2358,7 +2357,7 @@ Errore:
         ' Default returned when the ID has no StatiEsteri row.
         CodiceStato_da_CODICESTERO = "000"
 
-        rstTestate.Open("SELECT CodiceStato FROM StatiEsteri WHERE ID=" & CODICESTERO & "", BaseMondoAbacoFatturazione, 1, 1)
+        rstTestate.Open("SELECT CodiceStato FROM StatiEsteri WHERE ID=" & CODICESTERO & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
         If rstTestate.EOF = False Then
             CodiceStato_da_CODICESTERO = rstTestate.Fields("CodiceStato").Value
         End If
@@ -2435,7 +2434,7 @@ Errore:
 
         CodiceIVADaconsiderare = True
         ' The code is quoted through SqlTesto. A code containing an apostrophe is still matched.
-        rstDATI.Open("SELECT Tipo From CodiciIVA WHERE CodiceIVA='" & SqlTesto(CIVA) & "'", BaseMondoAbacoFatturazione, 1, 1)
+        rstDATI.Open("SELECT Tipo From CodiciIVA WHERE CodiceIVA='" & SqlTesto(CIVA) & "'", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
         If rstDATI.EOF = False Then
             If IsDBNull(rstDATI.Fields("Tipo").Value) = False Then
                 If rstDATI.Fields("Tipo").Value = "Escluso" Then CodiceIVADaconsiderare = False
