@@ -249,7 +249,6 @@ ERR_Conversioni:
     Public Function VerifiEsistenzaCampo(ByVal Tabella As String, ByVal ParamArray Campo() As Object) As Boolean
         On Error Resume Next
         Dim rs As New ADODB.Recordset
-        Dim NumCampo As Integer
         Dim Conta As Integer
         Dim CampoStringa As String
         Dim SQL As String

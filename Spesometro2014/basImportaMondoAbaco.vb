@@ -47,7 +47,6 @@ Module basImportaMondoAbaco
 
         Dim rptc As Janus.Windows.GridEX.GridEX
         Dim rstTestate As New ADODB.Recordset
-        Dim rstTotFA As New ADODB.Recordset
         Dim rstTipoPartita As New ADODB.Recordset
 
         ' The year is fixed here and compared with YEAR(DataFattura) or YEAR(DATAOPERAZIONE), so
@@ -1332,8 +1331,6 @@ Errore:
         Dim sAnno       As String
 
         Dim rstTestate As ADODB.Recordset
-        Dim rstTotFE As ADODB.Recordset
-        Dim rstTotNE As ADODB.Recordset
 
         If ApriDBMondoAbaco() = False Then Exit Sub
 
@@ -1348,8 +1345,6 @@ Errore:
         Dim rptc As Janus.Windows.GridEX.GridEX
 
         rstTestate = New ADODB.Recordset
-        rstTotFE = New ADODB.Recordset
-        rstTotNE = New ADODB.Recordset
         sAnno = "2013"
 
 

@@ -1305,7 +1305,7 @@ GestisciError:
 
         Dim rptcFA As Janus.Windows.GridEX.GridEX
         Dim rsClientiFornitori As New ADODB.Recordset
-        Dim rsLetturaTestata As New ADODB.Recordset, rsRegistro As New ADODB.Recordset
+        Dim rsLetturaTestata As New ADODB.Recordset
 
         Dim AnnoDAimportare As String
         ' The FE, NE and FN queries insert the year unquoted, and the FR, NR and SE queries insert

@@ -61,10 +61,8 @@ Public Class frmImportAziendaAbaco
         If ApriDBMondoAbaco() Then
             Dim Riga As Janus.Windows.GridEX.GridEXRow
             Dim rsaz As ADODB.Recordset
-            Dim rsana As ADODB.Recordset
             'Carico le azienda per mondo abaci
             rsaz = New ADODB.Recordset
-            rsana = New ADODB.Recordset
             rsaz.Open("SELECT * FROM Aziende", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
             While Not rsaz.EOF
 
@@ -101,10 +99,8 @@ Public Class frmImportAziendaAbaco
         If ApriDBMondoAbacoParcellazione() Then
             Dim Riga As Janus.Windows.GridEX.GridEXRow
             Dim rsaz As ADODB.Recordset
-            Dim rsana As ADODB.Recordset
             'Carico le azienda per mondo abaci
             rsaz = New ADODB.Recordset
-            rsana = New ADODB.Recordset
             rsaz.Open("SELECT * FROM Aziende", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
             While Not rsaz.EOF
 
