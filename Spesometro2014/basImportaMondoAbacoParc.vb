@@ -43,7 +43,7 @@ Module basImportaMondoAbacoParc
         ' from an earlier run would otherwise trigger the prompt with no anomaly in this run.
         If System.IO.File.Exists(DirFileLOG) = True Then System.IO.File.Delete(DirFileLOG)
 
-        Dim rptcFA As Janus.Windows.GridEX.GridEX
+        Dim rptc As Janus.Windows.GridEX.GridEX
         Dim rsClientiFornitori As New ADODB.Recordset
         Dim rsLetturaTestata As New ADODB.Recordset
         Dim RSCLIENTIFN As ADODB.Recordset
@@ -69,7 +69,7 @@ Module basImportaMondoAbacoParc
         Application.DoEvents()
 
         '****  Imposto il riferimento del rapporto   "Fatture emesse"
-        rptcFA = frmModello.rptcFA
+        rptc = frmModello.rptcFA
 
         '// *********** FATTURE EMESSE ***********
         '// Carico i clienti
@@ -413,7 +413,7 @@ Module basImportaMondoAbacoParc
                             CreaLog("FA - Operazioni documentate da fattura esposte in forma aggregata: Il codice anagrafico " & rsClientiFornitori.Fields("codiceana").Value & " non ha né partita iva né codice fiscale")
                         End If
 
-                        frmModello.AggiungiRiga(rptcFA, False, Dato(1), Dato(2), Dato(3), Dato(4), Dato(5), Dato(6), Dato(7), Dato(8), Dato(9), Dato(10), Dato(11), Dato(12), Dato(13), Dato(14), Dato(15), Dato(16))
+                        frmModello.AggiungiRiga(rptc, False, Dato(1), Dato(2), Dato(3), Dato(4), Dato(5), Dato(6), Dato(7), Dato(8), Dato(9), Dato(10), Dato(11), Dato(12), Dato(13), Dato(14), Dato(15), Dato(16))
                     End If
 
                     ' The bar advances only for domestic customers, which keeps Value below
@@ -465,7 +465,7 @@ Module basImportaMondoAbacoParc
                     Dato(3) = ""
 
                     '// CONTROLLO CHE IL CLIENTE NON SIA STATO INSERITO NEI DATI AGGREGATI DELLE FATTURE EMESSE
-                    If CercaCFPIVAInItem(rptcFA, 1, Dato(1), 2, Dato(2)) Is Nothing Then
+                    If CercaCFPIVAInItem(rptc, 1, Dato(1), 2, Dato(2)) Is Nothing Then
 
                         ' Reached only when the search over columns 1 and 2 found neither this
                         ' partita IVA nor this codice fiscale in the grid. This pass reads
@@ -628,7 +628,7 @@ Module basImportaMondoAbacoParc
                                 CreaLog("FA - Operazioni documentate da fattura esposte in forma aggregata: Il codice anagrafico " & rsClientiFornitori.Fields("codiceana").Value & " non ha né partita iva né codice fiscale")
                             End If
 
-                            frmModello.AggiungiRiga(rptcFA, False, Dato(1), Dato(2), Dato(3), Dato(4), Dato(5), Dato(6), Dato(7), Dato(8), Dato(9), Dato(10), Dato(11), Dato(12), Dato(13), Dato(14), Dato(15), Dato(16))
+                            frmModello.AggiungiRiga(rptc, False, Dato(1), Dato(2), Dato(3), Dato(4), Dato(5), Dato(6), Dato(7), Dato(8), Dato(9), Dato(10), Dato(11), Dato(12), Dato(13), Dato(14), Dato(15), Dato(16))
                         End If
 
                         ' In this pass the bar advances only for parties not already in the grid.
@@ -644,7 +644,7 @@ Module basImportaMondoAbacoParc
         System.Windows.Forms.Application.DoEvents()
         ' Totals are computed once, after both passes, so rows added by the second pass are
         ' included.
-        Call frmModello.CalcolaTotali(rptcFA)
+        Call frmModello.CalcolaTotali(rptc)
 
         '*************************************************************
         '// QUADRO BL - CLIENTI ESTERI
@@ -654,14 +654,14 @@ Module basImportaMondoAbacoParc
         rsClientiFornitori = New ADODB.RecordsetClass
 
         'Imposto il riferimento della griglia
-        rptcFA = frmModello.rptcBL
+        rptc = frmModello.rptcBL
 
         '/////////////////////////////////////
         '// Carico i Clienti
         '/////////////////////////////////////
         rsClientiFornitori.Open("SELECT CODICEANA, PARTITAIVA, CODICEFISCALE FROM TESTATEDOC WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DataFattura)=" & AnnoDAimportare & " GROUP BY CODICEANA, PARTITAIVA, CODICEFISCALE ORDER BY CODICEANA", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
-        ' From here on, rptcFA points to rptcBL, so every row below lands in the BL grid. The
+        ' From here on, rptc points to rptcBL, so every row below lands in the BL grid. The
         ' customer list comes from the same query as the domestic passes.
         If rsClientiFornitori.EOF = False Then
             '// NUMERO RECORD MOLTO PICCOLO
@@ -991,7 +991,7 @@ Module basImportaMondoAbacoParc
                                 End If
                             Next
 
-                            frmModello.AggiungiRiga(rptcFA, False, Dato(1), Dato(2), Dato(3), Dato(4), Dato(5), Dato(6), Dato(7), Dato(8), Dato(9), Dato(10), Dato(11), Dato(12), Dato(13), Dato(14), Dato(15), Dato(16), Dato(17), Dato(18), Dato(19), Dato(20), Dato(21), Dato(22), Dato(23), Dato(24), Dato(25))
+                            frmModello.AggiungiRiga(rptc, False, Dato(1), Dato(2), Dato(3), Dato(4), Dato(5), Dato(6), Dato(7), Dato(8), Dato(9), Dato(10), Dato(11), Dato(12), Dato(13), Dato(14), Dato(15), Dato(16), Dato(17), Dato(18), Dato(19), Dato(20), Dato(21), Dato(22), Dato(23), Dato(24), Dato(25))
                         End If
 
                     End If
@@ -1084,7 +1084,7 @@ Module basImportaMondoAbacoParc
                         DATACONSIDERATA = False
 
                         '// CONTROLLO CHE IL FORNITORE NON SIA GIA' STATO INSERITO PER RAGIONE SOCIALE
-                        If CercaRAGSOCInItem(rptcFA, 7, Dato(7)) Is Nothing Then
+                        If CercaRAGSOCInItem(rptc, 7, Dato(7)) Is Nothing Then
 
                             '****************************************************************
                             '// *********** FATTURE CON FORNITORI ***********
@@ -1233,7 +1233,7 @@ Module basImportaMondoAbacoParc
                                 End If
                             Next
 
-                            frmModello.AggiungiRiga(rptcFA, False, Dato(1), Dato(2), Dato(3), Dato(4), Dato(5), Dato(6), Dato(7), Dato(8), Dato(9), Dato(10), Dato(11), Dato(12), Dato(13), Dato(14), Dato(15), Dato(16), Dato(17), Dato(18), Dato(19), Dato(20), Dato(21), Dato(22), Dato(23), Dato(24), Dato(25))
+                            frmModello.AggiungiRiga(rptc, False, Dato(1), Dato(2), Dato(3), Dato(4), Dato(5), Dato(6), Dato(7), Dato(8), Dato(9), Dato(10), Dato(11), Dato(12), Dato(13), Dato(14), Dato(15), Dato(16), Dato(17), Dato(18), Dato(19), Dato(20), Dato(21), Dato(22), Dato(23), Dato(24), Dato(25))
                         End If
 
                     End If
@@ -1247,7 +1247,7 @@ Module basImportaMondoAbacoParc
 
         System.Windows.Forms.Application.DoEvents()
         ' The BL totals are computed once, after both the customer and the supplier sections.
-        Call frmModello.CalcolaTotali(rptcFA)
+        Call frmModello.CalcolaTotali(rptc)
 
         ' The setup from the start is undone here: the flag is lowered before the form is enabled
         ' again.
@@ -1303,7 +1303,7 @@ GestisciError:
         ' the end signals anomalies.
         If System.IO.File.Exists(DirFileLOG) = True Then System.IO.File.Delete(DirFileLOG)
 
-        Dim rptcFA As Janus.Windows.GridEX.GridEX
+        Dim rptc As Janus.Windows.GridEX.GridEX
         Dim rsClientiFornitori As New ADODB.Recordset
         Dim rsLetturaTestata As New ADODB.Recordset
 
@@ -1321,7 +1321,7 @@ GestisciError:
         Application.DoEvents()
 
         '****  Imposto il riferimento del rapporto   "Fatture emesse"
-        rptcFA = frmModello.rptcFE
+        rptc = frmModello.rptcFE
 
         '// *********** FATTURE EMESSE ***********
         '// Carico le fatture emesse
@@ -1432,7 +1432,7 @@ GestisciError:
                 End If
 
                 ' Eleven values are passed, in slot order, matching the FE grid columns.
-                frmModello.AggiungiRiga(rptcFA, False, Dato(1), Dato(2), Dato(3), Dato(4), Dato(5), Dato(6), Dato(7), Dato(8), Dato(9), Dato(10), Dato(11))
+                frmModello.AggiungiRiga(rptc, False, Dato(1), Dato(2), Dato(3), Dato(4), Dato(5), Dato(6), Dato(7), Dato(8), Dato(9), Dato(10), Dato(11))
 
                 ' DoEvents after each row keeps the window repainting during long loads. The form
                 ' is disabled, so input is not acted on.
@@ -1449,10 +1449,10 @@ GestisciError:
         rsClientiFornitori.Close()
 
         System.Windows.Forms.Application.DoEvents()
-        Call frmModello.CalcolaTotali(rptcFA)
+        Call frmModello.CalcolaTotali(rptc)
 
         '****  Imposto il riferimento del rapporto   "FATTURE RICEVUTE"
-        rptcFA = frmModello.rptcFR
+        rptc = frmModello.rptcFR
 
         '// *********** FATTURE RICEVUTE ***********
         '// Carico le fatture ricevute
@@ -1549,7 +1549,7 @@ GestisciError:
                     CreaLog("FR-Fatture ricevute: La reg. N. " & CStr(rsClientiFornitori.Fields("NTestata").Value) & "  del  " & Dato(4) & " con codice anagrafico " & rsClientiFornitori.Fields("RAGIONESOCIALE").Value & " non ha partita iva.")
                 End If
 
-                frmModello.AggiungiRiga(rptcFA, False, Dato(1), Dato(2), Dato(3), Dato(4), Dato(5), Dato(6), Dato(7), Dato(8), Dato(9))
+                frmModello.AggiungiRiga(rptc, False, Dato(1), Dato(2), Dato(3), Dato(4), Dato(5), Dato(6), Dato(7), Dato(8), Dato(9))
                 System.Windows.Forms.Application.DoEvents()
 
             Else
@@ -1626,7 +1626,7 @@ GestisciError:
                         CreaLog("FR-Fatture ricevute: La reg. N. " & CStr(rsClientiFornitori.Fields("NTestata").Value) & "  del  " & Dato(4) & " con codice anagrafico " & rsClientiFornitori.Fields("RAGIONESOCIALE").Value & " non ha partita iva.")
                     End If
 
-                    frmModello.AggiungiRiga(rptcFA, False, Dato(1), Dato(2), Dato(3), Dato(4), Dato(5), Dato(6), Dato(7), Dato(8), Dato(9))
+                    frmModello.AggiungiRiga(rptc, False, Dato(1), Dato(2), Dato(3), Dato(4), Dato(5), Dato(6), Dato(7), Dato(8), Dato(9))
                     System.Windows.Forms.Application.DoEvents()
                 End If
             End If
@@ -1639,10 +1639,10 @@ GestisciError:
         rsClientiFornitori.Close()
         System.Windows.Forms.Application.DoEvents()
 
-        Call frmModello.CalcolaTotali(rptcFA)
+        Call frmModello.CalcolaTotali(rptc)
 
         '****  Imposto il riferimento del rapporto   "NOTE CREDITO EMESSE"
-        rptcFA = frmModello.rptcNE
+        rptc = frmModello.rptcNE
 
         '// *********** NOTE CREDITO EMESSE ***********
         '// Carico le note emesse
@@ -1736,7 +1736,7 @@ GestisciError:
                     CreaLog("NE-Note variazione emesse: La reg. N. " & CStr(rsClientiFornitori.Fields("NTestata").Value) & " doc. n." & Dato(5) & " del  " & Dato(3) & " con codice anagrafico " & rsClientiFornitori.Fields("RAGIONESOCIALE").Value & " non ha ne partita iva ne codice fiscale")
                 End If
 
-                frmModello.AggiungiRiga(rptcFA, False, Dato(1), Dato(2), Dato(3), Dato(4), Dato(5), Dato(6), Dato(7))
+                frmModello.AggiungiRiga(rptc, False, Dato(1), Dato(2), Dato(3), Dato(4), Dato(5), Dato(6), Dato(7))
                 System.Windows.Forms.Application.DoEvents()
             End If
             frmModello.pgbTempo.Value = frmModello.pgbTempo.Value + 1
@@ -1745,10 +1745,10 @@ GestisciError:
         'Chiudo il Recordset
         rsClientiFornitori.Close()
         System.Windows.Forms.Application.DoEvents()
-        Call frmModello.CalcolaTotali(rptcFA)
+        Call frmModello.CalcolaTotali(rptc)
 
         '****  Imposto il riferimento del rapporto   "NOTE CREDITO RICEVUTE"
-        rptcFA = frmModello.rptcNR
+        rptc = frmModello.rptcNR
 
         '// *********** NOTE CREDITO RICEVUTE ***********
         '// Carico le note ricevute
@@ -1837,7 +1837,7 @@ GestisciError:
                     CreaLog("NR-Note variazione ricevute: La reg. N. " & CStr(rsClientiFornitori.Fields("NTestata").Value) & "  del  " & Dato(2) & " con codice anagrafico " & rsClientiFornitori.Fields("RAGIONESOCIALE").Value & " non ha partita iva.")
                 End If
 
-                frmModello.AggiungiRiga(rptcFA, False, Dato(1), Dato(2), Dato(3), Dato(4), Dato(5))
+                frmModello.AggiungiRiga(rptc, False, Dato(1), Dato(2), Dato(3), Dato(4), Dato(5))
                 System.Windows.Forms.Application.DoEvents()
 
                 ' In this section the bar advances only inside the domestic branch, so skipped
@@ -1850,11 +1850,11 @@ GestisciError:
         rsClientiFornitori.Close()
         System.Windows.Forms.Application.DoEvents()
 
-        Call frmModello.CalcolaTotali(rptcFA)
+        Call frmModello.CalcolaTotali(rptc)
 
         'FALLIMENTO: FN
         '****  Imposto il riferimento del rapporto   "FALLIMENTO"
-        rptcFA = frmModello.rptcFN
+        rptc = frmModello.rptcFN
 
         '// Carico le fatture emesse
         rsClientiFornitori.Open("SELECT * FROM TESTATEDOC WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAFATTURA)=" & AnnoDAimportare & " AND (TIPODOC='1' OR TIPODOC='4'  OR TIPODOC='7'  OR TIPODOC='8')", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
@@ -1964,7 +1964,7 @@ GestisciError:
                         Dato(16) = VBL(TogliSpazi(TotF2), 9)
                         ' Slot 14 is not passed: the grid receives slots 1-13 and then 15 and 16,
                         ' sixteen values in all.
-                        frmModello.AggiungiRiga(rptcFA, False, Dato(1), Dato(2), Dato(3), Dato(4), Dato(5), Dato(6), Dato(7), Dato(8), Dato(9), Dato(10), Dato(11), Dato(12), Dato(13), Dato(15), Dato(16))
+                        frmModello.AggiungiRiga(rptc, False, Dato(1), Dato(2), Dato(3), Dato(4), Dato(5), Dato(6), Dato(7), Dato(8), Dato(9), Dato(10), Dato(11), Dato(12), Dato(13), Dato(15), Dato(16))
                         System.Windows.Forms.Application.DoEvents()
                     End If
                     RSCLIENTIFN.Close()
@@ -1982,7 +1982,7 @@ GestisciError:
         '*************************************************************
 
         'Imposto il riferimento della griglia
-        rptcFA = frmModello.rptcSE
+        rptc = frmModello.rptcSE
 
         '// CARICO LE NOTE DI CREDITO RICEVUTE
         rsClientiFornitori.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)='" & AnnoDAimportare & "' AND TIPODOC='N'", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
@@ -2098,7 +2098,7 @@ GestisciError:
                         Dato(16) = VBL(TogliSpazi(TotF2), 9)
 
                         ' Unlike FN, slot 14, the document number, is passed.
-                        frmModello.AggiungiRiga(rptcFA, False, Dato(1), Dato(2), Dato(3), Dato(4), Dato(5), Dato(6), Dato(7), Dato(8), Dato(9), Dato(10), Dato(11), Dato(12), Dato(13), Dato(14), Dato(15), Dato(16))
+                        frmModello.AggiungiRiga(rptc, False, Dato(1), Dato(2), Dato(3), Dato(4), Dato(5), Dato(6), Dato(7), Dato(8), Dato(9), Dato(10), Dato(11), Dato(12), Dato(13), Dato(14), Dato(15), Dato(16))
                         System.Windows.Forms.Application.DoEvents()
                     End If
                     RSCLIENTIFN.Close()
@@ -2111,7 +2111,7 @@ GestisciError:
         rsClientiFornitori.Close()
 
         System.Windows.Forms.Application.DoEvents()
-        Call frmModello.CalcolaTotali(rptcFA)
+        Call frmModello.CalcolaTotali(rptc)
 
         ' The setup from the start of the routine is undone here: the flag is lowered before the
         ' form is enabled again.
