@@ -48,7 +48,7 @@ Module basImportaAbaco
 
             ' Every MovIVA and CorrispettiviGest3000 query in this routine filters AnnoIVA on this
             ' literal.
-            Dim ChiaveSupporto As String = "2013"
+            Dim AnnoDAimportare As String = "2013"
 
             ' Stays True for all three grids. It is reset only after the last CalcolaTotali.
             InsRigoDaImportazione = True
@@ -89,7 +89,7 @@ Module basImportaAbaco
 
             rec1.Open("SELECT CodCF FROM MovIVA WHERE " & _
                 "CODICEAZ='" & TestoSQL(CodAnaAzienda) & _
-                "' AND AnnoIVA='" & ChiaveSupporto & _
+                "' AND AnnoIVA='" & AnnoDAimportare & _
                 "'" & FiltroCodCF & _
                 " AND CodCF<>'' GROUP BY CodCF ORDER BY CodCF", BaseAbaco, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
             If Not rec1.EOF Then
@@ -138,7 +138,7 @@ Module basImportaAbaco
 
                     rec2.Open("SELECT * FROM MovIVA WHERE " & _
                               "CODICEAZ='" & TestoSQL(CodAnaAzienda) & "'" & _
-                              " AND AnnoIVA='" & ChiaveSupporto & "'" & _
+                              " AND AnnoIVA='" & AnnoDAimportare & "'" & _
                               FiltroCodCF & _
                               " AND CodCF='" & TestoSQL(rec1.Fields("CodCF").Value) & "'" & _
                               " AND IntraUE=0", BaseAbaco, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
@@ -163,7 +163,7 @@ Module basImportaAbaco
                             ' case.
                             rs2.Open("SELECT * FROM MovIVA WHERE " & _
                                      "CODICEAZ='" & TestoSQL(CodAnaAzienda) & "'" & _
-                                     " AND AnnoIVA='" & ChiaveSupporto & "'" & _
+                                     " AND AnnoIVA='" & AnnoDAimportare & "'" & _
                                      FiltroCodCF & _
                                      " AND CodCF='" & TestoSQL(rec1.Fields("CodCF").Value) & "'" & _
                                      " AND IntraUE=0  AND NRigo=1", BaseAbaco, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
@@ -314,7 +314,7 @@ Module basImportaAbaco
             ' threshold is applied per code in the inner query.
             rec1.Open("SELECT CodiceFiscale FROM CorrispettiviGest3000 WHERE " & _
                       "CODICEAZ='" & TestoSQL(CodAnaAzienda) & _
-                      "' AND AnnoIVA='" & ChiaveSupporto & _
+                      "' AND AnnoIVA='" & AnnoDAimportare & _
                       "' AND CodiceFiscale<>" & _
                       "'' GROUP BY CodiceFiscale ORDER BY CodiceFiscale", _
                       BaseAbaco, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
@@ -338,7 +338,7 @@ Module basImportaAbaco
                 ' smaller still gets a row with 0 operations and 0 amount.
                 rec2.Open("SELECT * FROM CorrispettiviGest3000 WHERE " & _
                           "CODICEAZ='" & TestoSQL(CodAnaAzienda) & _
-                          "' AND AnnoIVA='" & ChiaveSupporto & _
+                          "' AND AnnoIVA='" & AnnoDAimportare & _
                           "' AND CodiceFiscale='" & TestoSQL(rec1.Fields("CodiceFiscale").Value) & _
                           "' AND Importo>=3600", BaseAbaco, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
 
@@ -379,7 +379,7 @@ Module basImportaAbaco
             ' pass skipped.
             rec1.Open("SELECT CodCF FROM MovIVA WHERE " & _
                    "CODICEAZ='" & TestoSQL(CodAnaAzienda) & _
-                   "' AND AnnoIVA='" & ChiaveSupporto & _
+                   "' AND AnnoIVA='" & AnnoDAimportare & _
                    "'" & FiltroCodCF & _
                    " AND CodCF<>'' GROUP BY CodCF ORDER BY CodCF", _
                    BaseAbaco, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
@@ -510,7 +510,7 @@ Module basImportaAbaco
                         ' Intra and again below to sum.
                         rec2.Open("SELECT * FROM MovIVA WHERE " & _
                                   "CODICEAZ='" & TestoSQL(CodAnaAzienda) & "'" & _
-                                  " AND AnnoIVA='" & ChiaveSupporto & "'" & _
+                                  " AND AnnoIVA='" & AnnoDAimportare & "'" & _
                                   FiltroCodCF & _
                                   " AND CodCF='" & TestoSQL(rec1.Fields("CodCF").Value) & "'" & _
                                   " AND IntraUE=0", BaseAbaco, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
@@ -528,7 +528,7 @@ Module basImportaAbaco
 
                                 rs2.Open("SELECT * FROM MovIVA WHERE " & _
                                          "CODICEAZ='" & TestoSQL(CodAnaAzienda) & "'" & _
-                                         " AND AnnoIVA='" & ChiaveSupporto & "'" & _
+                                         " AND AnnoIVA='" & AnnoDAimportare & "'" & _
                                          FiltroCodCF & _
                                          " AND CodCF='" & TestoSQL(rec1.Fields("CodCF").Value) & "'" & _
                                          " AND IntraUE=0  AND NRigo=1", BaseAbaco, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
@@ -709,7 +709,7 @@ errore:
             Dim rec1 As New ADODB.Recordset
             Dim rec2 As New ADODB.Recordset
 
-            Dim ChiaveSupporto As String = "2013"
+            Dim AnnoDAimportare As String = "2013"
 
 
             InsRigoDaImportazione = True
@@ -730,8 +730,8 @@ errore:
             Dim FiltroSC As String
 
             Dim C1 As Integer 'contatori
-            Dim TestoImponibile As Long
-            Dim TestoImposta As Long
+            Dim Imponibile As Long
+            Dim Imposta As Long
             Dim PIVA As String
 
             Dim PIVAAzienda As String
@@ -770,7 +770,7 @@ errore:
                 ' all of the document's rows in the query below.
                 rec1.Open("SELECT * FROM MovIVA WHERE " & _
                          "CODICEAZ='" & TestoSQL(CodAnaAzienda) & _
-                         "' AND AnnoIVA='" & ChiaveSupporto & _
+                         "' AND AnnoIVA='" & AnnoDAimportare & _
                          "' AND TipoRegistro='" & TR & _
                          "' AND NRegistro=" & C1 & _
                          FiltroCodCF & _
@@ -796,8 +796,8 @@ errore:
                             CFA = CFAAna(CStr(rec1.Fields("CodCF").Value))
                         End If
 
-                        TestoImponibile = 0
-                        TestoImposta = 0
+                        Imponibile = 0
+                        Imposta = 0
                         ' The document's rows are found by Anno and NTestata. There is no AnnoIVA
                         ' or register filter here, so all rows sharing that key are summed.
                         rec2.Open("SELECT Imponibile, Imposta, CodiceIVA  FROM MovIVA WHERE " & _
@@ -810,8 +810,8 @@ errore:
                                 ' Each row is rounded by CLng before it is added, half to even.
                                 ' Two rows of 10.5 give 10 + 10 = 20 here, while the aggregated
                                 ' import sums first and gets CLng(21) = 21.
-                                TestoImponibile = TestoImponibile + CLng(rec2.Fields("Imponibile").Value)
-                                TestoImposta = TestoImposta + CLng(rec2.Fields("Imposta").Value)
+                                Imponibile = Imponibile + CLng(rec2.Fields("Imponibile").Value)
+                                Imposta = Imposta + CLng(rec2.Fields("Imposta").Value)
                             End If
                             rec2.MoveNext()
                         End While
@@ -842,8 +842,8 @@ errore:
                             Dato(9) = VBL(rec1.Fields("NDoc").Value, 10)
                         End If
 
-                        Dato(10) = VBL(TogliSpazi(TestoImponibile), 9)
-                        Dato(11) = VBL(TogliSpazi(TestoImposta), 9)
+                        Dato(10) = VBL(TogliSpazi(Imponibile), 9)
+                        Dato(11) = VBL(TogliSpazi(Imposta), 9)
 
                         ' The row is still added. The log records the registration number,
                         ' document number and date for the missing identifiers.
@@ -887,7 +887,7 @@ errore:
 
                 rec1.Open("SELECT * FROM MovIVA WHERE " & _
                          "CODICEAZ='" & TestoSQL(CodAnaAzienda) & _
-                         "' AND AnnoIVA='" & ChiaveSupporto & _
+                         "' AND AnnoIVA='" & AnnoDAimportare & _
                          "' AND TipoRegistro='" & TR & _
                          "' AND NRegistro=" & C1 & _
                          FiltroCodCF & _
@@ -909,8 +909,8 @@ errore:
 
                         PIVA = PIVAAna(CStr(rec1.Fields("CodCF").Value))
 
-                        TestoImponibile = 0
-                        TestoImposta = 0
+                        Imponibile = 0
+                        Imposta = 0
                         rec2.Open("SELECT Imponibile, Imposta, CodiceIVA  FROM MovIVA WHERE " & _
                             "CODICEAZ='" & TestoSQL(CodAnaAzienda) & "'" & _
                             " AND Anno='" & TestoSQL(rec1.Fields("Anno").Value) & "'" & _
@@ -918,8 +918,8 @@ errore:
                             "", BaseAbaco, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
                         While rec2.EOF = False
                             If CodiceIVADaconsiderare(rec2.Fields("CodiceIVA").Value) = True Then
-                                TestoImponibile = TestoImponibile + CLng(rec2.Fields("Imponibile").Value)
-                                TestoImposta = TestoImposta + CLng(rec2.Fields("Imposta").Value)
+                                Imponibile = Imponibile + CLng(rec2.Fields("Imponibile").Value)
+                                Imposta = Imposta + CLng(rec2.Fields("Imposta").Value)
                             End If
                             rec2.MoveNext()
                         End While
@@ -948,8 +948,8 @@ errore:
                         End If
 
 
-                        Dato(8) = VBL(TogliSpazi(TestoImponibile), 9)
-                        Dato(9) = VBL(TogliSpazi(TestoImposta), 9)
+                        Dato(8) = VBL(TogliSpazi(Imponibile), 9)
+                        Dato(9) = VBL(TogliSpazi(Imposta), 9)
 
                         If Trim(PIVA) = "" Then
                             CreaLog("FR-Fatture ricevute: La reg. N. " & CStr(rec1.Fields("NTestata").Value) & "  del  " & _
@@ -1053,7 +1053,7 @@ errore:
             For C1 = 1 To NRegistri
                 rec1.Open("SELECT * FROM MovIVA WHERE " & _
                          "CODICEAZ='" & TestoSQL(CodAnaAzienda) & _
-                         "' AND AnnoIVA='" & ChiaveSupporto & _
+                         "' AND AnnoIVA='" & AnnoDAimportare & _
                          "' AND TipoRegistro='" & TR & _
                          "' AND NRegistro=" & C1 & _
                          FiltroCodCF & _
@@ -1077,8 +1077,8 @@ errore:
                             CFA = CFAAna(CStr(rec1.Fields("CodCF").Value))
                         End If
 
-                        TestoImponibile = 0
-                        TestoImposta = 0
+                        Imponibile = 0
+                        Imposta = 0
                         rec2.Open("SELECT Imponibile, Imposta, CodiceIVA  FROM MovIVA WHERE " & _
                             "CODICEAZ='" & TestoSQL(CodAnaAzienda) & "'" & _
                             " AND Anno='" & TestoSQL(rec1.Fields("Anno").Value) & "'" & _
@@ -1086,8 +1086,8 @@ errore:
                             "", BaseAbaco, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
                         While rec2.EOF = False
                             If CodiceIVADaconsiderare(rec2.Fields("CodiceIVA").Value) = True Then
-                                TestoImponibile = TestoImponibile + CLng(rec2.Fields("Imponibile").Value)
-                                TestoImposta = TestoImposta + CLng(rec2.Fields("Imposta").Value)
+                                Imponibile = Imponibile + CLng(rec2.Fields("Imponibile").Value)
+                                Imposta = Imposta + CLng(rec2.Fields("Imposta").Value)
                             End If
                             rec2.MoveNext()
                         End While
@@ -1108,8 +1108,8 @@ errore:
                         If IsDBNull(rec1.Fields("NDoc").Value) = False Then
                             Dato(5) = VBL(rec1.Fields("NDoc").Value, 10)
                         End If
-                        Dato(6) = VBL(TogliSpazi(TestoImponibile), 9)
-                        Dato(7) = VBL(TogliSpazi(TestoImposta), 9)
+                        Dato(6) = VBL(TogliSpazi(Imponibile), 9)
+                        Dato(7) = VBL(TogliSpazi(Imposta), 9)
 
 
                         If Trim(CFA & PIVA) = "" Then
@@ -1151,7 +1151,7 @@ errore:
 
                 rec1.Open("SELECT * FROM MovIVA WHERE " & _
                           "CODICEAZ='" & TestoSQL(CodAnaAzienda) & _
-                          "' AND AnnoIVA='" & ChiaveSupporto & _
+                          "' AND AnnoIVA='" & AnnoDAimportare & _
                           "' AND TipoRegistro='" & TR & _
                           "' AND NRegistro=" & C1 & _
                           FiltroCodCF & _
@@ -1172,8 +1172,8 @@ errore:
 
                         PIVA = PIVAAna(CStr(rec1.Fields("CodCF").Value))
 
-                        TestoImponibile = 0
-                        TestoImposta = 0
+                        Imponibile = 0
+                        Imposta = 0
                         rec2.Open("SELECT Imponibile, Imposta, CodiceIVA  FROM MovIVA WHERE " & _
                             "CODICEAZ='" & TestoSQL(CodAnaAzienda) & "'" & _
                             " AND Anno='" & TestoSQL(rec1.Fields("Anno").Value) & "'" & _
@@ -1181,8 +1181,8 @@ errore:
                             "", BaseAbaco, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
                         While rec2.EOF = False
                             If CodiceIVADaconsiderare(rec2.Fields("CodiceIVA").Value) = True Then
-                                TestoImponibile = TestoImponibile + CLng(rec2.Fields("Imponibile").Value)
-                                TestoImposta = TestoImposta + CLng(rec2.Fields("Imposta").Value)
+                                Imponibile = Imponibile + CLng(rec2.Fields("Imponibile").Value)
+                                Imposta = Imposta + CLng(rec2.Fields("Imposta").Value)
                             End If
                             rec2.MoveNext()
                         End While
@@ -1198,8 +1198,8 @@ errore:
                             Dato(3) = FormatDateTime(rec1.Fields("DataOperazione").Value, DateFormat.GeneralDate)
                         End If
 
-                        Dato(4) = VBL(TogliSpazi(TestoImponibile), 9)
-                        Dato(5) = VBL(TogliSpazi(TestoImposta), 9)
+                        Dato(4) = VBL(TogliSpazi(Imponibile), 9)
+                        Dato(5) = VBL(TogliSpazi(Imposta), 9)
 
                         If Trim(PIVA) = "" Then
                             CreaLog("NR-Note variazione ricevute: La reg. N. " & CStr(rec1.Fields("NTestata").Value) & "  del  " & _
@@ -1245,7 +1245,7 @@ errore:
                 ' these are not grouped by fiscal code.
                 rec1.Open("SELECT * FROM CorrispettiviGest3000 WHERE " & _
                           "CODICEAZ='" & TestoSQL(CodAnaAzienda) & _
-                          "' AND AnnoIVA='" & ChiaveSupporto & _
+                          "' AND AnnoIVA='" & AnnoDAimportare & _
                           "' AND Importo>=3600" & _
                           " ORDER BY DataOp", BaseAbaco, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
 
@@ -1317,7 +1317,7 @@ errore:
 
                 rec1.Open("SELECT * FROM MovIVA WHERE " & _
                          "CODICEAZ='" & TestoSQL(CodAnaAzienda) & _
-                         "' AND AnnoIVA='" & ChiaveSupporto & _
+                         "' AND AnnoIVA='" & AnnoDAimportare & _
                          "' AND TipoRegistro='" & TR & _
                          "' AND NRegistro=" & C1 & _
                          FiltroCodCF & _
@@ -1502,7 +1502,7 @@ errore:
 
                 rec1.Open("SELECT * FROM MovIVA WHERE " & _
                          "CODICEAZ='" & TestoSQL(CodAnaAzienda) & _
-                         "' AND AnnoIVA='" & ChiaveSupporto & _
+                         "' AND AnnoIVA='" & AnnoDAimportare & _
                          "' AND TipoRegistro='" & TR & _
                          "' AND NRegistro=" & C1 & _
                          FiltroCodCF & _

@@ -1336,7 +1336,7 @@ GestisciError:
         End If
 
         Dim CFA As String, PIVA As String
-        Dim TotF1 As Long, TotF2 As Long
+        Dim Imponibile As Long, Imposta As Long
         ' FE takes sales types '1', '4', '7' and '8'; type '2' notes go to NE below. Foreign
         ' customers are skipped here and can appear in FN.
         While rsClientiFornitori.EOF = False
@@ -1352,18 +1352,18 @@ GestisciError:
                 End If
 
                 'Calcolo Imponibile e imposta 
-                TotF1 = 0
-                ' TotF1 sums the taxable amounts and TotF2 the tax over the five VAT lines whose
-                ' code counts. A line with a NULL code is skipped, and each amount is rounded by
-                ' CLng before it is added.
-                TotF2 = 0
+                Imponibile = 0
+                ' Imponibile sums the taxable amounts and Imposta the tax over the five VAT lines
+                ' whose code counts. A line with a NULL code is skipped, and each amount is rounded
+                ' by CLng before it is added.
+                Imposta = 0
 
                 '//// RIGO1
                 If Not IsDBNull(rsClientiFornitori.Fields("CodIVA1").Value) Then
                     If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA1").Value) = True Then
 
-                        TotF1 = TotF1 + CLng(rsClientiFornitori.Fields("Imponibile1").Value)
-                        TotF2 = TotF2 + CLng(rsClientiFornitori.Fields("Imposta1").Value)
+                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile1").Value)
+                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta1").Value)
                     End If
                 End If
 
@@ -1371,8 +1371,8 @@ GestisciError:
                 If Not IsDBNull(rsClientiFornitori.Fields("CodIVA2").Value) Then
                     If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA2").Value) = True Then
 
-                        TotF1 = TotF1 + CLng(rsClientiFornitori.Fields("Imponibile2").Value)
-                        TotF2 = TotF2 + CLng(rsClientiFornitori.Fields("Imposta2").Value)
+                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile2").Value)
+                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta2").Value)
                     End If
                 End If
 
@@ -1380,8 +1380,8 @@ GestisciError:
                 If Not IsDBNull(rsClientiFornitori.Fields("CodIVA3").Value) Then
                     If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA3").Value) = True Then
 
-                        TotF1 = TotF1 + CLng(rsClientiFornitori.Fields("Imponibile3").Value)
-                        TotF2 = TotF2 + CLng(rsClientiFornitori.Fields("Imposta3").Value)
+                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile3").Value)
+                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta3").Value)
                     End If
                 End If
 
@@ -1389,8 +1389,8 @@ GestisciError:
                 If Not IsDBNull(rsClientiFornitori.Fields("CodIVA4").Value) Then
                     If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA4").Value) = True Then
 
-                        TotF1 = TotF1 + CLng(rsClientiFornitori.Fields("Imponibile4").Value)
-                        TotF2 = TotF2 + CLng(rsClientiFornitori.Fields("Imposta4").Value)
+                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile4").Value)
+                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta4").Value)
                     End If
                 End If
 
@@ -1398,8 +1398,8 @@ GestisciError:
                 If Not IsDBNull(rsClientiFornitori.Fields("CodIVA5").Value) Then
                     If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA5").Value) = True Then
 
-                        TotF1 = TotF1 + CLng(rsClientiFornitori.Fields("Imponibile5").Value)
-                        TotF2 = TotF2 + CLng(rsClientiFornitori.Fields("Imposta5").Value)
+                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile5").Value)
+                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta5").Value)
                     End If
                 End If
 
@@ -1422,8 +1422,8 @@ GestisciError:
                 If Not IsDBNull(rsClientiFornitori.Fields("NumeroFattura").Value) Then Dato(9) = VBL(rsClientiFornitori.Fields("NumeroFattura").Value, 10)
 
                 'Esportare gli elementi di FE
-                Dato(10) = VBL(TogliSpazi(TotF1), 9)
-                Dato(11) = VBL(TogliSpazi(TotF2), 9)
+                Dato(10) = VBL(TogliSpazi(Imponibile), 9)
+                Dato(11) = VBL(TogliSpazi(Imposta), 9)
 
                 ' Logged when CLIENTI holds neither identifier. The row is still added with both
                 ' slots empty.
@@ -1477,15 +1477,15 @@ GestisciError:
                 PIVA = PIVAAna(rsClientiFornitori.Fields("codiceana").Value, "F")
 
                 'Calcolo Imponibile e imposta 
-                TotF1 = 0
-                TotF2 = 0
+                Imponibile = 0
+                Imposta = 0
 
                 '//// RIGO1
                 If Not IsDBNull(rsClientiFornitori.Fields("CodIVA1").Value) Then
                     If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA1").Value) = True Then
 
-                        TotF1 = TotF1 + CLng(rsClientiFornitori.Fields("Imponibile1").Value)
-                        TotF2 = TotF2 + CLng(rsClientiFornitori.Fields("Imposta1").Value)
+                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile1").Value)
+                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta1").Value)
                     End If
                 End If
 
@@ -1493,8 +1493,8 @@ GestisciError:
                 If Not IsDBNull(rsClientiFornitori.Fields("CodIVA2").Value) Then
                     If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA2").Value) = True Then
 
-                        TotF1 = TotF1 + CLng(rsClientiFornitori.Fields("Imponibile2").Value)
-                        TotF2 = TotF2 + CLng(rsClientiFornitori.Fields("Imposta2").Value)
+                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile2").Value)
+                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta2").Value)
                     End If
                 End If
 
@@ -1502,8 +1502,8 @@ GestisciError:
                 If Not IsDBNull(rsClientiFornitori.Fields("CodIVA3").Value) Then
                     If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA3").Value) = True Then
 
-                        TotF1 = TotF1 + CLng(rsClientiFornitori.Fields("Imponibile3").Value)
-                        TotF2 = TotF2 + CLng(rsClientiFornitori.Fields("Imposta3").Value)
+                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile3").Value)
+                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta3").Value)
                     End If
                 End If
 
@@ -1511,8 +1511,8 @@ GestisciError:
                 If Not IsDBNull(rsClientiFornitori.Fields("CodIVA4").Value) Then
                     If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA4").Value) = True Then
 
-                        TotF1 = TotF1 + CLng(rsClientiFornitori.Fields("Imponibile4").Value)
-                        TotF2 = TotF2 + CLng(rsClientiFornitori.Fields("Imposta4").Value)
+                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile4").Value)
+                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta4").Value)
                     End If
                 End If
 
@@ -1520,8 +1520,8 @@ GestisciError:
                 If Not IsDBNull(rsClientiFornitori.Fields("CodIVA5").Value) Then
                     If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA5").Value) = True Then
 
-                        TotF1 = TotF1 + CLng(rsClientiFornitori.Fields("Imponibile5").Value)
-                        TotF2 = TotF2 + CLng(rsClientiFornitori.Fields("Imposta5").Value)
+                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile5").Value)
+                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta5").Value)
                     End If
                 End If
 
@@ -1539,8 +1539,8 @@ GestisciError:
                 Dato(6) = ""
                 Dato(7) = ""
 
-                Dato(8) = VBL(TogliSpazi(TotF1), 9)
-                Dato(9) = VBL(TogliSpazi(TotF2), 9)
+                Dato(8) = VBL(TogliSpazi(Imponibile), 9)
+                Dato(9) = VBL(TogliSpazi(Imposta), 9)
 
 
                 ' The log here tests only the partita IVA, since no codice fiscale is read for
@@ -1559,15 +1559,15 @@ GestisciError:
                     PIVA = PIVAAna(rsClientiFornitori.Fields("CODICEANA").Value, "F")
 
                     'Calcolo Imponibile e imposta 
-                    TotF1 = 0
-                    TotF2 = 0
+                    Imponibile = 0
+                    Imposta = 0
 
                     '//// RIGO1
                     If Not IsDBNull(rsClientiFornitori.Fields("CodIVA1").Value) Then
                         If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA1").Value) = True Then
 
-                            TotF1 = TotF1 + CLng(rsClientiFornitori.Fields("Imponibile1").Value)
-                            TotF2 = TotF2 + CLng(rsClientiFornitori.Fields("Imposta1").Value)
+                            Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile1").Value)
+                            Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta1").Value)
                         End If
                     End If
 
@@ -1575,8 +1575,8 @@ GestisciError:
                     If Not IsDBNull(rsClientiFornitori.Fields("CodIVA2").Value) Then
                         If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA2").Value) = True Then
 
-                            TotF1 = TotF1 + CLng(rsClientiFornitori.Fields("Imponibile2").Value)
-                            TotF2 = TotF2 + CLng(rsClientiFornitori.Fields("Imposta2").Value)
+                            Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile2").Value)
+                            Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta2").Value)
                         End If
                     End If
 
@@ -1584,8 +1584,8 @@ GestisciError:
                     If Not IsDBNull(rsClientiFornitori.Fields("CodIVA3").Value) Then
                         If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA3").Value) = True Then
 
-                            TotF1 = TotF1 + CLng(rsClientiFornitori.Fields("Imponibile3").Value)
-                            TotF2 = TotF2 + CLng(rsClientiFornitori.Fields("Imposta3").Value)
+                            Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile3").Value)
+                            Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta3").Value)
                         End If
                     End If
 
@@ -1593,8 +1593,8 @@ GestisciError:
                     If Not IsDBNull(rsClientiFornitori.Fields("CodIVA4").Value) Then
                         If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA4").Value) = True Then
 
-                            TotF1 = TotF1 + CLng(rsClientiFornitori.Fields("Imponibile4").Value)
-                            TotF2 = TotF2 + CLng(rsClientiFornitori.Fields("Imposta4").Value)
+                            Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile4").Value)
+                            Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta4").Value)
                         End If
                     End If
 
@@ -1602,8 +1602,8 @@ GestisciError:
                     If Not IsDBNull(rsClientiFornitori.Fields("CodIVA5").Value) Then
                         If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA5").Value) = True Then
 
-                            TotF1 = TotF1 + CLng(rsClientiFornitori.Fields("Imponibile5").Value)
-                            TotF2 = TotF2 + CLng(rsClientiFornitori.Fields("Imposta5").Value)
+                            Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile5").Value)
+                            Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta5").Value)
                         End If
                     End If
 
@@ -1619,8 +1619,8 @@ GestisciError:
                     Dato(6) = ""
                     Dato(7) = ""
 
-                    Dato(8) = VBL(TogliSpazi(TotF1), 9)
-                    Dato(9) = VBL(TogliSpazi(TotF2), 9)
+                    Dato(8) = VBL(TogliSpazi(Imponibile), 9)
+                    Dato(9) = VBL(TogliSpazi(Imposta), 9)
 
                     If Trim(PIVA) = "" Then
                         CreaLog("FR-Fatture ricevute: La reg. N. " & CStr(rsClientiFornitori.Fields("NTestata").Value) & "  del  " & Dato(4) & " con codice anagrafico " & rsClientiFornitori.Fields("RAGIONESOCIALE").Value & " non ha partita iva.")
@@ -1672,15 +1672,15 @@ GestisciError:
                 End If
 
                 'Calcolo Imponibile e imposta 
-                TotF1 = 0
-                TotF2 = 0
+                Imponibile = 0
+                Imposta = 0
 
                 '//// RIGO1
                 If Not IsDBNull(rsClientiFornitori.Fields("CodIVA1").Value) Then
                     If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA1").Value) = True Then
 
-                        TotF1 = TotF1 + CLng(rsClientiFornitori.Fields("Imponibile1").Value)
-                        TotF2 = TotF2 + CLng(rsClientiFornitori.Fields("Imposta1").Value)
+                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile1").Value)
+                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta1").Value)
                     End If
                 End If
 
@@ -1688,8 +1688,8 @@ GestisciError:
                 If Not IsDBNull(rsClientiFornitori.Fields("CodIVA2").Value) Then
                     If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA2").Value) = True Then
 
-                        TotF1 = TotF1 + CLng(rsClientiFornitori.Fields("Imponibile2").Value)
-                        TotF2 = TotF2 + CLng(rsClientiFornitori.Fields("Imposta2").Value)
+                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile2").Value)
+                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta2").Value)
                     End If
                 End If
 
@@ -1697,8 +1697,8 @@ GestisciError:
                 If Not IsDBNull(rsClientiFornitori.Fields("CodIVA3").Value) Then
                     If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA3").Value) = True Then
 
-                        TotF1 = TotF1 + CLng(rsClientiFornitori.Fields("Imponibile3").Value)
-                        TotF2 = TotF2 + CLng(rsClientiFornitori.Fields("Imposta3").Value)
+                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile3").Value)
+                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta3").Value)
                     End If
                 End If
 
@@ -1706,8 +1706,8 @@ GestisciError:
                 If Not IsDBNull(rsClientiFornitori.Fields("CodIVA4").Value) Then
                     If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA4").Value) = True Then
 
-                        TotF1 = TotF1 + CLng(rsClientiFornitori.Fields("Imponibile4").Value)
-                        TotF2 = TotF2 + CLng(rsClientiFornitori.Fields("Imposta4").Value)
+                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile4").Value)
+                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta4").Value)
                     End If
                 End If
 
@@ -1715,8 +1715,8 @@ GestisciError:
                 If Not IsDBNull(rsClientiFornitori.Fields("CodIVA5").Value) Then
                     If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA5").Value) = True Then
 
-                        TotF1 = TotF1 + CLng(rsClientiFornitori.Fields("Imponibile5").Value)
-                        TotF2 = TotF2 + CLng(rsClientiFornitori.Fields("Imposta5").Value)
+                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile5").Value)
+                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta5").Value)
                     End If
                 End If
 
@@ -1728,8 +1728,8 @@ GestisciError:
                 If Not IsDBNull(rsClientiFornitori.Fields("NUMEROFATTURA").Value) Then Dato(5) = VBL(rsClientiFornitori.Fields("NUMEROFATTURA").Value, 10)
                 ' Slots 3 and 4 both hold the note date and slot 5 the number, cut to 10. Seven
                 ' values are passed to the grid.
-                Dato(6) = VBL(TogliSpazi(TotF1), 9)
-                Dato(7) = VBL(TogliSpazi(TotF2), 9)
+                Dato(6) = VBL(TogliSpazi(Imponibile), 9)
+                Dato(7) = VBL(TogliSpazi(Imposta), 9)
 
 
                 If Trim(CFA & PIVA) = "" Then
@@ -1772,15 +1772,15 @@ GestisciError:
                 PIVA = PIVAAna(rsClientiFornitori.Fields("codiceana").Value, "F")
 
                 'Calcolo Imponibile e imposta 
-                TotF1 = 0
-                TotF2 = 0
+                Imponibile = 0
+                Imposta = 0
 
                 '//// RIGO1
                 If Not IsDBNull(rsClientiFornitori.Fields("CodIVA1").Value) Then
                     If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA1").Value) = True Then
 
-                        TotF1 = TotF1 + CLng(rsClientiFornitori.Fields("Imponibile1").Value)
-                        TotF2 = TotF2 + CLng(rsClientiFornitori.Fields("Imposta1").Value)
+                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile1").Value)
+                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta1").Value)
                     End If
                 End If
 
@@ -1788,8 +1788,8 @@ GestisciError:
                 If Not IsDBNull(rsClientiFornitori.Fields("CodIVA2").Value) Then
                     If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA2").Value) = True Then
 
-                        TotF1 = TotF1 + CLng(rsClientiFornitori.Fields("Imponibile2").Value)
-                        TotF2 = TotF2 + CLng(rsClientiFornitori.Fields("Imposta2").Value)
+                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile2").Value)
+                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta2").Value)
                     End If
                 End If
 
@@ -1797,8 +1797,8 @@ GestisciError:
                 If Not IsDBNull(rsClientiFornitori.Fields("CodIVA3").Value) Then
                     If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA3").Value) = True Then
 
-                        TotF1 = TotF1 + CLng(rsClientiFornitori.Fields("Imponibile3").Value)
-                        TotF2 = TotF2 + CLng(rsClientiFornitori.Fields("Imposta3").Value)
+                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile3").Value)
+                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta3").Value)
                     End If
                 End If
 
@@ -1806,8 +1806,8 @@ GestisciError:
                 If Not IsDBNull(rsClientiFornitori.Fields("CodIVA4").Value) Then
                     If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA4").Value) = True Then
 
-                        TotF1 = TotF1 + CLng(rsClientiFornitori.Fields("Imponibile4").Value)
-                        TotF2 = TotF2 + CLng(rsClientiFornitori.Fields("Imposta4").Value)
+                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile4").Value)
+                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta4").Value)
                     End If
                 End If
 
@@ -1815,8 +1815,8 @@ GestisciError:
                 If Not IsDBNull(rsClientiFornitori.Fields("CodIVA5").Value) Then
                     If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA5").Value) = True Then
 
-                        TotF1 = TotF1 + CLng(rsClientiFornitori.Fields("Imponibile5").Value)
-                        TotF2 = TotF2 + CLng(rsClientiFornitori.Fields("Imposta5").Value)
+                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile5").Value)
+                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta5").Value)
                     End If
                 End If
 
@@ -1829,8 +1829,8 @@ GestisciError:
                 'DATA OPERAZIONE
                 If Not IsDBNull(rsClientiFornitori.Fields("DataOperazione").Value) Then Dato(3) = FormatDateTime(rsClientiFornitori.Fields("DataOperazione").Value)
 
-                Dato(4) = VBL(TogliSpazi(TotF1), 9)
-                Dato(5) = VBL(TogliSpazi(TotF2), 9)
+                Dato(4) = VBL(TogliSpazi(Imponibile), 9)
+                Dato(5) = VBL(TogliSpazi(Imposta), 9)
 
 
                 If Trim(PIVA) = "" Then
@@ -1894,46 +1894,46 @@ GestisciError:
                         End If
 
                         'Calcolo Imponibile e imposta 
-                        TotF1 = 0
-                        TotF2 = 0
+                        Imponibile = 0
+                        Imposta = 0
 
                         '//// RIGO1
                         If Not IsDBNull(rsClientiFornitori.Fields("CodIVA1").Value) Then
                             If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA1").Value) = True Then
-                                TotF1 = TotF1 + CLng(rsClientiFornitori.Fields("Imponibile1").Value)
-                                TotF2 = TotF2 + CLng(rsClientiFornitori.Fields("Imposta1").Value)
+                                Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile1").Value)
+                                Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta1").Value)
                             End If
                         End If
 
                         '//// RIGO2  
                         If Not IsDBNull(rsClientiFornitori.Fields("CodIVA2").Value) Then
                             If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA2").Value) = True Then
-                                TotF1 = TotF1 + CLng(rsClientiFornitori.Fields("Imponibile2").Value)
-                                TotF2 = TotF2 + CLng(rsClientiFornitori.Fields("Imposta2").Value)
+                                Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile2").Value)
+                                Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta2").Value)
                             End If
                         End If
 
                         '//// RIGO3  
                         If Not IsDBNull(rsClientiFornitori.Fields("CodIVA3").Value) Then
                             If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA3").Value) = True Then
-                                TotF1 = TotF1 + CLng(rsClientiFornitori.Fields("Imponibile3").Value)
-                                TotF2 = TotF2 + CLng(rsClientiFornitori.Fields("Imposta3").Value)
+                                Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile3").Value)
+                                Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta3").Value)
                             End If
                         End If
 
                         '//// RIGO4  
                         If Not IsDBNull(rsClientiFornitori.Fields("CodIVA4").Value) Then
                             If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA4").Value) = True Then
-                                TotF1 = TotF1 + CLng(rsClientiFornitori.Fields("Imponibile4").Value)
-                                TotF2 = TotF2 + CLng(rsClientiFornitori.Fields("Imposta4").Value)
+                                Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile4").Value)
+                                Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta4").Value)
                             End If
                         End If
 
                         '//// RIGO5  
                         If Not IsDBNull(rsClientiFornitori.Fields("CodIVA5").Value) Then
                             If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA5").Value) = True Then
-                                TotF1 = TotF1 + CLng(rsClientiFornitori.Fields("Imponibile5").Value)
-                                TotF2 = TotF2 + CLng(rsClientiFornitori.Fields("Imposta5").Value)
+                                Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile5").Value)
+                                Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta5").Value)
                             End If
                         End If
 
@@ -1960,8 +1960,8 @@ GestisciError:
                         Dato(14) = ""
 
                         'Esportare gli elementi di FN
-                        Dato(15) = VBL(TogliSpazi(TotF1), 9)
-                        Dato(16) = VBL(TogliSpazi(TotF2), 9)
+                        Dato(15) = VBL(TogliSpazi(Imponibile), 9)
+                        Dato(16) = VBL(TogliSpazi(Imposta), 9)
                         ' Slot 14 is not passed: the grid receives slots 1-13 and then 15 and 16,
                         ' sixteen values in all.
                         frmModello.AggiungiRiga(rptc, False, Dato(1), Dato(2), Dato(3), Dato(4), Dato(5), Dato(6), Dato(7), Dato(8), Dato(9), Dato(10), Dato(11), Dato(12), Dato(13), Dato(15), Dato(16))
@@ -2018,46 +2018,46 @@ GestisciError:
                         End If
 
                         'Calcolo Imponibile e imposta 
-                        TotF1 = 0
-                        TotF2 = 0
+                        Imponibile = 0
+                        Imposta = 0
 
                         '//// RIGO1
                         If Not IsDBNull(rsClientiFornitori.Fields("CodIVA1").Value) Then
                             If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA1").Value) = True Then
-                                TotF1 = TotF1 + CLng(rsClientiFornitori.Fields("Imponibile1").Value)
-                                TotF2 = TotF2 + CLng(rsClientiFornitori.Fields("Imposta1").Value)
+                                Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile1").Value)
+                                Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta1").Value)
                             End If
                         End If
 
                         '//// RIGO2  
                         If Not IsDBNull(rsClientiFornitori.Fields("CodIVA2").Value) Then
                             If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA2").Value) = True Then
-                                TotF1 = TotF1 + CLng(rsClientiFornitori.Fields("Imponibile2").Value)
-                                TotF2 = TotF2 + CLng(rsClientiFornitori.Fields("Imposta2").Value)
+                                Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile2").Value)
+                                Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta2").Value)
                             End If
                         End If
 
                         '//// RIGO3  
                         If Not IsDBNull(rsClientiFornitori.Fields("CodIVA3").Value) Then
                             If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA3").Value) = True Then
-                                TotF1 = TotF1 + CLng(rsClientiFornitori.Fields("Imponibile3").Value)
-                                TotF2 = TotF2 + CLng(rsClientiFornitori.Fields("Imposta3").Value)
+                                Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile3").Value)
+                                Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta3").Value)
                             End If
                         End If
 
                         '//// RIGO4  
                         If Not IsDBNull(rsClientiFornitori.Fields("CodIVA4").Value) Then
                             If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA4").Value) = True Then
-                                TotF1 = TotF1 + CLng(rsClientiFornitori.Fields("Imponibile4").Value)
-                                TotF2 = TotF2 + CLng(rsClientiFornitori.Fields("Imposta4").Value)
+                                Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile4").Value)
+                                Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta4").Value)
                             End If
                         End If
 
                         '//// RIGO5  
                         If Not IsDBNull(rsClientiFornitori.Fields("CodIVA5").Value) Then
                             If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA5").Value) = True Then
-                                TotF1 = TotF1 + CLng(rsClientiFornitori.Fields("Imponibile5").Value)
-                                TotF2 = TotF2 + CLng(rsClientiFornitori.Fields("Imposta5").Value)
+                                Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile5").Value)
+                                Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta5").Value)
                             End If
                         End If
 
@@ -2093,9 +2093,9 @@ GestisciError:
                         If Not IsDBNull(rsClientiFornitori.Fields("numerofattura").Value) Then Dato(14) = VBL(rsClientiFornitori.Fields("numerofattura").Value, 10)
 
                         'VALORE
-                        Dato(15) = VBL(TogliSpazi(TotF1), 9)
+                        Dato(15) = VBL(TogliSpazi(Imponibile), 9)
                         'IMPOSTE
-                        Dato(16) = VBL(TogliSpazi(TotF2), 9)
+                        Dato(16) = VBL(TogliSpazi(Imposta), 9)
 
                         ' Unlike FN, slot 14, the document number, is passed.
                         frmModello.AggiungiRiga(rptc, False, Dato(1), Dato(2), Dato(3), Dato(4), Dato(5), Dato(6), Dato(7), Dato(8), Dato(9), Dato(10), Dato(11), Dato(12), Dato(13), Dato(14), Dato(15), Dato(16))
