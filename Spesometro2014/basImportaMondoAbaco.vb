@@ -276,9 +276,9 @@ Module basImportaMondoAbaco
                 rstTipoPartita = New ADODB.Recordset
                 ' Purchases are matched on the exact fiscal code and VAT number stored on this
                 ' sales group, not on CODICEANA. Purchase headers' CODICEANA is looked up in
-                ' FORNITORI elsewhere in this module. SqlTesto turns a null into '', and in SQL
+                ' FORNITORI elsewhere in this module. TestoSQL turns a null into '', and in SQL
                 ' that matches an empty string in the column but not a NULL.
-                rstTipoPartita.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)=" & sAnno & " AND CODICEFISCALE='" & SqlTesto(rstTestate.Fields("CODICEFISCALE").Value) & "'  AND PARTITAIVA='" & SqlTesto(rstTestate.Fields("PARTITAIVA").Value) & "' AND (TIPODOC='A' OR TIPODOC='N')", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
+                rstTipoPartita.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)=" & sAnno & " AND CODICEFISCALE='" & TestoSQL(rstTestate.Fields("CODICEFISCALE").Value) & "'  AND PARTITAIVA='" & TestoSQL(rstTestate.Fields("PARTITAIVA").Value) & "' AND (TIPODOC='A' OR TIPODOC='N')", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
                 Do Until rstTipoPartita.EOF
 
@@ -507,7 +507,7 @@ ProssimoRecordTestateFA:
                     AggiungiImpostaA = 0
 
                     rstTipoPartita = New ADODB.Recordset
-                    rstTipoPartita.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)=" & sAnno & " AND CODICEFISCALE='" & SqlTesto(rstTestate.Fields("CODICEFISCALE").Value) & "'  AND PARTITAIVA='" & SqlTesto(rstTestate.Fields("PARTITAIVA").Value) & "' AND (TIPODOC='A' OR TIPODOC='N')", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
+                    rstTipoPartita.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)=" & sAnno & " AND CODICEFISCALE='" & TestoSQL(rstTestate.Fields("CODICEFISCALE").Value) & "'  AND PARTITAIVA='" & TestoSQL(rstTestate.Fields("PARTITAIVA").Value) & "' AND (TIPODOC='A' OR TIPODOC='N')", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
                     Do Until rstTipoPartita.EOF
 
@@ -888,7 +888,7 @@ ProssimoRecordB:
                 rstTipoPartita = New ADODB.Recordset
                 ' Purchases are matched by the fiscal code and VAT number of the client group, as
                 ' in the FA pass.
-                rstTipoPartita.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)=" & sAnno & " AND CODICEFISCALE='" & SqlTesto(rstTestate.Fields("CODICEFISCALE").Value) & "'  AND PARTITAIVA='" & SqlTesto(rstTestate.Fields("PARTITAIVA").Value) & "' AND (TIPODOC='A' OR TIPODOC='N')", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
+                rstTipoPartita.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)=" & sAnno & " AND CODICEFISCALE='" & TestoSQL(rstTestate.Fields("CODICEFISCALE").Value) & "'  AND PARTITAIVA='" & TestoSQL(rstTestate.Fields("PARTITAIVA").Value) & "' AND (TIPODOC='A' OR TIPODOC='N')", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
                 Do Until rstTipoPartita.EOF
 
@@ -1140,7 +1140,7 @@ ProssimoRecordClientiBL:
                 If CercaRAGSOCInItem(rptc, 7, Dato(7)) Is Nothing Then
 
                     rstTipoPartita = New ADODB.Recordset
-                    rstTipoPartita.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)=" & sAnno & " AND CODICEFISCALE='" & SqlTesto(rstTestate.Fields("CODICEFISCALE").Value) & "'  AND PARTITAIVA='" & SqlTesto(rstTestate.Fields("PARTITAIVA").Value) & "' AND (TIPODOC='A' OR TIPODOC='N')", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
+                    rstTipoPartita.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)=" & sAnno & " AND CODICEFISCALE='" & TestoSQL(rstTestate.Fields("CODICEFISCALE").Value) & "'  AND PARTITAIVA='" & TestoSQL(rstTestate.Fields("PARTITAIVA").Value) & "' AND (TIPODOC='A' OR TIPODOC='N')", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
                     Do Until rstTipoPartita.EOF
 
@@ -2428,8 +2428,8 @@ Errore:
         Dim rstDATI As New ADODB.Recordset
 
         CodiceIVADaconsiderare = True
-        ' The code is quoted through SqlTesto. A code containing an apostrophe is still matched.
-        rstDATI.Open("SELECT Tipo From CodiciIVA WHERE CodiceIVA='" & SqlTesto(CIVA) & "'", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
+        ' The code is quoted through TestoSQL. A code containing an apostrophe is still matched.
+        rstDATI.Open("SELECT Tipo From CodiciIVA WHERE CodiceIVA='" & TestoSQL(CIVA) & "'", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
         If rstDATI.EOF = False Then
             If IsDBNull(rstDATI.Fields("Tipo").Value) = False Then
                 If rstDATI.Fields("Tipo").Value = "Escluso" Then CodiceIVADaconsiderare = False
@@ -2446,7 +2446,7 @@ Errore:
     End Function
 
     ' Raddoppia gli apici di un valore testuale da inserire tra apici in una query
-    Private Function SqlTesto(ByVal valore As Object) As String
+    Private Function TestoSQL(ByVal valore As Object) As String
         ' Nothing and DBNull both give "", so a null field compares as an empty string in the
         ' query. "L'ALBERO" becomes "L''ALBERO".
         If valore Is Nothing OrElse IsDBNull(valore) Then Return ""

@@ -267,9 +267,9 @@ Module basImportaMondoAbacoParc
                     rsLetturaTestata = New ADODB.RecordsetClass
                     ' Purchase documents are matched on the codice fiscale and partita IVA text
                     ' taken from the sales header, not on CODICEANA. Both strings must be
-                    ' identical in TESTATEDOCACQ. ApiciSQL sends a NULL as '', which matches only
+                    ' identical in TESTATEDOCACQ. TestoSQL sends a NULL as '', which matches only
                     ' rows holding an empty string there.
-                    rsLetturaTestata.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)=" & AnnoDAimportare & " AND CODICEFISCALE='" & ApiciSQL(rsClientiFornitori.Fields("CODICEFISCALE").Value) & "'  AND PARTITAIVA='" & ApiciSQL(rsClientiFornitori.Fields("PARTITAIVA").Value) & "' AND (TIPODOC='A' OR TIPODOC='N')", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
+                    rsLetturaTestata.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)=" & AnnoDAimportare & " AND CODICEFISCALE='" & TestoSQL(rsClientiFornitori.Fields("CODICEFISCALE").Value) & "'  AND PARTITAIVA='" & TestoSQL(rsClientiFornitori.Fields("PARTITAIVA").Value) & "' AND (TIPODOC='A' OR TIPODOC='N')", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
                     While rsLetturaTestata.EOF = False
                         DATACONSIDERATA = False
@@ -491,7 +491,7 @@ Module basImportaMondoAbacoParc
                         '// LEGGO I DATI DELLE FATTURE E DELLE NOTE CON FORNITORI
                         '////////////////////////////////////////
                         rsLetturaTestata = New ADODB.RecordsetClass
-                        rsLetturaTestata.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)=" & AnnoDAimportare & " AND CODICEFISCALE='" & ApiciSQL(rsClientiFornitori.Fields("CODICEFISCALE").Value) & "'  AND PARTITAIVA='" & ApiciSQL(rsClientiFornitori.Fields("PARTITAIVA").Value) & "' AND (TIPODOC='A' OR TIPODOC='N')", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
+                        rsLetturaTestata.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)=" & AnnoDAimportare & " AND CODICEFISCALE='" & TestoSQL(rsClientiFornitori.Fields("CODICEFISCALE").Value) & "'  AND PARTITAIVA='" & TestoSQL(rsClientiFornitori.Fields("PARTITAIVA").Value) & "' AND (TIPODOC='A' OR TIPODOC='N')", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
                         Dim DATACONSIDERATA As Boolean
 
@@ -845,7 +845,7 @@ Module basImportaMondoAbacoParc
                         '// LEGGO I DATI DELLE FATTURE CON FORNITORI 
                         '********************************************
                         rsLetturaTestata = New ADODB.RecordsetClass
-                        rsLetturaTestata.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)=" & AnnoDAimportare & " AND CODICEFISCALE='" & ApiciSQL(rsClientiFornitori.Fields("CODICEFISCALE").Value) & "'  AND PARTITAIVA='" & ApiciSQL(rsClientiFornitori.Fields("PARTITAIVA").Value) & "' AND (TIPODOC='A' OR TIPODOC='N')", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
+                        rsLetturaTestata.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)=" & AnnoDAimportare & " AND CODICEFISCALE='" & TestoSQL(rsClientiFornitori.Fields("CODICEFISCALE").Value) & "'  AND PARTITAIVA='" & TestoSQL(rsClientiFornitori.Fields("PARTITAIVA").Value) & "' AND (TIPODOC='A' OR TIPODOC='N')", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
                         While rsLetturaTestata.EOF = False
                             DATACONSIDERATA = False
@@ -1091,7 +1091,7 @@ Module basImportaMondoAbacoParc
                             '****************************************************************
                             rsLetturaTestata = New ADODB.RecordsetClass
 
-                            rsLetturaTestata.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)=" & AnnoDAimportare & " AND CODICEFISCALE='" & ApiciSQL(rsClientiFornitori.Fields("CODICEFISCALE").Value) & "'  AND PARTITAIVA='" & ApiciSQL(rsClientiFornitori.Fields("PARTITAIVA").Value) & "' AND (TIPODOC='A' OR TIPODOC='N')", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
+                            rsLetturaTestata.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)=" & AnnoDAimportare & " AND CODICEFISCALE='" & TestoSQL(rsClientiFornitori.Fields("CODICEFISCALE").Value) & "'  AND PARTITAIVA='" & TestoSQL(rsClientiFornitori.Fields("PARTITAIVA").Value) & "' AND (TIPODOC='A' OR TIPODOC='N')", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
                             While rsLetturaTestata.EOF = False
                                 DATACONSIDERATA = False
@@ -2369,10 +2369,10 @@ GestisciError:
     ''' Nothing and DBNull become "", so the query compares with an empty literal. Otherwise
     ''' apostrophes are doubled so the value stays a single SQL string.
     ''' </summary>
-    Private Function ApiciSQL(ByVal Valore As Object) As String
-        ApiciSQL = ""
+    Private Function TestoSQL(ByVal Valore As Object) As String
+        TestoSQL = ""
         If Valore Is Nothing OrElse IsDBNull(Valore) Then Exit Function
-        ApiciSQL = Replace(CStr(Valore), "'", "''")
+        TestoSQL = Replace(CStr(Valore), "'", "''")
     End Function
 
     ''' <summary>
