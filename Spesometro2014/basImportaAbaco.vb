@@ -395,7 +395,7 @@ Module basImportaAbaco
                 If AnaEstera(CStr(rec1.Fields("CodCF").Value)) = True Then
                     ' Only foreign counterparties whose state is flagged neither BL nor IntraUE
                     ' reach the BL grid. A state ID missing from StatiEsteri also passes.
-                    If AnaEsteraNoBL_e_NoIntra(CStr(rec1.Fields("CodCF").Value)) = False Then
+                    If AnaEsteraBL_o_Intra(CStr(rec1.Fields("CodCF").Value)) = False Then
 
                         SvuotaDato()
 
@@ -963,7 +963,7 @@ errore:
                         Application.DoEvents()
 
                     Else
-                        If AnaEsteraNoBL_e_NoIntra(CStr(rec1.Fields("CodCF").Value)) = False Then
+                        If AnaEsteraBL_o_Intra(CStr(rec1.Fields("CodCF").Value)) = False Then
                             ' Among foreign counterparties outside BL and IntraUE, only documents
                             ' with Autofattura set produce an FR row.
                             If rec1.Fields("Autofattura").Value Then
@@ -1336,7 +1336,7 @@ errore:
                     ' Only foreign counterparties outside BL and IntraUE reach FN, the complement
                     ' of the domestic FE rows.
                     If AnaEstera(CStr(rec1.Fields("CodCF").Value)) = True Then
-                        If AnaEsteraNoBL_e_NoIntra(CStr(rec1.Fields("CodCF").Value)) = False Then
+                        If AnaEsteraBL_o_Intra(CStr(rec1.Fields("CodCF").Value)) = False Then
 
                             SvuotaDato()
 
@@ -1519,7 +1519,7 @@ errore:
                 While rec1.EOF = False
 
                     If AnaEstera(CStr(rec1.Fields("CodCF").Value)) = True Then
-                        If AnaEsteraNoBL_e_NoIntra(CStr(rec1.Fields("CodCF").Value)) = False Then
+                        If AnaEsteraBL_o_Intra(CStr(rec1.Fields("CodCF").Value)) = False Then
 
                             SvuotaDato()
 
@@ -1767,10 +1767,10 @@ errore:
     ''' and foreign codes whose ID is missing from StatiEsteri both return False. Callers that test
     ''' for False therefore include them.
     ''' </summary>
-    Private Function AnaEsteraNoBL_e_NoIntra(ByVal CodiceAna As String) As Boolean
+    Private Function AnaEsteraBL_o_Intra(ByVal CodiceAna As String) As Boolean
         Dim rec1 As New ADODB.Recordset
         Dim rec2 As New ADODB.Recordset
-        AnaEsteraNoBL_e_NoIntra = False
+        AnaEsteraBL_o_Intra = False
 
         On Error GoTo errore
 
@@ -1783,11 +1783,11 @@ errore:
                     rec2.Open("SELECT * FROM StatiEsteri WHERE ID=" & rec1.Fields("IDStato").Value & "", BaseAbaco, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
                     If rec2.EOF = False Then
                         If rec2.Fields("BL").Value = True Then
-                            AnaEsteraNoBL_e_NoIntra = True
+                            AnaEsteraBL_o_Intra = True
                         End If
 
                         If rec2.Fields("IntraUE").Value = True Then
-                            AnaEsteraNoBL_e_NoIntra = True
+                            AnaEsteraBL_o_Intra = True
                         End If
                     End If
                     rec2.Close()

@@ -702,7 +702,7 @@ ProssimoRecordB:
 
                 ' Parties whose state is flagged BL or IntraUE are left out. The jump still
                 ' advances the progress bar.
-                If AnaEsteraNoBL_e_NoIntra(rstTestate.Fields("CODICEANA").Value, "C") Then GoTo AggiornaTempoClientiBL
+                If AnaEsteraBL_o_Intra(rstTestate.Fields("CODICEANA").Value, "C") Then GoTo AggiornaTempoClientiBL
 
                 SvuotaDato()
 
@@ -1060,7 +1060,7 @@ ProssimoRecordClientiBL:
 
                 ' Suppliers whose state is flagged BL or IntraUE are skipped. ProssimoRecordF
                 ' still advances the progress bar.
-                If AnaEsteraNoBL_e_NoIntra(rstTestate.Fields("CODICEANA").Value, "F") Then GoTo ProssimoRecordF
+                If AnaEsteraBL_o_Intra(rstTestate.Fields("CODICEANA").Value, "F") Then GoTo ProssimoRecordF
 
                 SvuotaDato()
 
@@ -1615,7 +1615,7 @@ Errore:
 
                 ' Foreign suppliers whose state is flagged BL or IntraUE are left out. The jump
                 ' still advances the progress bar.
-                If AnaEsteraNoBL_e_NoIntra(rstTestate.Fields("CODICEANA").Value, "F") Then GoTo ProssimoRecordE
+                If AnaEsteraBL_o_Intra(rstTestate.Fields("CODICEANA").Value, "F") Then GoTo ProssimoRecordE
 
                 '  Poi tutti gli esteri
                 Dim sPIVA As String = PIVAAna(rstTestate.Fields("CODICEANA").Value, "F")
@@ -1919,7 +1919,7 @@ ProssimoRecordE:
         Do Until rstTestate.EOF
 
             If AnaEstera(rstTestate.Fields("codiceana").Value, "C") Then
-                If AnaEsteraNoBL_e_NoIntra(rstTestate.Fields("codiceana").Value, "C") Then GoTo ProssimoRecordE1
+                If AnaEsteraBL_o_Intra(rstTestate.Fields("codiceana").Value, "C") Then GoTo ProssimoRecordE1
 
                 SvuotaDato()
 
@@ -2059,7 +2059,7 @@ ProssimoRecordE1:
         Do Until rstTestate.EOF
 
             If AnaEstera(rstTestate.Fields("codiceana").Value, "F") Then
-                If AnaEsteraNoBL_e_NoIntra(rstTestate.Fields("codiceana").Value, "F") Then GoTo ProssimoRecordE2
+                If AnaEsteraBL_o_Intra(rstTestate.Fields("codiceana").Value, "F") Then GoTo ProssimoRecordE2
 
 
                 ' per lo sconosciuto IMPONIBILE e IMPOSTA sono = a ZERO.
@@ -2304,7 +2304,7 @@ Errore:
     'AnaEstera con stato in BL oppure Stato UE (Intra)
     '**********************************************************************************************************************
 
-    Private Function AnaEsteraNoBL_e_NoIntra(ByVal CodiceAna As String, ByVal Tipo As String) As Boolean
+    Private Function AnaEsteraBL_o_Intra(ByVal CodiceAna As String, ByVal Tipo As String) As Boolean
         ' Returns True when the StatiEsteri row for the party's CODICESTERO has either BL or
         ' IntraUE set; one flag is enough. It returns False for parties with no CODICESTERO and
         ' for IDs with no StatiEsteri row. Callers use True to leave the party out.
@@ -2313,7 +2313,7 @@ Errore:
         Dim rstTestate As New ADODB.Recordset
         Dim rstStatiEsteri As New ADODB.Recordset
 
-        AnaEsteraNoBL_e_NoIntra = False
+        AnaEsteraBL_o_Intra = False
         Select Case Tipo
             Case "C"
                 rstTestate.Open("SELECT CODICESTERO FROM CLIENTI WHERE CodiceAna=" & CodiceAna & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
@@ -2326,10 +2326,10 @@ Errore:
                     rstStatiEsteri.Open("SELECT * FROM StatiEsteri WHERE ID=" & rstTestate.Fields("CODICESTERO").Value & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
                     If rstStatiEsteri.EOF = False Then
                         If rstStatiEsteri.Fields("BL").Value Then
-                            AnaEsteraNoBL_e_NoIntra = True
+                            AnaEsteraBL_o_Intra = True
                         End If
                         If rstStatiEsteri.Fields("IntraUE").Value Then
-                            AnaEsteraNoBL_e_NoIntra = True
+                            AnaEsteraBL_o_Intra = True
                         End If
                     End If
                     rstStatiEsteri.Close()

@@ -681,7 +681,7 @@ Module basImportaMondoAbacoParc
                 ''SOLO I CLIENTI ESTERI
                 If AnaEstera(rsClientiFornitori.Fields("CODICEANA").Value, "C") = True Then
                     'CONTROLLA SE IL CLIENTE E' INTRA O BL
-                    If AnaEsteraNoBL_e_NoIntra(rsClientiFornitori.Fields("CODICEANA").Value, "C") = False Then
+                    If AnaEsteraBL_o_Intra(rsClientiFornitori.Fields("CODICEANA").Value, "C") = False Then
                         ' Reached only for foreign customers whose state has neither the BL nor
                         ' the IntraUE flag set, or whose state is missing from StatiEsteri.
                         ' Foreign customers of flagged states get no row anywhere in this routine.
@@ -1036,7 +1036,7 @@ Module basImportaMondoAbacoParc
                 ''SOLO I FORNITORI ESTERI
                 If AnaEstera(rsClientiFornitori.Fields("CODICEANA").Value, "F") = True Then
                     'CONTROLLA SE IL FORNITORE E' INTRA O BL
-                    If AnaEsteraNoBL_e_NoIntra(rsClientiFornitori.Fields("CODICEANA").Value, "F") = False Then
+                    If AnaEsteraBL_o_Intra(rsClientiFornitori.Fields("CODICEANA").Value, "F") = False Then
                         Call SvuotaDato()
 
                         RSCLIENTIFN = New ADODB.RecordsetClass
@@ -1555,7 +1555,7 @@ GestisciError:
             Else
                 ' Foreign suppliers reach this branch. Those whose state has the BL or IntraUE
                 ' flag get no FR row.
-                If AnaEsteraNoBL_e_NoIntra(rsClientiFornitori.Fields("CODICEANA").Value, "F") = False Then
+                If AnaEsteraBL_o_Intra(rsClientiFornitori.Fields("CODICEANA").Value, "F") = False Then
                     PIVA = PIVAAna(rsClientiFornitori.Fields("CODICEANA").Value, "F")
 
                     'Calcolo Imponibile e imposta 
@@ -1875,7 +1875,7 @@ GestisciError:
             '// CONTROLLA SE IL CLIENTE E' ESTERO
             If AnaEstera(rsClientiFornitori.Fields("codiceana").Value, "C") = True Then
                 'CONTROLLA SE IL CLIENTE E' INTRA O BL
-                If AnaEsteraNoBL_e_NoIntra(rsClientiFornitori.Fields("codiceana").Value, "C") = False Then
+                If AnaEsteraBL_o_Intra(rsClientiFornitori.Fields("codiceana").Value, "C") = False Then
                     Call SvuotaDato()
 
                     RSCLIENTIFN = New ADODB.Recordset
@@ -2001,7 +2001,7 @@ GestisciError:
             ' '//SE E' UN FORNITORE ESTERO
             If AnaEstera(rsClientiFornitori.Fields("codiceana").Value, "F") = True Then
                 'CONTROLLA SE IL FORNITORE E' INTRA O BL
-                If AnaEsteraNoBL_e_NoIntra(rsClientiFornitori.Fields("codiceana").Value, "F") = False Then
+                If AnaEsteraBL_o_Intra(rsClientiFornitori.Fields("codiceana").Value, "F") = False Then
                     Call SvuotaDato()
 
                     RSCLIENTIFN = New ADODB.Recordset
@@ -2247,12 +2247,12 @@ GestisciError:
     ''' False when both flags are off, when StatiEsteri has no row for the code, or when the party
     ''' has no CODICESTERO. Every caller goes ahead only on False.
     ''' </summary>
-    Private Function AnaEsteraNoBL_e_NoIntra(ByVal CodiceAna As String, ByVal Tipo As String) As Boolean
+    Private Function AnaEsteraBL_o_Intra(ByVal CodiceAna As String, ByVal Tipo As String) As Boolean
 
         On Error GoTo GestisciError
 
         Dim rsAna As New ADODB.Recordset, rsStatoEstero As New ADODB.Recordset
-        AnaEsteraNoBL_e_NoIntra = False
+        AnaEsteraBL_o_Intra = False
 
         Select Case Tipo
             Case "C"
@@ -2268,10 +2268,10 @@ GestisciError:
                     rsStatoEstero.Open("SELECT * FROM StatiEsteri WHERE ID=" & rsAna.Fields("CODICESTERO").Value & "", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
                     If rsStatoEstero.EOF = False Then
                         If CBool(rsStatoEstero.Fields("BL").Value) = True Then
-                            AnaEsteraNoBL_e_NoIntra = True
+                            AnaEsteraBL_o_Intra = True
                         End If
                         If CBool(rsStatoEstero.Fields("IntraUE").Value) = True Then
-                            AnaEsteraNoBL_e_NoIntra = True
+                            AnaEsteraBL_o_Intra = True
                         End If
                     End If
                     ' Closed only inside the branch that opened it, because closing an unopened
