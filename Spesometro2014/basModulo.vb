@@ -17,7 +17,7 @@ Module basModulo
     ' True while an import is adding rows to the grids.
     Public InsRigoDaImportazione As Boolean
 
-    Private Const Fornitore As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source="
+    Private Const Provider As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source="
 
     ''' <summary>The start: opens the program's database, converts it and shows the model.</summary>
     Public Sub Main()
@@ -46,7 +46,7 @@ Module basModulo
     ' A database that does not open gives False, with no message.
     Private Function ApriDB(ByVal Connessione As ADODB.Connection, ByVal Percorso As String) As Boolean
         Try
-            Connessione.Open(Fornitore & Percorso)
+            Connessione.Open(Provider & Percorso)
             Return True
         Catch
             Return False
