@@ -1234,10 +1234,6 @@ errore:
 
             ReportM = frmModello.rptcDF
 
-            Dim NumeroOperazioni As Long
-            Dim Corrispettivi As Double
-
-
             ' Receipts are read only if the company declares at least one receipts register.
             ' Register numbers are not used in the query itself.
             If NRegistri > 0 Then
@@ -1259,9 +1255,6 @@ errore:
                 While rec1.EOF = False
 
                     SvuotaDato()
-
-                    NumeroOperazioni = 0
-                    Corrispettivi = 0
 
                     If IsDBNull(rec1.Fields("CodiceFiscale").Value) = False Then
                         Dato(1) = VBL(TogliSpazi(rec1.Fields("CodiceFiscale").Value), 16)
@@ -1341,7 +1334,6 @@ errore:
                             SvuotaDato()
 
                             Dim recAnag As New ADODB.Recordset
-                            Dim recAnaPF As New ADODB.Recordset
 
                             recAnag.Open("SELECT * FROM Anagrafiche WHERE CodiceAna='" & TestoSQL(rec1.Fields("CodCF").Value) & "'", BaseAbaco, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
                             If recAnag.EOF = False Then
@@ -1524,7 +1516,6 @@ errore:
                             SvuotaDato()
 
                             Dim recAnag As New ADODB.Recordset
-                            Dim recAnaPF As New ADODB.Recordset
 
                             recAnag.Open("SELECT * FROM Anagrafiche WHERE CodiceAna='" & TestoSQL(rec1.Fields("CodCF").Value) & "'", BaseAbaco, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
                             If recAnag.EOF = False Then
