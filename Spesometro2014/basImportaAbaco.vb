@@ -1366,35 +1366,35 @@ errore:
                                 If recAnag.Fields("Persona").Value = 1 Then
                                     If IsDBNull(recAnag.Fields("CodicePF").Value) = False Then
                                         If Trim(recAnag.Fields("CodicePF").Value) <> "" Then
-                                            Dim recAnaPF2 As New ADODB.Recordset
-                                            recAnaPF2.Open("SELECT * FROM AnaPerFis WHERE CodiceAna='" & TestoSQL(recAnag.Fields("CodicePF").Value) & "'", BaseAbaco, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
+                                            Dim recAnaPF As New ADODB.Recordset
+                                            recAnaPF.Open("SELECT * FROM AnaPerFis WHERE CodiceAna='" & TestoSQL(recAnag.Fields("CodicePF").Value) & "'", BaseAbaco, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
 
-                                            If recAnaPF2.EOF = False Then
-                                                If IsDBNull(recAnaPF2.Fields("Cognome").Value) = False Then
-                                                    Dato(1) = VBL(recAnaPF2.Fields("Cognome").Value, 24)
+                                            If recAnaPF.EOF = False Then
+                                                If IsDBNull(recAnaPF.Fields("Cognome").Value) = False Then
+                                                    Dato(1) = VBL(recAnaPF.Fields("Cognome").Value, 24)
                                                 End If
 
-                                                If IsDBNull(recAnaPF2.Fields("Nome").Value) = False Then
-                                                    Dato(2) = VBL(recAnaPF2.Fields("Nome").Value, 20)
+                                                If IsDBNull(recAnaPF.Fields("Nome").Value) = False Then
+                                                    Dato(2) = VBL(recAnaPF.Fields("Nome").Value, 20)
                                                 End If
 
-                                                If IsDBNull(recAnaPF2.Fields("DataNascita").Value) = False Then
-                                                    Dato(3) = VBL(TogliSpazi(FormatDateTime(recAnaPF2.Fields("DataNascita").Value, DateFormat.ShortDate)), 10)
+                                                If IsDBNull(recAnaPF.Fields("DataNascita").Value) = False Then
+                                                    Dato(3) = VBL(TogliSpazi(FormatDateTime(recAnaPF.Fields("DataNascita").Value, DateFormat.ShortDate)), 10)
                                                 End If
 
-                                                If IsDBNull(recAnaPF2.Fields("ComuneNascita").Value) = False Then
-                                                    Dato(4) = VBL(recAnaPF2.Fields("ComuneNascita").Value, 40)
+                                                If IsDBNull(recAnaPF.Fields("ComuneNascita").Value) = False Then
+                                                    Dato(4) = VBL(recAnaPF.Fields("ComuneNascita").Value, 40)
                                                 End If
 
-                                                If IsDBNull(recAnaPF2.Fields("ProvinciaNascita").Value) = False Then
-                                                    Dato(5) = VBL(TogliSpazi(recAnaPF2.Fields("ProvinciaNascita").Value), 2)
+                                                If IsDBNull(recAnaPF.Fields("ProvinciaNascita").Value) = False Then
+                                                    Dato(5) = VBL(TogliSpazi(recAnaPF.Fields("ProvinciaNascita").Value), 2)
                                                 End If
 
                                                 Dato(6) = VBL(TogliSpazi(CodiceStato_da_IDStato(recAnag.Fields("IDStato").Value)), 3)
 
                                             End If
 
-                                            recAnaPF2.Close()
+                                            recAnaPF.Close()
 
                                         End If
                                     End If
@@ -1546,35 +1546,35 @@ errore:
                                 If recAnag.Fields("Persona").Value = 1 Then
                                     If IsDBNull(recAnag.Fields("CodicePF").Value) = False Then
                                         If Trim(recAnag.Fields("CodicePF").Value) <> "" Then
-                                            Dim recAnaPF2 As New ADODB.Recordset
-                                            recAnaPF2.Open("SELECT * FROM AnaPerFis WHERE CodiceAna='" & TestoSQL(recAnag.Fields("CodicePF").Value) & "'", BaseAbaco, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
+                                            Dim recAnaPF As New ADODB.Recordset
+                                            recAnaPF.Open("SELECT * FROM AnaPerFis WHERE CodiceAna='" & TestoSQL(recAnag.Fields("CodicePF").Value) & "'", BaseAbaco, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
 
-                                            If recAnaPF2.EOF = False Then
+                                            If recAnaPF.EOF = False Then
 
-                                                If IsDBNull(recAnaPF2.Fields("Cognome").Value) = False Then
-                                                    Dato(1) = VBL(recAnaPF2.Fields("Cognome").Value, 24)
+                                                If IsDBNull(recAnaPF.Fields("Cognome").Value) = False Then
+                                                    Dato(1) = VBL(recAnaPF.Fields("Cognome").Value, 24)
                                                 End If
 
-                                                If IsDBNull(recAnaPF2.Fields("Nome").Value) = False Then
-                                                    Dato(2) = VBL(recAnaPF2.Fields("Nome").Value, 20)
+                                                If IsDBNull(recAnaPF.Fields("Nome").Value) = False Then
+                                                    Dato(2) = VBL(recAnaPF.Fields("Nome").Value, 20)
                                                 End If
 
-                                                If IsDBNull(recAnaPF2.Fields("DataNascita").Value) = False Then
-                                                    Dato(3) = VBL(TogliSpazi(FormatDateTime(recAnaPF2.Fields("DataNascita").Value, DateFormat.ShortDate)), 10)
+                                                If IsDBNull(recAnaPF.Fields("DataNascita").Value) = False Then
+                                                    Dato(3) = VBL(TogliSpazi(FormatDateTime(recAnaPF.Fields("DataNascita").Value, DateFormat.ShortDate)), 10)
                                                 End If
 
-                                                If IsDBNull(recAnaPF2.Fields("ComuneNascita").Value) = False Then
-                                                    Dato(4) = VBL(recAnaPF2.Fields("ComuneNascita").Value, 40)
+                                                If IsDBNull(recAnaPF.Fields("ComuneNascita").Value) = False Then
+                                                    Dato(4) = VBL(recAnaPF.Fields("ComuneNascita").Value, 40)
                                                 End If
 
-                                                If IsDBNull(recAnaPF2.Fields("ProvinciaNascita").Value) = False Then
-                                                    Dato(5) = VBL(TogliSpazi(recAnaPF2.Fields("ProvinciaNascita").Value), 2)
+                                                If IsDBNull(recAnaPF.Fields("ProvinciaNascita").Value) = False Then
+                                                    Dato(5) = VBL(TogliSpazi(recAnaPF.Fields("ProvinciaNascita").Value), 2)
                                                 End If
 
                                                 Dato(6) = VBL(TogliSpazi(CodiceStato_da_IDStato(recAnag.Fields("IDStato").Value)), 3)
 
                                             End If
-                                            recAnaPF2.Close()
+                                            recAnaPF.Close()
                                         End If
                                     End If
                                 Else
