@@ -1928,13 +1928,11 @@ ProssimoRecordE:
                 Dim Imponibile&
                 Dim Imposta&
                 Dim rstAnag As ADODB.Recordset
-                Dim rstAnagPIVA As ADODB.Recordset
 
                 Dim sPIVA As String
                 Dim sCFANOPIVA As String
 
                 rstAnag = New ADODB.Recordset
-                rstAnagPIVA = New ADODB.Recordset
                 rstAnag.Open("SELECT * FROM CLIENTI WHERE CodiceAna=" & rstTestate.Fields("codiceana").Value & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
                 ' AnaEstera returned True for this code, so a CLIENTI row exists. The check still
@@ -2066,7 +2064,6 @@ ProssimoRecordE1:
                 Dim Imponibile&
                 Dim Imposta&
                 Dim rstAnag As ADODB.Recordset
-                Dim rstAnagPIVA As ADODB.Recordset
 
                 Dim sPIVA As String
                 Dim sCFANOPIVA As String
@@ -2074,7 +2071,6 @@ ProssimoRecordE1:
                 SvuotaDato()
 
                 rstAnag = New ADODB.Recordset
-                rstAnagPIVA = New ADODB.Recordset
                 rstAnag.Open("SELECT * FROM FORNITORI WHERE CodiceAna=" & rstTestate.Fields("codiceana").Value & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
                 If rstAnag.EOF = False Then
