@@ -38,8 +38,8 @@ Module basImportaAbaco
 
             ' The log is deleted before anything is written. CreaLog only appends, so the file's
             ' existence at the end means this run logged at least one anomaly.
-            If (System.IO.File.Exists((DirectoryDesktop & "\" & NomeFileLog & ".txt"))) Then
-                System.IO.File.Delete((DirectoryDesktop & "\" & NomeFileLog & ".txt"))
+            If System.IO.File.Exists(DirectoryDesktop & "\" & NomeFileLog & ".txt") Then
+                System.IO.File.Delete(DirectoryDesktop & "\" & NomeFileLog & ".txt")
             End If
 
             Dim rec1 As New ADODB.Recordset
@@ -665,10 +665,10 @@ Module basImportaAbaco
 
             ' The file exists only if CreaLog ran during this import, because it was deleted at
             ' the start.
-            If (System.IO.File.Exists((DirectoryDesktop & "\" & NomeFileLog & ".txt"))) Then
+            If System.IO.File.Exists(DirectoryDesktop & "\" & NomeFileLog & ".txt") Then
 
                 If (MsgBox("Riscontrate anomalie nei quadri importati. Vuoi visualizzare il file con le anomalie?", MsgBoxStyle.Critical Or MsgBoxStyle.YesNo Or MsgBoxStyle.Question, "Controllo Import Abaco") = MsgBoxResult.Yes) Then
-                    ApriLink((DirectoryDesktop & "\" & NomeFileLog & ".txt"))
+                    ApriLink(DirectoryDesktop & "\" & NomeFileLog & ".txt")
                 End If
             Else
                 MsgBox("Importazione terminata.", vbInformation, "Importazione dati dettaglio Abaco")
@@ -702,8 +702,8 @@ errore:
 
             NomeFileLog = "abacospesometro2014"
 
-            If (System.IO.File.Exists((DirectoryDesktop & "\" & NomeFileLog & ".txt"))) Then
-                System.IO.File.Delete((DirectoryDesktop & "\" & NomeFileLog & ".txt"))
+            If System.IO.File.Exists(DirectoryDesktop & "\" & NomeFileLog & ".txt") Then
+                System.IO.File.Delete(DirectoryDesktop & "\" & NomeFileLog & ".txt")
             End If
 
             Dim rec1 As New ADODB.Recordset
@@ -1673,10 +1673,10 @@ errore:
 
             Application.DoEvents()
 
-            If (System.IO.File.Exists((DirectoryDesktop & "\" & NomeFileLog & ".txt"))) Then
+            If System.IO.File.Exists(DirectoryDesktop & "\" & NomeFileLog & ".txt") Then
 
                 If (MsgBox("Riscontrate anomalie nei quadri importati. Vuoi visualizzare il file con le anomalie?", MsgBoxStyle.Critical Or MsgBoxStyle.YesNo Or MsgBoxStyle.Question, "Controllo Import Abaco") = MsgBoxResult.Yes) Then
-                    ApriLink((DirectoryDesktop & "\" & NomeFileLog & ".txt"))
+                    ApriLink(DirectoryDesktop & "\" & NomeFileLog & ".txt")
                 End If
             Else
                 MsgBox("Importazione terminata.", vbInformation, "Importazione dati dettaglio Abaco")

@@ -283,7 +283,7 @@ Module basImportaMondoAbaco
                 Do Until rstTipoPartita.EOF
 
                     bIvaDaConsiderare = False
-                    If IsDBNull((rstTipoPartita.Fields("CodIVA1").Value)) = False Then
+                    If IsDBNull(rstTipoPartita.Fields("CodIVA1").Value) = False Then
                         If CodiceIVADaconsiderare(rstTipoPartita.Fields("CodIVA1").Value) = True Then bIvaDaConsiderare = True
                     End If
 
@@ -321,7 +321,7 @@ Module basImportaMondoAbaco
                     End If
 
                     bIvaDaConsiderare = False
-                    If IsDBNull((rstTipoPartita.Fields("CodIVA3").Value)) = False Then
+                    If IsDBNull(rstTipoPartita.Fields("CodIVA3").Value) = False Then
                         If CodiceIVADaconsiderare(rstTipoPartita.Fields("CodIVA3").Value) = True Then bIvaDaConsiderare = True
                     End If
 
@@ -515,7 +515,7 @@ ProssimoRecordTestateFA:
 
 
                         bIvaDaConsiderare = False
-                        If IsDBNull((rstTipoPartita.Fields("CodIVA1").Value)) = False Then
+                        If IsDBNull(rstTipoPartita.Fields("CodIVA1").Value) = False Then
                             If CodiceIVADaconsiderare(rstTipoPartita.Fields("CodIVA1").Value) = True Then bIvaDaConsiderare = True
                         End If
 
@@ -536,7 +536,7 @@ ProssimoRecordTestateFA:
                         End If
 
                         bIvaDaConsiderare = False
-                        If IsDBNull((rstTipoPartita.Fields("CodIVA2").Value)) = False Then
+                        If IsDBNull(rstTipoPartita.Fields("CodIVA2").Value) = False Then
                             If CodiceIVADaconsiderare(rstTipoPartita.Fields("CodIVA2").Value) = True Then bIvaDaConsiderare = True
                         End If
 
@@ -553,7 +553,7 @@ ProssimoRecordTestateFA:
                         End If
 
                         bIvaDaConsiderare = False
-                        If IsDBNull((rstTipoPartita.Fields("CodIVA3").Value)) = False Then
+                        If IsDBNull(rstTipoPartita.Fields("CodIVA3").Value) = False Then
                             If CodiceIVADaconsiderare(rstTipoPartita.Fields("CodIVA3").Value) = True Then bIvaDaConsiderare = True
                         End If
 
@@ -570,7 +570,7 @@ ProssimoRecordTestateFA:
                         End If
 
                         bIvaDaConsiderare = False
-                        If IsDBNull((rstTipoPartita.Fields("CodIVA4").Value)) = False Then
+                        If IsDBNull(rstTipoPartita.Fields("CodIVA4").Value) = False Then
                             If CodiceIVADaconsiderare(rstTipoPartita.Fields("CodIVA4").Value) = True Then bIvaDaConsiderare = True
                         End If
 
@@ -587,7 +587,7 @@ ProssimoRecordTestateFA:
                         End If
 
                         bIvaDaConsiderare = False
-                        If IsDBNull((rstTipoPartita.Fields("CodIVA5").Value)) = False Then
+                        If IsDBNull(rstTipoPartita.Fields("CodIVA5").Value) = False Then
                             If CodiceIVADaconsiderare(rstTipoPartita.Fields("CodIVA5").Value) = True Then bIvaDaConsiderare = True
                         End If
 
