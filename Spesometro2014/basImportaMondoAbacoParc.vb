@@ -151,18 +151,18 @@ Module basImportaMondoAbacoParc
                     ' Documents of any other type are not read in this pass.
                     rsLetturaTestata.Open("SELECT * FROM TESTATEDOC WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DataFattura)=" & AnnoDAimportare & " AND CODICEANA=" & rsClientiFornitori.Fields("CODICEANA").Value & " AND (TIPODOC='1' OR TIPODOC='2' OR TIPODOC='4')", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
-                    'Verifica della data per discriminare la lettura della Partita Iva
-                    Dim DATACONSIDERATA As Boolean
-                    DATACONSIDERATA = False
+                    'Indica se il codice IVA del rigo è da considerare
+                    Dim bIvaDaConsiderare As Boolean
+                    bIvaDaConsiderare = False
 
                     While rsLetturaTestata.EOF = False
-                        DATACONSIDERATA = False
+                        bIvaDaConsiderare = False
                         'VERIFICA IL CODICE IVA PER VEDERE SE E' DA CONSIDERARE
 
                         If CodiceIVADaconsiderare(rsLetturaTestata.Fields("CodIVA1").Value) = True Then
-                            DATACONSIDERATA = True
+                            bIvaDaConsiderare = True
                         End If
-                        If DATACONSIDERATA = True Then
+                        If bIvaDaConsiderare = True Then
                             ImportaCliente = True
                             If rsLetturaTestata.Fields("tipodoc").Value = "2" Then
                                 TotaleNA = TotaleNA + 1
@@ -179,15 +179,15 @@ Module basImportaMondoAbacoParc
                             End If
                         End If
 
-                        DATACONSIDERATA = False
+                        bIvaDaConsiderare = False
 
                         '''RIGO2
                         If Not IsDBNull(rsLetturaTestata.Fields("CodIVA2").Value) Then
                             If CodiceIVADaconsiderare(rsLetturaTestata.Fields("CodIVA2").Value) = True Then
-                                DATACONSIDERATA = True
+                                bIvaDaConsiderare = True
                             End If
                         End If
-                        If DATACONSIDERATA = True Then
+                        If bIvaDaConsiderare = True Then
                             ImportaCliente = True
                             If rsLetturaTestata.Fields("tipodoc").Value = "2" Then
                                 ImponibileNN = ImponibileNN + CLng(rsLetturaTestata.Fields("IMPONIBILE2").Value)
@@ -199,15 +199,15 @@ Module basImportaMondoAbacoParc
                         End If
 
 
-                        DATACONSIDERATA = False
+                        bIvaDaConsiderare = False
 
                         '''RIGO3
                         If Not IsDBNull(rsLetturaTestata.Fields("CodIVA3").Value) Then
                             If CodiceIVADaconsiderare(rsLetturaTestata.Fields("CodIVA3").Value) = True Then
-                                DATACONSIDERATA = True
+                                bIvaDaConsiderare = True
                             End If
                         End If
-                        If DATACONSIDERATA = True Then
+                        If bIvaDaConsiderare = True Then
                             ImportaCliente = True
                             If rsLetturaTestata.Fields("tipodoc").Value = "2" Then
                                 ImponibileNN = ImponibileNN + CLng(rsLetturaTestata.Fields("IMPONIBILE3").Value)
@@ -218,15 +218,15 @@ Module basImportaMondoAbacoParc
                             End If
                         End If
 
-                        DATACONSIDERATA = False
+                        bIvaDaConsiderare = False
 
                         '''RIGO4
                         If Not IsDBNull(rsLetturaTestata.Fields("CodIVA4").Value) Then
                             If CodiceIVADaconsiderare(rsLetturaTestata.Fields("CodIVA4").Value) = True Then
-                                DATACONSIDERATA = True
+                                bIvaDaConsiderare = True
                             End If
                         End If
-                        If DATACONSIDERATA = True Then
+                        If bIvaDaConsiderare = True Then
                             ImportaCliente = True
                             If rsLetturaTestata.Fields("tipodoc").Value = "2" Then
                                 ImponibileNN = ImponibileNN + CLng(rsLetturaTestata.Fields("IMPONIBILE4").Value)
@@ -237,15 +237,15 @@ Module basImportaMondoAbacoParc
                             End If
                         End If
 
-                        DATACONSIDERATA = False
+                        bIvaDaConsiderare = False
 
                         '''RIGO5
                         If Not IsDBNull(rsLetturaTestata.Fields("CodIVA5").Value) Then
                             If CodiceIVADaconsiderare(rsLetturaTestata.Fields("CodIVA5").Value) = True Then
-                                DATACONSIDERATA = True
+                                bIvaDaConsiderare = True
                             End If
                         End If
-                        If DATACONSIDERATA = True Then
+                        If bIvaDaConsiderare = True Then
                             ImportaCliente = True
                             If rsLetturaTestata.Fields("tipodoc").Value = "2" Then
                                 ImponibileNN = ImponibileNN + CLng(rsLetturaTestata.Fields("IMPONIBILE5").Value)
@@ -272,14 +272,14 @@ Module basImportaMondoAbacoParc
                     rsLetturaTestata.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)=" & AnnoDAimportare & " AND CODICEFISCALE='" & TestoSQL(rsClientiFornitori.Fields("CODICEFISCALE").Value) & "'  AND PARTITAIVA='" & TestoSQL(rsClientiFornitori.Fields("PARTITAIVA").Value) & "' AND (TIPODOC='A' OR TIPODOC='N')", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
                     While rsLetturaTestata.EOF = False
-                        DATACONSIDERATA = False
+                        bIvaDaConsiderare = False
                         '''RIGO1
                         If Not IsDBNull(rsLetturaTestata.Fields("CodIVA1").Value) Then
                             If CodiceIVADaconsiderare(rsLetturaTestata.Fields("CodIVA1").Value) = True Then
-                                DATACONSIDERATA = True
+                                bIvaDaConsiderare = True
                             End If
                         End If
-                        If DATACONSIDERATA = True Then
+                        If bIvaDaConsiderare = True Then
                             ImportaCliente = True
                             ' In the purchase table, 'N' sends a document's amounts to the NE
                             ' totals and counts it in TotaleN. Any other type, which the query
@@ -296,14 +296,14 @@ Module basImportaMondoAbacoParc
                         End If
 
 
-                        DATACONSIDERATA = False
+                        bIvaDaConsiderare = False
                         '''RIGO2
                         If Not IsDBNull(rsLetturaTestata.Fields("CodIVA2").Value) Then
                             If CodiceIVADaconsiderare(rsLetturaTestata.Fields("CodIVA2").Value) = True Then
-                                DATACONSIDERATA = True
+                                bIvaDaConsiderare = True
                             End If
                         End If
-                        If DATACONSIDERATA = True Then
+                        If bIvaDaConsiderare = True Then
                             ImportaCliente = True
                             If rsLetturaTestata.Fields("tipodoc").Value = "N" Then
                                 ImponibileNE = ImponibileNE + CLng(rsLetturaTestata.Fields("Imponibile2").Value)
@@ -315,14 +315,14 @@ Module basImportaMondoAbacoParc
                         End If
 
 
-                        DATACONSIDERATA = False
+                        bIvaDaConsiderare = False
                         '''RIGO3
                         If Not IsDBNull(rsLetturaTestata.Fields("CodIVA3").Value) Then
                             If CodiceIVADaconsiderare(rsLetturaTestata.Fields("CodIVA3").Value) = True Then
-                                DATACONSIDERATA = True
+                                bIvaDaConsiderare = True
                             End If
                         End If
-                        If DATACONSIDERATA = True Then
+                        If bIvaDaConsiderare = True Then
                             ImportaCliente = True
                             If rsLetturaTestata.Fields("tipodoc").Value = "N" Then
                                 ImponibileNE = ImponibileNE + CLng(rsLetturaTestata.Fields("Imponibile3").Value)
@@ -333,14 +333,14 @@ Module basImportaMondoAbacoParc
                             End If
                         End If
 
-                        DATACONSIDERATA = False
+                        bIvaDaConsiderare = False
                         '''RIGO4
                         If Not IsDBNull(rsLetturaTestata.Fields("CodIVA4").Value) Then
                             If CodiceIVADaconsiderare(rsLetturaTestata.Fields("CodIVA4").Value) = True Then
-                                DATACONSIDERATA = True
+                                bIvaDaConsiderare = True
                             End If
                         End If
-                        If DATACONSIDERATA = True Then
+                        If bIvaDaConsiderare = True Then
                             ImportaCliente = True
                             If rsLetturaTestata.Fields("tipodoc").Value = "N" Then
                                 ImponibileNE = ImponibileNE + CLng(rsLetturaTestata.Fields("Imponibile4").Value)
@@ -352,14 +352,14 @@ Module basImportaMondoAbacoParc
                         End If
 
 
-                        DATACONSIDERATA = False
+                        bIvaDaConsiderare = False
                         '''RIGO5
                         If Not IsDBNull(rsLetturaTestata.Fields("CodIVA5").Value) Then
                             If CodiceIVADaconsiderare(rsLetturaTestata.Fields("CodIVA5").Value) = True Then
-                                DATACONSIDERATA = True
+                                bIvaDaConsiderare = True
                             End If
                         End If
-                        If DATACONSIDERATA = True Then
+                        If bIvaDaConsiderare = True Then
                             ImportaCliente = True
                             If rsLetturaTestata.Fields("tipodoc").Value = "N" Then
                                 ImponibileNE = ImponibileNE + CLng(rsLetturaTestata.Fields("Imponibile5").Value)
@@ -493,18 +493,18 @@ Module basImportaMondoAbacoParc
                         rsLetturaTestata = New ADODB.RecordsetClass
                         rsLetturaTestata.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)=" & AnnoDAimportare & " AND CODICEFISCALE='" & TestoSQL(rsClientiFornitori.Fields("CODICEFISCALE").Value) & "'  AND PARTITAIVA='" & TestoSQL(rsClientiFornitori.Fields("PARTITAIVA").Value) & "' AND (TIPODOC='A' OR TIPODOC='N')", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
-                        Dim DATACONSIDERATA As Boolean
+                        Dim bIvaDaConsiderare As Boolean
 
                         While rsLetturaTestata.EOF = False
-                            DATACONSIDERATA = False
-                            DATACONSIDERATA = False
+                            bIvaDaConsiderare = False
+                            bIvaDaConsiderare = False
                             '''RIGO1
                             If Not IsDBNull(rsLetturaTestata.Fields("CodIVA1").Value) Then
                                 If CodiceIVADaconsiderare(rsLetturaTestata.Fields("CodIVA1").Value) = True Then
-                                    DATACONSIDERATA = True
+                                    bIvaDaConsiderare = True
                                 End If
                             End If
-                            If DATACONSIDERATA = True Then
+                            If bIvaDaConsiderare = True Then
                                 ImportaCliente = True
                                 ' In this pass, an 'N' document counts in TotaleNA and an 'A'
                                 ' document in TotaleN, while its amounts go to NE and FA
@@ -520,14 +520,14 @@ Module basImportaMondoAbacoParc
                                 End If
                             End If
 
-                            DATACONSIDERATA = False
+                            bIvaDaConsiderare = False
                             '''RIGO2
                             If Not IsDBNull(rsLetturaTestata.Fields("CodIVA2").Value) Then
                                 If CodiceIVADaconsiderare(rsLetturaTestata.Fields("CodIVA2").Value) = True Then
-                                    DATACONSIDERATA = True
+                                    bIvaDaConsiderare = True
                                 End If
                             End If
-                            If DATACONSIDERATA = True Then
+                            If bIvaDaConsiderare = True Then
                                 ImportaCliente = True
                                 If rsLetturaTestata.Fields("tipodoc").Value = "N" Then
                                     ImponibileNE = ImponibileNE + CLng(rsLetturaTestata.Fields("Imponibile2").Value)
@@ -538,14 +538,14 @@ Module basImportaMondoAbacoParc
                                 End If
                             End If
 
-                            DATACONSIDERATA = False
+                            bIvaDaConsiderare = False
                             '''RIGO3
                             If Not IsDBNull(rsLetturaTestata.Fields("CodIVA3").Value) Then
                                 If CodiceIVADaconsiderare(rsLetturaTestata.Fields("CodIVA3").Value) = True Then
-                                    DATACONSIDERATA = True
+                                    bIvaDaConsiderare = True
                                 End If
                             End If
-                            If DATACONSIDERATA = True Then
+                            If bIvaDaConsiderare = True Then
                                 ImportaCliente = True
                                 If rsLetturaTestata.Fields("tipodoc").Value = "N" Then
                                     ImponibileNE = ImponibileNE + CLng(rsLetturaTestata.Fields("Imponibile3").Value)
@@ -556,14 +556,14 @@ Module basImportaMondoAbacoParc
                                 End If
                             End If
 
-                            DATACONSIDERATA = False
+                            bIvaDaConsiderare = False
                             '''RIGO4
                             If Not IsDBNull(rsLetturaTestata.Fields("CodIVA4").Value) Then
                                 If CodiceIVADaconsiderare(rsLetturaTestata.Fields("CodIVA4").Value) = True Then
-                                    DATACONSIDERATA = True
+                                    bIvaDaConsiderare = True
                                 End If
                             End If
-                            If DATACONSIDERATA = True Then
+                            If bIvaDaConsiderare = True Then
                                 ImportaCliente = True
                                 If rsLetturaTestata.Fields("tipodoc").Value = "N" Then
                                     ImponibileNE = ImponibileNE + CLng(rsLetturaTestata.Fields("Imponibile4").Value)
@@ -574,14 +574,14 @@ Module basImportaMondoAbacoParc
                                 End If
                             End If
 
-                            DATACONSIDERATA = False
+                            bIvaDaConsiderare = False
                             '''RIGO5
                             If Not IsDBNull(rsLetturaTestata.Fields("CodIVA5").Value) Then
                                 If CodiceIVADaconsiderare(rsLetturaTestata.Fields("CodIVA5").Value) = True Then
-                                    DATACONSIDERATA = True
+                                    bIvaDaConsiderare = True
                                 End If
                             End If
-                            If DATACONSIDERATA = True Then
+                            If bIvaDaConsiderare = True Then
                                 ImportaCliente = True
                                 If rsLetturaTestata.Fields("tipodoc").Value = "N" Then
                                     ImponibileNE = ImponibileNE + CLng(rsLetturaTestata.Fields("Imponibile5").Value)
@@ -736,18 +736,18 @@ Module basImportaMondoAbacoParc
                         rsLetturaTestata = New ADODB.RecordsetClass
                         rsLetturaTestata.Open("SELECT * FROM TESTATEDOC WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DataFattura)=" & AnnoDAimportare & " AND CODICEANA=" & rsClientiFornitori.Fields("CODICEANA").Value & " AND (TIPODOC='1' OR TIPODOC='2' OR TIPODOC='4')", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
-                        Dim DATACONSIDERATA As Boolean
-                        DATACONSIDERATA = False
+                        Dim bIvaDaConsiderare As Boolean
+                        bIvaDaConsiderare = False
 
                         While rsLetturaTestata.EOF = False
-                            DATACONSIDERATA = False
+                            bIvaDaConsiderare = False
                             '''RIGO1
                             If Not IsDBNull(rsLetturaTestata.Fields("CodIVA1").Value) Then
                                 If CodiceIVADaconsiderare(rsLetturaTestata.Fields("CodIVA1").Value) = True Then
-                                    DATACONSIDERATA = True
+                                    bIvaDaConsiderare = True
                                 End If
                             End If
-                            If DATACONSIDERATA = True Then
+                            If bIvaDaConsiderare = True Then
                                 ImportaCliente = True
                                 If rsLetturaTestata.Fields("tipodoc").Value = "2" Then
                                     TotaleNA = TotaleNA + 1
@@ -760,15 +760,15 @@ Module basImportaMondoAbacoParc
                                 End If
                             End If
 
-                            DATACONSIDERATA = False
+                            bIvaDaConsiderare = False
 
                             '''RIGO2
                             If Not IsDBNull(rsLetturaTestata.Fields("CodIVA2").Value) Then
                                 If CodiceIVADaconsiderare(rsLetturaTestata.Fields("CodIVA2").Value) = True Then
-                                    DATACONSIDERATA = True
+                                    bIvaDaConsiderare = True
                                 End If
                             End If
-                            If DATACONSIDERATA = True Then
+                            If bIvaDaConsiderare = True Then
                                 ImportaCliente = True
                                 If rsLetturaTestata.Fields("tipodoc").Value = "2" Then
                                     ImponibileNN = ImponibileNN + CLng(rsLetturaTestata.Fields("Imponibile2").Value)
@@ -779,15 +779,15 @@ Module basImportaMondoAbacoParc
                                 End If
                             End If
 
-                            DATACONSIDERATA = False
+                            bIvaDaConsiderare = False
 
                             '''RIGO3
                             If Not IsDBNull(rsLetturaTestata.Fields("CodIVA3").Value) Then
                                 If CodiceIVADaconsiderare(rsLetturaTestata.Fields("CodIVA3").Value) = True Then
-                                    DATACONSIDERATA = True
+                                    bIvaDaConsiderare = True
                                 End If
                             End If
-                            If DATACONSIDERATA = True Then
+                            If bIvaDaConsiderare = True Then
                                 ImportaCliente = True
                                 If rsLetturaTestata.Fields("tipodoc").Value = "2" Then
                                     ImponibileNN = ImponibileNN + CLng(rsLetturaTestata.Fields("Imponibile3").Value)
@@ -798,15 +798,15 @@ Module basImportaMondoAbacoParc
                                 End If
                             End If
 
-                            DATACONSIDERATA = False
+                            bIvaDaConsiderare = False
 
                             '''RIGO4
                             If Not IsDBNull(rsLetturaTestata.Fields("CodIVA4").Value) Then
                                 If CodiceIVADaconsiderare(rsLetturaTestata.Fields("CodIVA4").Value) = True Then
-                                    DATACONSIDERATA = True
+                                    bIvaDaConsiderare = True
                                 End If
                             End If
-                            If DATACONSIDERATA = True Then
+                            If bIvaDaConsiderare = True Then
                                 ImportaCliente = True
                                 If rsLetturaTestata.Fields("tipodoc").Value = "2" Then
                                     ImponibileNN = ImponibileNN + CLng(rsLetturaTestata.Fields("Imponibile4").Value)
@@ -817,15 +817,15 @@ Module basImportaMondoAbacoParc
                                 End If
                             End If
 
-                            DATACONSIDERATA = False
+                            bIvaDaConsiderare = False
 
                             '''RIGO5
                             If Not IsDBNull(rsLetturaTestata.Fields("CodIVA5").Value) Then
                                 If CodiceIVADaconsiderare(rsLetturaTestata.Fields("CodIVA5").Value) = True Then
-                                    DATACONSIDERATA = True
+                                    bIvaDaConsiderare = True
                                 End If
                             End If
-                            If DATACONSIDERATA = True Then
+                            If bIvaDaConsiderare = True Then
                                 ImportaCliente = True
                                 If rsLetturaTestata.Fields("tipodoc").Value = "2" Then
                                     ImponibileNN = ImponibileNN + CLng(rsLetturaTestata.Fields("Imponibile5").Value)
@@ -848,14 +848,14 @@ Module basImportaMondoAbacoParc
                         rsLetturaTestata.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)=" & AnnoDAimportare & " AND CODICEFISCALE='" & TestoSQL(rsClientiFornitori.Fields("CODICEFISCALE").Value) & "'  AND PARTITAIVA='" & TestoSQL(rsClientiFornitori.Fields("PARTITAIVA").Value) & "' AND (TIPODOC='A' OR TIPODOC='N')", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
                         While rsLetturaTestata.EOF = False
-                            DATACONSIDERATA = False
+                            bIvaDaConsiderare = False
                             '''RIGO1
                             If Not IsDBNull(rsLetturaTestata.Fields("CodIVA1").Value) Then
                                 If CodiceIVADaconsiderare(rsLetturaTestata.Fields("CodIVA1").Value) = True Then
-                                    DATACONSIDERATA = True
+                                    bIvaDaConsiderare = True
                                 End If
                             End If
-                            If DATACONSIDERATA = True Then
+                            If bIvaDaConsiderare = True Then
                                 ImportaCliente = True
                                 If rsLetturaTestata.Fields("tipodoc").Value = "N" Then
                                     TotaleNA = TotaleNA + 1
@@ -868,15 +868,15 @@ Module basImportaMondoAbacoParc
                                 End If
                             End If
 
-                            DATACONSIDERATA = False
+                            bIvaDaConsiderare = False
 
                             '''RIGO2
                             If Not IsDBNull(rsLetturaTestata.Fields("CodIVA2").Value) Then
                                 If CodiceIVADaconsiderare(rsLetturaTestata.Fields("CodIVA2").Value) = True Then
-                                    DATACONSIDERATA = True
+                                    bIvaDaConsiderare = True
                                 End If
                             End If
-                            If DATACONSIDERATA = True Then
+                            If bIvaDaConsiderare = True Then
                                 ImportaCliente = True
                                 If rsLetturaTestata.Fields("tipodoc").Value = "N" Then
                                     ImponibileNE = ImponibileNE + CLng(rsLetturaTestata.Fields("Imponibile2").Value)
@@ -887,15 +887,15 @@ Module basImportaMondoAbacoParc
                                 End If
                             End If
 
-                            DATACONSIDERATA = False
+                            bIvaDaConsiderare = False
 
                             '''RIGO3
                             If Not IsDBNull(rsLetturaTestata.Fields("CodIVA3").Value) Then
                                 If CodiceIVADaconsiderare(rsLetturaTestata.Fields("CodIVA3").Value) = True Then
-                                    DATACONSIDERATA = True
+                                    bIvaDaConsiderare = True
                                 End If
                             End If
-                            If DATACONSIDERATA = True Then
+                            If bIvaDaConsiderare = True Then
                                 ImportaCliente = True
                                 If rsLetturaTestata.Fields("tipodoc").Value = "N" Then
                                     ImponibileNE = ImponibileNE + CLng(rsLetturaTestata.Fields("Imponibile3").Value)
@@ -906,15 +906,15 @@ Module basImportaMondoAbacoParc
                                 End If
                             End If
 
-                            DATACONSIDERATA = False
+                            bIvaDaConsiderare = False
 
                             '''RIGO4
                             If Not IsDBNull(rsLetturaTestata.Fields("CodIVA4").Value) Then
                                 If CodiceIVADaconsiderare(rsLetturaTestata.Fields("CodIVA4").Value) = True Then
-                                    DATACONSIDERATA = True
+                                    bIvaDaConsiderare = True
                                 End If
                             End If
-                            If DATACONSIDERATA = True Then
+                            If bIvaDaConsiderare = True Then
                                 ImportaCliente = True
                                 If rsLetturaTestata.Fields("tipodoc").Value = "N" Then
                                     ImponibileNE = ImponibileNE + CLng(rsLetturaTestata.Fields("Imponibile4").Value)
@@ -925,15 +925,15 @@ Module basImportaMondoAbacoParc
                                 End If
                             End If
 
-                            DATACONSIDERATA = False
+                            bIvaDaConsiderare = False
 
                             '''RIGO5
                             If Not IsDBNull(rsLetturaTestata.Fields("CodIVA5").Value) Then
                                 If CodiceIVADaconsiderare(rsLetturaTestata.Fields("CodIVA5").Value) = True Then
-                                    DATACONSIDERATA = True
+                                    bIvaDaConsiderare = True
                                 End If
                             End If
-                            If DATACONSIDERATA = True Then
+                            If bIvaDaConsiderare = True Then
                                 ImportaCliente = True
                                 If rsLetturaTestata.Fields("tipodoc").Value = "N" Then
                                     ImponibileNE = ImponibileNE + CLng(rsLetturaTestata.Fields("Imponibile5").Value)
@@ -1076,12 +1076,12 @@ Module basImportaMondoAbacoParc
                         ImpostaFA = 0
                         ImpostaNN = 0
 
-                        Dim DATACONSIDERATA As Boolean
+                        Dim bIvaDaConsiderare As Boolean
                         ' The search runs on column 7, the name, before any document is read. A
                         ' supplier whose name is already in the BL grid, for example one added
                         ' above as a customer, reads nothing. ImportaCliente then stays False and
                         ' no second row is added.
-                        DATACONSIDERATA = False
+                        bIvaDaConsiderare = False
 
                         '// CONTROLLO CHE IL FORNITORE NON SIA GIA' STATO INSERITO PER RAGIONE SOCIALE
                         If CercaRAGSOCInItem(rptc, 7, Dato(7)) Is Nothing Then
@@ -1094,14 +1094,14 @@ Module basImportaMondoAbacoParc
                             rsLetturaTestata.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)=" & AnnoDAimportare & " AND CODICEFISCALE='" & TestoSQL(rsClientiFornitori.Fields("CODICEFISCALE").Value) & "'  AND PARTITAIVA='" & TestoSQL(rsClientiFornitori.Fields("PARTITAIVA").Value) & "' AND (TIPODOC='A' OR TIPODOC='N')", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
                             While rsLetturaTestata.EOF = False
-                                DATACONSIDERATA = False
+                                bIvaDaConsiderare = False
                                 '''RIGO1
                                 If Not IsDBNull(rsLetturaTestata.Fields("CodIVA1").Value) Then
                                     If CodiceIVADaconsiderare(rsLetturaTestata.Fields("CodIVA1").Value) = True Then
-                                        DATACONSIDERATA = True
+                                        bIvaDaConsiderare = True
                                     End If
                                 End If
-                                If DATACONSIDERATA = True Then
+                                If bIvaDaConsiderare = True Then
                                     ImportaCliente = True
                                     If rsLetturaTestata.Fields("tipodoc").Value = "N" Then
                                         TotaleNA = TotaleNA + 1
@@ -1114,15 +1114,15 @@ Module basImportaMondoAbacoParc
                                     End If
                                 End If
 
-                                DATACONSIDERATA = False
+                                bIvaDaConsiderare = False
 
                                 '''RIGO2
                                 If Not IsDBNull(rsLetturaTestata.Fields("CodIVA2").Value) Then
                                     If CodiceIVADaconsiderare(rsLetturaTestata.Fields("CodIVA2").Value) = True Then
-                                        DATACONSIDERATA = True
+                                        bIvaDaConsiderare = True
                                     End If
                                 End If
-                                If DATACONSIDERATA = True Then
+                                If bIvaDaConsiderare = True Then
                                     ImportaCliente = True
                                     If rsLetturaTestata.Fields("tipodoc").Value = "N" Then
                                         ImponibileNE = ImponibileNE + CLng(rsLetturaTestata.Fields("Imponibile2").Value)
@@ -1133,15 +1133,15 @@ Module basImportaMondoAbacoParc
                                     End If
                                 End If
 
-                                DATACONSIDERATA = False
+                                bIvaDaConsiderare = False
 
                                 '''RIGO3
                                 If Not IsDBNull(rsLetturaTestata.Fields("CodIVA3").Value) Then
                                     If CodiceIVADaconsiderare(rsLetturaTestata.Fields("CodIVA3").Value) = True Then
-                                        DATACONSIDERATA = True
+                                        bIvaDaConsiderare = True
                                     End If
                                 End If
-                                If DATACONSIDERATA = True Then
+                                If bIvaDaConsiderare = True Then
                                     ImportaCliente = True
                                     If rsLetturaTestata.Fields("tipodoc").Value = "N" Then
                                         ImponibileNE = ImponibileNE + CLng(rsLetturaTestata.Fields("Imponibile3").Value)
@@ -1152,15 +1152,15 @@ Module basImportaMondoAbacoParc
                                     End If
                                 End If
 
-                                DATACONSIDERATA = False
+                                bIvaDaConsiderare = False
 
                                 '''RIGO4
                                 If Not IsDBNull(rsLetturaTestata.Fields("CodIVA4").Value) Then
                                     If CodiceIVADaconsiderare(rsLetturaTestata.Fields("CodIVA4").Value) = True Then
-                                        DATACONSIDERATA = True
+                                        bIvaDaConsiderare = True
                                     End If
                                 End If
-                                If DATACONSIDERATA = True Then
+                                If bIvaDaConsiderare = True Then
                                     ImportaCliente = True
                                     If rsLetturaTestata.Fields("tipodoc").Value = "N" Then
                                         ImponibileNE = ImponibileNE + CLng(rsLetturaTestata.Fields("Imponibile4").Value)
@@ -1171,15 +1171,15 @@ Module basImportaMondoAbacoParc
                                     End If
                                 End If
 
-                                DATACONSIDERATA = False
+                                bIvaDaConsiderare = False
 
                                 '''RIGO5
                                 If Not IsDBNull(rsLetturaTestata.Fields("CodIVA5").Value) Then
                                     If CodiceIVADaconsiderare(rsLetturaTestata.Fields("CodIVA5").Value) = True Then
-                                        DATACONSIDERATA = True
+                                        bIvaDaConsiderare = True
                                     End If
                                 End If
-                                If DATACONSIDERATA = True Then
+                                If bIvaDaConsiderare = True Then
                                     ImportaCliente = True
                                     If rsLetturaTestata.Fields("tipodoc").Value = "N" Then
                                         ImponibileNE = ImponibileNE + CLng(rsLetturaTestata.Fields("Imponibile5").Value)
