@@ -1305,7 +1305,6 @@ GestisciError:
 
         Dim rptc As Janus.Windows.GridEX.GridEX
         Dim rsClientiFornitori As New ADODB.Recordset
-        Dim rsLetturaTestata As New ADODB.Recordset
 
         Dim AnnoDAimportare As String
         ' The FE, NE and FN queries insert the year unquoted, and the FR, NR and SE queries insert
@@ -1879,7 +1878,6 @@ GestisciError:
                     Call SvuotaDato()
 
                     RSCLIENTIFN = New ADODB.Recordset
-                    rsLetturaTestata = New ADODB.Recordset
 
                     RSCLIENTIFN.Open("SELECT * FROM CLIENTI WHERE CodiceAna=" & rsClientiFornitori.Fields("codiceana").Value & "", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
@@ -2005,7 +2003,6 @@ GestisciError:
                     Call SvuotaDato()
 
                     RSCLIENTIFN = New ADODB.Recordset
-                    rsLetturaTestata = New ADODB.Recordset
 
                     RSCLIENTIFN.Open("SELECT * FROM FORNITORI WHERE CodiceAna=" & rsClientiFornitori.Fields("codiceana").Value & "", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
