@@ -1304,7 +1304,7 @@ GestisciError:
         If System.IO.File.Exists(DirFileLOG) = True Then System.IO.File.Delete(DirFileLOG)
 
         Dim rptc As Janus.Windows.GridEX.GridEX
-        Dim rsClientiFornitori As New ADODB.Recordset
+        Dim rsTestate As New ADODB.Recordset
 
         Dim AnnoDAimportare As String
         ' The FE, NE and FN queries insert the year unquoted, and the FR, NR and SE queries insert
@@ -1324,13 +1324,13 @@ GestisciError:
 
         '// *********** FATTURE EMESSE ***********
         '// Carico le fatture emesse
-        rsClientiFornitori.Open("SELECT * FROM TESTATEDOC WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAFATTURA)=" & AnnoDAimportare & " AND (TIPODOC='1' OR TIPODOC='4'  OR TIPODOC='7'  OR TIPODOC='8')", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
+        rsTestate.Open("SELECT * FROM TESTATEDOC WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAFATTURA)=" & AnnoDAimportare & " AND (TIPODOC='1' OR TIPODOC='4'  OR TIPODOC='7'  OR TIPODOC='8')", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
-        If rsClientiFornitori.EOF = False Then
+        If rsTestate.EOF = False Then
             '// NUMERO RECORD MOLTO PICCOLO
-            rsClientiFornitori.MoveLast()
-            rsClientiFornitori.MoveFirst()
-            frmModello.pgbTempo.Maximum = rsClientiFornitori.RecordCount + 1
+            rsTestate.MoveLast()
+            rsTestate.MoveFirst()
+            frmModello.pgbTempo.Maximum = rsTestate.RecordCount + 1
             frmModello.pgbTempo.Value = frmModello.pgbTempo.Minimum
         End If
 
@@ -1338,16 +1338,16 @@ GestisciError:
         Dim Imponibile As Long, Imposta As Long
         ' FE takes sales types '1', '4', '7' and '8'; type '2' notes go to NE below. Foreign
         ' customers are skipped here and can appear in FN.
-        While rsClientiFornitori.EOF = False
+        While rsTestate.EOF = False
 
             '// CONTROLLA SE IL CLIENTE E' ESTERO
-            If AnaEstera(rsClientiFornitori.Fields("CODICEANA").Value, "C") = False Then
+            If AnaEstera(rsTestate.Fields("CODICEANA").Value, "C") = False Then
                 Call SvuotaDato()
-                PIVA = PIVAAna(rsClientiFornitori.Fields("CODICEANA").Value, "C")
+                PIVA = PIVAAna(rsTestate.Fields("CODICEANA").Value, "C")
 
                 CFA = ""
                 If Trim(PIVA) = "" Then
-                    CFA = CFAAna(rsClientiFornitori.Fields("CODICEANA").Value, "C")
+                    CFA = CFAAna(rsTestate.Fields("CODICEANA").Value, "C")
                 End If
 
                 'Calcolo Imponibile e imposta 
@@ -1358,47 +1358,47 @@ GestisciError:
                 Imposta = 0
 
                 '//// RIGO1
-                If Not IsDBNull(rsClientiFornitori.Fields("CodIVA1").Value) Then
-                    If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA1").Value) = True Then
+                If Not IsDBNull(rsTestate.Fields("CodIVA1").Value) Then
+                    If CodiceIVADaconsiderare(rsTestate.Fields("CodIVA1").Value) = True Then
 
-                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile1").Value)
-                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta1").Value)
+                        Imponibile = Imponibile + CLng(rsTestate.Fields("Imponibile1").Value)
+                        Imposta = Imposta + CLng(rsTestate.Fields("Imposta1").Value)
                     End If
                 End If
 
                 '//// RIGO2  
-                If Not IsDBNull(rsClientiFornitori.Fields("CodIVA2").Value) Then
-                    If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA2").Value) = True Then
+                If Not IsDBNull(rsTestate.Fields("CodIVA2").Value) Then
+                    If CodiceIVADaconsiderare(rsTestate.Fields("CodIVA2").Value) = True Then
 
-                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile2").Value)
-                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta2").Value)
+                        Imponibile = Imponibile + CLng(rsTestate.Fields("Imponibile2").Value)
+                        Imposta = Imposta + CLng(rsTestate.Fields("Imposta2").Value)
                     End If
                 End If
 
                 '//// RIGO3  
-                If Not IsDBNull(rsClientiFornitori.Fields("CodIVA3").Value) Then
-                    If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA3").Value) = True Then
+                If Not IsDBNull(rsTestate.Fields("CodIVA3").Value) Then
+                    If CodiceIVADaconsiderare(rsTestate.Fields("CodIVA3").Value) = True Then
 
-                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile3").Value)
-                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta3").Value)
+                        Imponibile = Imponibile + CLng(rsTestate.Fields("Imponibile3").Value)
+                        Imposta = Imposta + CLng(rsTestate.Fields("Imposta3").Value)
                     End If
                 End If
 
                 '//// RIGO4  
-                If Not IsDBNull(rsClientiFornitori.Fields("CodIVA4").Value) Then
-                    If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA4").Value) = True Then
+                If Not IsDBNull(rsTestate.Fields("CodIVA4").Value) Then
+                    If CodiceIVADaconsiderare(rsTestate.Fields("CodIVA4").Value) = True Then
 
-                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile4").Value)
-                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta4").Value)
+                        Imponibile = Imponibile + CLng(rsTestate.Fields("Imponibile4").Value)
+                        Imposta = Imposta + CLng(rsTestate.Fields("Imposta4").Value)
                     End If
                 End If
 
                 '//// RIGO5  
-                If Not IsDBNull(rsClientiFornitori.Fields("CodIVA5").Value) Then
-                    If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA5").Value) = True Then
+                If Not IsDBNull(rsTestate.Fields("CodIVA5").Value) Then
+                    If CodiceIVADaconsiderare(rsTestate.Fields("CodIVA5").Value) = True Then
 
-                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile5").Value)
-                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta5").Value)
+                        Imponibile = Imponibile + CLng(rsTestate.Fields("Imponibile5").Value)
+                        Imposta = Imposta + CLng(rsTestate.Fields("Imposta5").Value)
                     End If
                 End If
 
@@ -1412,13 +1412,13 @@ GestisciError:
                 Dato(5) = ""
                 Dato(6) = ""
                 'DATA FATTURA
-                If Not IsDBNull(rsClientiFornitori.Fields("DataFattura").Value) Then Dato(7) = FormatDateTime(rsClientiFornitori.Fields("DataFattura").Value)
+                If Not IsDBNull(rsTestate.Fields("DataFattura").Value) Then Dato(7) = FormatDateTime(rsTestate.Fields("DataFattura").Value)
                 ' Slots 7 and 8 both receive the invoice date. FormatDateTime without a format
                 ' uses the general date of the current Windows culture, so the text depends on
                 ' regional settings and omits the time when it is midnight.
-                If Not IsDBNull(rsClientiFornitori.Fields("DataFattura").Value) Then Dato(8) = FormatDateTime(rsClientiFornitori.Fields("DataFattura").Value)
+                If Not IsDBNull(rsTestate.Fields("DataFattura").Value) Then Dato(8) = FormatDateTime(rsTestate.Fields("DataFattura").Value)
                 'NUMERO FATTURA
-                If Not IsDBNull(rsClientiFornitori.Fields("NumeroFattura").Value) Then Dato(9) = VBL(rsClientiFornitori.Fields("NumeroFattura").Value, 10)
+                If Not IsDBNull(rsTestate.Fields("NumeroFattura").Value) Then Dato(9) = VBL(rsTestate.Fields("NumeroFattura").Value, 10)
 
                 'Esportare gli elementi di FE
                 Dato(10) = VBL(TogliSpazi(Imponibile), 9)
@@ -1427,7 +1427,7 @@ GestisciError:
                 ' Logged when CLIENTI holds neither identifier. The row is still added with both
                 ' slots empty.
                 If Trim(CFA & PIVA) = "" Then
-                    CreaLog("FE-Fatture emesse: La reg. N. " & CStr(rsClientiFornitori.Fields("NTestata").Value) & " doc. n." & Dato(9) & " del  " & Dato(7) & " con codice anagrafico " & rsClientiFornitori.Fields("RAGIONESOCIALE").Value & " non ha né partita iva né codice fiscale")
+                    CreaLog("FE-Fatture emesse: La reg. N. " & CStr(rsTestate.Fields("NTestata").Value) & " doc. n." & Dato(9) & " del  " & Dato(7) & " con codice anagrafico " & rsTestate.Fields("RAGIONESOCIALE").Value & " non ha né partita iva né codice fiscale")
                 End If
 
                 ' Eleven values are passed, in slot order, matching the FE grid columns.
@@ -1441,11 +1441,11 @@ GestisciError:
             ' The bar advances for every document, domestic or not.
             frmModello.pgbTempo.Value = frmModello.pgbTempo.Value + 1
 
-            rsClientiFornitori.MoveNext()
+            rsTestate.MoveNext()
         End While
         ' The object is closed rather than released so that it can be opened again on the next
         ' query.
-        rsClientiFornitori.Close()
+        rsTestate.Close()
 
         System.Windows.Forms.Application.DoEvents()
         Call frmModello.CalcolaTotali(rptc)
@@ -1455,72 +1455,72 @@ GestisciError:
 
         '// *********** FATTURE RICEVUTE ***********
         '// Carico le fatture ricevute
-        rsClientiFornitori.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)='" & AnnoDAimportare & "' AND TIPODOC='A'", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
+        rsTestate.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)='" & AnnoDAimportare & "' AND TIPODOC='A'", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
-        If rsClientiFornitori.EOF = False Then
+        If rsTestate.EOF = False Then
             '// NUMERO RECORD MOLTO PICCOLO
-            rsClientiFornitori.MoveLast()
-            rsClientiFornitori.MoveFirst()
-            frmModello.pgbTempo.Maximum = rsClientiFornitori.RecordCount + 1
+            rsTestate.MoveLast()
+            rsTestate.MoveFirst()
+            frmModello.pgbTempo.Maximum = rsTestate.RecordCount + 1
             frmModello.pgbTempo.Value = frmModello.pgbTempo.Minimum
         End If
 
 
         ' Received invoices are chosen by operation year, not invoice year, and only type 'A' is
         ' read.
-        While rsClientiFornitori.EOF = False
+        While rsTestate.EOF = False
 
             '// CONTROLLA SE IL FORNITORE E' ESTERO
-            If AnaEstera(rsClientiFornitori.Fields("codiceana").Value, "F") = False Then
+            If AnaEstera(rsTestate.Fields("codiceana").Value, "F") = False Then
                 Call SvuotaDato()
-                PIVA = PIVAAna(rsClientiFornitori.Fields("codiceana").Value, "F")
+                PIVA = PIVAAna(rsTestate.Fields("codiceana").Value, "F")
 
                 'Calcolo Imponibile e imposta 
                 Imponibile = 0
                 Imposta = 0
 
                 '//// RIGO1
-                If Not IsDBNull(rsClientiFornitori.Fields("CodIVA1").Value) Then
-                    If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA1").Value) = True Then
+                If Not IsDBNull(rsTestate.Fields("CodIVA1").Value) Then
+                    If CodiceIVADaconsiderare(rsTestate.Fields("CodIVA1").Value) = True Then
 
-                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile1").Value)
-                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta1").Value)
+                        Imponibile = Imponibile + CLng(rsTestate.Fields("Imponibile1").Value)
+                        Imposta = Imposta + CLng(rsTestate.Fields("Imposta1").Value)
                     End If
                 End If
 
                 '//// RIGO2  
-                If Not IsDBNull(rsClientiFornitori.Fields("CodIVA2").Value) Then
-                    If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA2").Value) = True Then
+                If Not IsDBNull(rsTestate.Fields("CodIVA2").Value) Then
+                    If CodiceIVADaconsiderare(rsTestate.Fields("CodIVA2").Value) = True Then
 
-                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile2").Value)
-                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta2").Value)
+                        Imponibile = Imponibile + CLng(rsTestate.Fields("Imponibile2").Value)
+                        Imposta = Imposta + CLng(rsTestate.Fields("Imposta2").Value)
                     End If
                 End If
 
                 '//// RIGO3  
-                If Not IsDBNull(rsClientiFornitori.Fields("CodIVA3").Value) Then
-                    If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA3").Value) = True Then
+                If Not IsDBNull(rsTestate.Fields("CodIVA3").Value) Then
+                    If CodiceIVADaconsiderare(rsTestate.Fields("CodIVA3").Value) = True Then
 
-                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile3").Value)
-                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta3").Value)
+                        Imponibile = Imponibile + CLng(rsTestate.Fields("Imponibile3").Value)
+                        Imposta = Imposta + CLng(rsTestate.Fields("Imposta3").Value)
                     End If
                 End If
 
                 '//// RIGO4  
-                If Not IsDBNull(rsClientiFornitori.Fields("CodIVA4").Value) Then
-                    If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA4").Value) = True Then
+                If Not IsDBNull(rsTestate.Fields("CodIVA4").Value) Then
+                    If CodiceIVADaconsiderare(rsTestate.Fields("CodIVA4").Value) = True Then
 
-                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile4").Value)
-                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta4").Value)
+                        Imponibile = Imponibile + CLng(rsTestate.Fields("Imponibile4").Value)
+                        Imposta = Imposta + CLng(rsTestate.Fields("Imposta4").Value)
                     End If
                 End If
 
                 '//// RIGO5  
-                If Not IsDBNull(rsClientiFornitori.Fields("CodIVA5").Value) Then
-                    If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA5").Value) = True Then
+                If Not IsDBNull(rsTestate.Fields("CodIVA5").Value) Then
+                    If CodiceIVADaconsiderare(rsTestate.Fields("CodIVA5").Value) = True Then
 
-                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile5").Value)
-                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta5").Value)
+                        Imponibile = Imponibile + CLng(rsTestate.Fields("Imponibile5").Value)
+                        Imposta = Imposta + CLng(rsTestate.Fields("Imposta5").Value)
                     End If
                 End If
 
@@ -1530,9 +1530,9 @@ GestisciError:
                 Dato(2) = ""
 
                 'DATA FATTURA
-                If Not IsDBNull(rsClientiFornitori.Fields("DataFattura").Value) Then Dato(3) = FormatDateTime(rsClientiFornitori.Fields("DataFattura").Value)
+                If Not IsDBNull(rsTestate.Fields("DataFattura").Value) Then Dato(3) = FormatDateTime(rsTestate.Fields("DataFattura").Value)
                 'DATA OPERAZIONE
-                If Not IsDBNull(rsClientiFornitori.Fields("DataOperazione").Value) Then Dato(4) = FormatDateTime(rsClientiFornitori.Fields("DataOperazione").Value)
+                If Not IsDBNull(rsTestate.Fields("DataOperazione").Value) Then Dato(4) = FormatDateTime(rsTestate.Fields("DataOperazione").Value)
 
                 Dato(5) = ""
                 Dato(6) = ""
@@ -1545,7 +1545,7 @@ GestisciError:
                 ' The log here tests only the partita IVA, since no codice fiscale is read for
                 ' suppliers.
                 If Trim(PIVA) = "" Then
-                    CreaLog("FR-Fatture ricevute: La reg. N. " & CStr(rsClientiFornitori.Fields("NTestata").Value) & "  del  " & Dato(4) & " con codice anagrafico " & rsClientiFornitori.Fields("RAGIONESOCIALE").Value & " non ha partita iva.")
+                    CreaLog("FR-Fatture ricevute: La reg. N. " & CStr(rsTestate.Fields("NTestata").Value) & "  del  " & Dato(4) & " con codice anagrafico " & rsTestate.Fields("RAGIONESOCIALE").Value & " non ha partita iva.")
                 End If
 
                 frmModello.AggiungiRiga(rptc, False, Dato(1), Dato(2), Dato(3), Dato(4), Dato(5), Dato(6), Dato(7), Dato(8), Dato(9))
@@ -1554,55 +1554,55 @@ GestisciError:
             Else
                 ' Foreign suppliers reach this branch. Those whose state has the BL or IntraUE
                 ' flag get no FR row.
-                If AnaEsteraBL_o_Intra(rsClientiFornitori.Fields("CODICEANA").Value, "F") = False Then
-                    PIVA = PIVAAna(rsClientiFornitori.Fields("CODICEANA").Value, "F")
+                If AnaEsteraBL_o_Intra(rsTestate.Fields("CODICEANA").Value, "F") = False Then
+                    PIVA = PIVAAna(rsTestate.Fields("CODICEANA").Value, "F")
 
                     'Calcolo Imponibile e imposta 
                     Imponibile = 0
                     Imposta = 0
 
                     '//// RIGO1
-                    If Not IsDBNull(rsClientiFornitori.Fields("CodIVA1").Value) Then
-                        If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA1").Value) = True Then
+                    If Not IsDBNull(rsTestate.Fields("CodIVA1").Value) Then
+                        If CodiceIVADaconsiderare(rsTestate.Fields("CodIVA1").Value) = True Then
 
-                            Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile1").Value)
-                            Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta1").Value)
+                            Imponibile = Imponibile + CLng(rsTestate.Fields("Imponibile1").Value)
+                            Imposta = Imposta + CLng(rsTestate.Fields("Imposta1").Value)
                         End If
                     End If
 
                     '//// RIGO2  
-                    If Not IsDBNull(rsClientiFornitori.Fields("CodIVA2").Value) Then
-                        If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA2").Value) = True Then
+                    If Not IsDBNull(rsTestate.Fields("CodIVA2").Value) Then
+                        If CodiceIVADaconsiderare(rsTestate.Fields("CodIVA2").Value) = True Then
 
-                            Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile2").Value)
-                            Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta2").Value)
+                            Imponibile = Imponibile + CLng(rsTestate.Fields("Imponibile2").Value)
+                            Imposta = Imposta + CLng(rsTestate.Fields("Imposta2").Value)
                         End If
                     End If
 
                     '//// RIGO3  
-                    If Not IsDBNull(rsClientiFornitori.Fields("CodIVA3").Value) Then
-                        If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA3").Value) = True Then
+                    If Not IsDBNull(rsTestate.Fields("CodIVA3").Value) Then
+                        If CodiceIVADaconsiderare(rsTestate.Fields("CodIVA3").Value) = True Then
 
-                            Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile3").Value)
-                            Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta3").Value)
+                            Imponibile = Imponibile + CLng(rsTestate.Fields("Imponibile3").Value)
+                            Imposta = Imposta + CLng(rsTestate.Fields("Imposta3").Value)
                         End If
                     End If
 
                     '//// RIGO4  
-                    If Not IsDBNull(rsClientiFornitori.Fields("CodIVA4").Value) Then
-                        If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA4").Value) = True Then
+                    If Not IsDBNull(rsTestate.Fields("CodIVA4").Value) Then
+                        If CodiceIVADaconsiderare(rsTestate.Fields("CodIVA4").Value) = True Then
 
-                            Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile4").Value)
-                            Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta4").Value)
+                            Imponibile = Imponibile + CLng(rsTestate.Fields("Imponibile4").Value)
+                            Imposta = Imposta + CLng(rsTestate.Fields("Imposta4").Value)
                         End If
                     End If
 
                     '//// RIGO5  
-                    If Not IsDBNull(rsClientiFornitori.Fields("CodIVA5").Value) Then
-                        If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA5").Value) = True Then
+                    If Not IsDBNull(rsTestate.Fields("CodIVA5").Value) Then
+                        If CodiceIVADaconsiderare(rsTestate.Fields("CodIVA5").Value) = True Then
 
-                            Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile5").Value)
-                            Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta5").Value)
+                            Imponibile = Imponibile + CLng(rsTestate.Fields("Imponibile5").Value)
+                            Imposta = Imposta + CLng(rsTestate.Fields("Imposta5").Value)
                         End If
                     End If
 
@@ -1610,9 +1610,9 @@ GestisciError:
                     Dato(2) = ""
 
                     'DATA FATTURA
-                    If Not IsDBNull(rsClientiFornitori.Fields("datafattura").Value) Then Dato(3) = FormatDateTime(rsClientiFornitori.Fields("datafattura").Value)
+                    If Not IsDBNull(rsTestate.Fields("datafattura").Value) Then Dato(3) = FormatDateTime(rsTestate.Fields("datafattura").Value)
                     'DATA OPERAZIONE
-                    If Not IsDBNull(rsClientiFornitori.Fields("DataOperazione").Value) Then Dato(4) = FormatDateTime(rsClientiFornitori.Fields("DataOperazione").Value)
+                    If Not IsDBNull(rsTestate.Fields("DataOperazione").Value) Then Dato(4) = FormatDateTime(rsTestate.Fields("DataOperazione").Value)
 
                     Dato(5) = ""
                     Dato(6) = ""
@@ -1622,7 +1622,7 @@ GestisciError:
                     Dato(9) = VBL(TogliSpazi(Imposta), 9)
 
                     If Trim(PIVA) = "" Then
-                        CreaLog("FR-Fatture ricevute: La reg. N. " & CStr(rsClientiFornitori.Fields("NTestata").Value) & "  del  " & Dato(4) & " con codice anagrafico " & rsClientiFornitori.Fields("RAGIONESOCIALE").Value & " non ha partita iva.")
+                        CreaLog("FR-Fatture ricevute: La reg. N. " & CStr(rsTestate.Fields("NTestata").Value) & "  del  " & Dato(4) & " con codice anagrafico " & rsTestate.Fields("RAGIONESOCIALE").Value & " non ha partita iva.")
                     End If
 
                     frmModello.AggiungiRiga(rptc, False, Dato(1), Dato(2), Dato(3), Dato(4), Dato(5), Dato(6), Dato(7), Dato(8), Dato(9))
@@ -1633,9 +1633,9 @@ GestisciError:
             ' The bar advances for every document, whichever branch handled it.
             frmModello.pgbTempo.Value = frmModello.pgbTempo.Value + 1
 
-            rsClientiFornitori.MoveNext()
+            rsTestate.MoveNext()
         End While
-        rsClientiFornitori.Close()
+        rsTestate.Close()
         System.Windows.Forms.Application.DoEvents()
 
         Call frmModello.CalcolaTotali(rptc)
@@ -1645,29 +1645,29 @@ GestisciError:
 
         '// *********** NOTE CREDITO EMESSE ***********
         '// Carico le note emesse
-        rsClientiFornitori.Open("SELECT * FROM TESTATEDOC WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAFATTURA)=" & AnnoDAimportare & " AND TIPODOC='2'", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
+        rsTestate.Open("SELECT * FROM TESTATEDOC WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAFATTURA)=" & AnnoDAimportare & " AND TIPODOC='2'", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
-        If rsClientiFornitori.EOF = False Then
+        If rsTestate.EOF = False Then
             '// NUMERO RECORD MOLTO PICCOLO
-            rsClientiFornitori.MoveLast()
-            rsClientiFornitori.MoveFirst()
-            frmModello.pgbTempo.Maximum = rsClientiFornitori.RecordCount + 1
+            rsTestate.MoveLast()
+            rsTestate.MoveFirst()
+            frmModello.pgbTempo.Maximum = rsTestate.RecordCount + 1
             frmModello.pgbTempo.Value = frmModello.pgbTempo.Minimum
         End If
 
         ' NE reads type '2' sales documents of domestic customers. The amounts are summed as
         ' stored in the five lines.
-        While rsClientiFornitori.EOF = False
+        While rsTestate.EOF = False
 
             '// CONTROLLA SE IL CLIENTE E' ESTERO
-            If AnaEstera(rsClientiFornitori.Fields("codiceana").Value, "C") = False Then
+            If AnaEstera(rsTestate.Fields("codiceana").Value, "C") = False Then
                 Call SvuotaDato()
                 'Carico i campi dei dati
-                PIVA = PIVAAna(rsClientiFornitori.Fields("codiceana").Value, "C")
+                PIVA = PIVAAna(rsTestate.Fields("codiceana").Value, "C")
 
                 CFA = ""
                 If PIVA = "" Then
-                    CFA = CFAAna(rsClientiFornitori.Fields("codiceana").Value, "C")
+                    CFA = CFAAna(rsTestate.Fields("codiceana").Value, "C")
                 End If
 
                 'Calcolo Imponibile e imposta 
@@ -1675,56 +1675,56 @@ GestisciError:
                 Imposta = 0
 
                 '//// RIGO1
-                If Not IsDBNull(rsClientiFornitori.Fields("CodIVA1").Value) Then
-                    If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA1").Value) = True Then
+                If Not IsDBNull(rsTestate.Fields("CodIVA1").Value) Then
+                    If CodiceIVADaconsiderare(rsTestate.Fields("CodIVA1").Value) = True Then
 
-                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile1").Value)
-                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta1").Value)
+                        Imponibile = Imponibile + CLng(rsTestate.Fields("Imponibile1").Value)
+                        Imposta = Imposta + CLng(rsTestate.Fields("Imposta1").Value)
                     End If
                 End If
 
                 '//// RIGO2  
-                If Not IsDBNull(rsClientiFornitori.Fields("CodIVA2").Value) Then
-                    If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA2").Value) = True Then
+                If Not IsDBNull(rsTestate.Fields("CodIVA2").Value) Then
+                    If CodiceIVADaconsiderare(rsTestate.Fields("CodIVA2").Value) = True Then
 
-                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile2").Value)
-                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta2").Value)
+                        Imponibile = Imponibile + CLng(rsTestate.Fields("Imponibile2").Value)
+                        Imposta = Imposta + CLng(rsTestate.Fields("Imposta2").Value)
                     End If
                 End If
 
                 '//// RIGO3  
-                If Not IsDBNull(rsClientiFornitori.Fields("CodIVA3").Value) Then
-                    If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA3").Value) = True Then
+                If Not IsDBNull(rsTestate.Fields("CodIVA3").Value) Then
+                    If CodiceIVADaconsiderare(rsTestate.Fields("CodIVA3").Value) = True Then
 
-                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile3").Value)
-                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta3").Value)
+                        Imponibile = Imponibile + CLng(rsTestate.Fields("Imponibile3").Value)
+                        Imposta = Imposta + CLng(rsTestate.Fields("Imposta3").Value)
                     End If
                 End If
 
                 '//// RIGO4  
-                If Not IsDBNull(rsClientiFornitori.Fields("CodIVA4").Value) Then
-                    If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA4").Value) = True Then
+                If Not IsDBNull(rsTestate.Fields("CodIVA4").Value) Then
+                    If CodiceIVADaconsiderare(rsTestate.Fields("CodIVA4").Value) = True Then
 
-                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile4").Value)
-                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta4").Value)
+                        Imponibile = Imponibile + CLng(rsTestate.Fields("Imponibile4").Value)
+                        Imposta = Imposta + CLng(rsTestate.Fields("Imposta4").Value)
                     End If
                 End If
 
                 '//// RIGO5  
-                If Not IsDBNull(rsClientiFornitori.Fields("CodIVA5").Value) Then
-                    If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA5").Value) = True Then
+                If Not IsDBNull(rsTestate.Fields("CodIVA5").Value) Then
+                    If CodiceIVADaconsiderare(rsTestate.Fields("CodIVA5").Value) = True Then
 
-                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile5").Value)
-                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta5").Value)
+                        Imponibile = Imponibile + CLng(rsTestate.Fields("Imponibile5").Value)
+                        Imposta = Imposta + CLng(rsTestate.Fields("Imposta5").Value)
                     End If
                 End If
 
                 Dato(1) = VBL(TogliSpazi(PIVA), 11)
 
                 Dato(2) = UCase(VBL(TogliSpazi(CFA), 16))
-                If Not IsDBNull(rsClientiFornitori.Fields("datafattura").Value) Then Dato(3) = FormatDateTime(rsClientiFornitori.Fields("datafattura").Value)
-                If Not IsDBNull(rsClientiFornitori.Fields("datafattura").Value) Then Dato(4) = FormatDateTime(rsClientiFornitori.Fields("datafattura").Value)
-                If Not IsDBNull(rsClientiFornitori.Fields("NUMEROFATTURA").Value) Then Dato(5) = VBL(rsClientiFornitori.Fields("NUMEROFATTURA").Value, 10)
+                If Not IsDBNull(rsTestate.Fields("datafattura").Value) Then Dato(3) = FormatDateTime(rsTestate.Fields("datafattura").Value)
+                If Not IsDBNull(rsTestate.Fields("datafattura").Value) Then Dato(4) = FormatDateTime(rsTestate.Fields("datafattura").Value)
+                If Not IsDBNull(rsTestate.Fields("NUMEROFATTURA").Value) Then Dato(5) = VBL(rsTestate.Fields("NUMEROFATTURA").Value, 10)
                 ' Slots 3 and 4 both hold the note date and slot 5 the number, cut to 10. Seven
                 ' values are passed to the grid.
                 Dato(6) = VBL(TogliSpazi(Imponibile), 9)
@@ -1732,17 +1732,17 @@ GestisciError:
 
 
                 If Trim(CFA & PIVA) = "" Then
-                    CreaLog("NE-Note variazione emesse: La reg. N. " & CStr(rsClientiFornitori.Fields("NTestata").Value) & " doc. n." & Dato(5) & " del  " & Dato(3) & " con codice anagrafico " & rsClientiFornitori.Fields("RAGIONESOCIALE").Value & " non ha ne partita iva ne codice fiscale")
+                    CreaLog("NE-Note variazione emesse: La reg. N. " & CStr(rsTestate.Fields("NTestata").Value) & " doc. n." & Dato(5) & " del  " & Dato(3) & " con codice anagrafico " & rsTestate.Fields("RAGIONESOCIALE").Value & " non ha ne partita iva ne codice fiscale")
                 End If
 
                 frmModello.AggiungiRiga(rptc, False, Dato(1), Dato(2), Dato(3), Dato(4), Dato(5), Dato(6), Dato(7))
                 System.Windows.Forms.Application.DoEvents()
             End If
             frmModello.pgbTempo.Value = frmModello.pgbTempo.Value + 1
-            rsClientiFornitori.MoveNext()
+            rsTestate.MoveNext()
         End While
         'Chiudo il Recordset
-        rsClientiFornitori.Close()
+        rsTestate.Close()
         System.Windows.Forms.Application.DoEvents()
         Call frmModello.CalcolaTotali(rptc)
 
@@ -1751,71 +1751,71 @@ GestisciError:
 
         '// *********** NOTE CREDITO RICEVUTE ***********
         '// Carico le note ricevute
-        rsClientiFornitori.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)='" & AnnoDAimportare & "' AND TIPODOC='N'", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
+        rsTestate.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)='" & AnnoDAimportare & "' AND TIPODOC='N'", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
-        If rsClientiFornitori.EOF = False Then
+        If rsTestate.EOF = False Then
             '// NUMERO RECORD MOLTO PICCOLO
-            rsClientiFornitori.MoveLast()
-            rsClientiFornitori.MoveFirst()
-            frmModello.pgbTempo.Maximum = rsClientiFornitori.RecordCount + 1
+            rsTestate.MoveLast()
+            rsTestate.MoveFirst()
+            frmModello.pgbTempo.Maximum = rsTestate.RecordCount + 1
             frmModello.pgbTempo.Value = frmModello.pgbTempo.Minimum
         End If
 
 
         ' NR reads type 'N' purchase documents by operation year, for domestic suppliers only.
-        While rsClientiFornitori.EOF = False
+        While rsTestate.EOF = False
 
             '// CONTROLLA SE IL FORNITORE E' ESTERO
-            If AnaEstera(rsClientiFornitori.Fields("codiceana").Value, "F") = False Then
+            If AnaEstera(rsTestate.Fields("codiceana").Value, "F") = False Then
                 Call SvuotaDato()
-                PIVA = PIVAAna(rsClientiFornitori.Fields("codiceana").Value, "F")
+                PIVA = PIVAAna(rsTestate.Fields("codiceana").Value, "F")
 
                 'Calcolo Imponibile e imposta 
                 Imponibile = 0
                 Imposta = 0
 
                 '//// RIGO1
-                If Not IsDBNull(rsClientiFornitori.Fields("CodIVA1").Value) Then
-                    If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA1").Value) = True Then
+                If Not IsDBNull(rsTestate.Fields("CodIVA1").Value) Then
+                    If CodiceIVADaconsiderare(rsTestate.Fields("CodIVA1").Value) = True Then
 
-                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile1").Value)
-                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta1").Value)
+                        Imponibile = Imponibile + CLng(rsTestate.Fields("Imponibile1").Value)
+                        Imposta = Imposta + CLng(rsTestate.Fields("Imposta1").Value)
                     End If
                 End If
 
                 '//// RIGO2  
-                If Not IsDBNull(rsClientiFornitori.Fields("CodIVA2").Value) Then
-                    If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA2").Value) = True Then
+                If Not IsDBNull(rsTestate.Fields("CodIVA2").Value) Then
+                    If CodiceIVADaconsiderare(rsTestate.Fields("CodIVA2").Value) = True Then
 
-                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile2").Value)
-                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta2").Value)
+                        Imponibile = Imponibile + CLng(rsTestate.Fields("Imponibile2").Value)
+                        Imposta = Imposta + CLng(rsTestate.Fields("Imposta2").Value)
                     End If
                 End If
 
                 '//// RIGO3  
-                If Not IsDBNull(rsClientiFornitori.Fields("CodIVA3").Value) Then
-                    If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA3").Value) = True Then
+                If Not IsDBNull(rsTestate.Fields("CodIVA3").Value) Then
+                    If CodiceIVADaconsiderare(rsTestate.Fields("CodIVA3").Value) = True Then
 
-                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile3").Value)
-                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta3").Value)
+                        Imponibile = Imponibile + CLng(rsTestate.Fields("Imponibile3").Value)
+                        Imposta = Imposta + CLng(rsTestate.Fields("Imposta3").Value)
                     End If
                 End If
 
                 '//// RIGO4  
-                If Not IsDBNull(rsClientiFornitori.Fields("CodIVA4").Value) Then
-                    If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA4").Value) = True Then
+                If Not IsDBNull(rsTestate.Fields("CodIVA4").Value) Then
+                    If CodiceIVADaconsiderare(rsTestate.Fields("CodIVA4").Value) = True Then
 
-                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile4").Value)
-                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta4").Value)
+                        Imponibile = Imponibile + CLng(rsTestate.Fields("Imponibile4").Value)
+                        Imposta = Imposta + CLng(rsTestate.Fields("Imposta4").Value)
                     End If
                 End If
 
                 '//// RIGO5  
-                If Not IsDBNull(rsClientiFornitori.Fields("CodIVA5").Value) Then
-                    If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA5").Value) = True Then
+                If Not IsDBNull(rsTestate.Fields("CodIVA5").Value) Then
+                    If CodiceIVADaconsiderare(rsTestate.Fields("CodIVA5").Value) = True Then
 
-                        Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile5").Value)
-                        Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta5").Value)
+                        Imponibile = Imponibile + CLng(rsTestate.Fields("Imponibile5").Value)
+                        Imposta = Imposta + CLng(rsTestate.Fields("Imposta5").Value)
                     End If
                 End If
 
@@ -1824,16 +1824,16 @@ GestisciError:
                 Dato(1) = VBL(TogliSpazi(PIVA), 11)
 
                 'DATA FATTURA
-                If Not IsDBNull(rsClientiFornitori.Fields("datafattura").Value) Then Dato(2) = FormatDateTime(rsClientiFornitori.Fields("datafattura").Value)
+                If Not IsDBNull(rsTestate.Fields("datafattura").Value) Then Dato(2) = FormatDateTime(rsTestate.Fields("datafattura").Value)
                 'DATA OPERAZIONE
-                If Not IsDBNull(rsClientiFornitori.Fields("DataOperazione").Value) Then Dato(3) = FormatDateTime(rsClientiFornitori.Fields("DataOperazione").Value)
+                If Not IsDBNull(rsTestate.Fields("DataOperazione").Value) Then Dato(3) = FormatDateTime(rsTestate.Fields("DataOperazione").Value)
 
                 Dato(4) = VBL(TogliSpazi(Imponibile), 9)
                 Dato(5) = VBL(TogliSpazi(Imposta), 9)
 
 
                 If Trim(PIVA) = "" Then
-                    CreaLog("NR-Note variazione ricevute: La reg. N. " & CStr(rsClientiFornitori.Fields("NTestata").Value) & "  del  " & Dato(2) & " con codice anagrafico " & rsClientiFornitori.Fields("RAGIONESOCIALE").Value & " non ha partita iva.")
+                    CreaLog("NR-Note variazione ricevute: La reg. N. " & CStr(rsTestate.Fields("NTestata").Value) & "  del  " & Dato(2) & " con codice anagrafico " & rsTestate.Fields("RAGIONESOCIALE").Value & " non ha partita iva.")
                 End If
 
                 frmModello.AggiungiRiga(rptc, False, Dato(1), Dato(2), Dato(3), Dato(4), Dato(5))
@@ -1844,9 +1844,9 @@ GestisciError:
                 frmModello.pgbTempo.Value = frmModello.pgbTempo.Value + 1
             End If
 
-            rsClientiFornitori.MoveNext()
+            rsTestate.MoveNext()
         End While
-        rsClientiFornitori.Close()
+        rsTestate.Close()
         System.Windows.Forms.Application.DoEvents()
 
         Call frmModello.CalcolaTotali(rptc)
@@ -1856,13 +1856,13 @@ GestisciError:
         rptc = frmModello.rptcFN
 
         '// Carico le fatture emesse
-        rsClientiFornitori.Open("SELECT * FROM TESTATEDOC WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAFATTURA)=" & AnnoDAimportare & " AND (TIPODOC='1' OR TIPODOC='4'  OR TIPODOC='7'  OR TIPODOC='8')", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
+        rsTestate.Open("SELECT * FROM TESTATEDOC WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAFATTURA)=" & AnnoDAimportare & " AND (TIPODOC='1' OR TIPODOC='4'  OR TIPODOC='7'  OR TIPODOC='8')", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
-        If rsClientiFornitori.EOF = False Then
+        If rsTestate.EOF = False Then
             '// NUMERO RECORD MOLTO PICCOLO
-            rsClientiFornitori.MoveLast()
-            rsClientiFornitori.MoveFirst()
-            frmModello.pgbTempo.Maximum = rsClientiFornitori.RecordCount + 1
+            rsTestate.MoveLast()
+            rsTestate.MoveFirst()
+            frmModello.pgbTempo.Maximum = rsTestate.RecordCount + 1
             frmModello.pgbTempo.Value = frmModello.pgbTempo.Minimum
         End If
 
@@ -1870,25 +1870,25 @@ GestisciError:
 
         ' FN rereads the FE document set and keeps only foreign customers whose state has neither
         ' the BL nor the IntraUE flag.
-        While rsClientiFornitori.EOF = False
+        While rsTestate.EOF = False
             '// CONTROLLA SE IL CLIENTE E' ESTERO
-            If AnaEstera(rsClientiFornitori.Fields("codiceana").Value, "C") = True Then
+            If AnaEstera(rsTestate.Fields("codiceana").Value, "C") = True Then
                 'CONTROLLA SE IL CLIENTE E' INTRA O BL
-                If AnaEsteraBL_o_Intra(rsClientiFornitori.Fields("codiceana").Value, "C") = False Then
+                If AnaEsteraBL_o_Intra(rsTestate.Fields("codiceana").Value, "C") = False Then
                     Call SvuotaDato()
 
                     RSCLIENTIFN = New ADODB.Recordset
 
-                    RSCLIENTIFN.Open("SELECT * FROM CLIENTI WHERE CodiceAna=" & rsClientiFornitori.Fields("codiceana").Value & "", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
+                    RSCLIENTIFN.Open("SELECT * FROM CLIENTI WHERE CodiceAna=" & rsTestate.Fields("codiceana").Value & "", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
                     ' Without a CLIENTI record the document is dropped entirely; it is not added
                     ' with empty registry slots. The same holds for FORNITORI in the SE section.
                     If RSCLIENTIFN.EOF = False Then
-                        PIVA = PIVAAna(rsClientiFornitori.Fields("codiceana").Value, "C")
+                        PIVA = PIVAAna(rsTestate.Fields("codiceana").Value, "C")
 
                         CFA = ""
                         If PIVA = "" Then
-                            CFA = CFAAna(rsClientiFornitori.Fields("codiceana").Value, "C")
+                            CFA = CFAAna(rsTestate.Fields("codiceana").Value, "C")
                         End If
 
                         'Calcolo Imponibile e imposta 
@@ -1896,42 +1896,42 @@ GestisciError:
                         Imposta = 0
 
                         '//// RIGO1
-                        If Not IsDBNull(rsClientiFornitori.Fields("CodIVA1").Value) Then
-                            If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA1").Value) = True Then
-                                Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile1").Value)
-                                Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta1").Value)
+                        If Not IsDBNull(rsTestate.Fields("CodIVA1").Value) Then
+                            If CodiceIVADaconsiderare(rsTestate.Fields("CodIVA1").Value) = True Then
+                                Imponibile = Imponibile + CLng(rsTestate.Fields("Imponibile1").Value)
+                                Imposta = Imposta + CLng(rsTestate.Fields("Imposta1").Value)
                             End If
                         End If
 
                         '//// RIGO2  
-                        If Not IsDBNull(rsClientiFornitori.Fields("CodIVA2").Value) Then
-                            If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA2").Value) = True Then
-                                Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile2").Value)
-                                Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta2").Value)
+                        If Not IsDBNull(rsTestate.Fields("CodIVA2").Value) Then
+                            If CodiceIVADaconsiderare(rsTestate.Fields("CodIVA2").Value) = True Then
+                                Imponibile = Imponibile + CLng(rsTestate.Fields("Imponibile2").Value)
+                                Imposta = Imposta + CLng(rsTestate.Fields("Imposta2").Value)
                             End If
                         End If
 
                         '//// RIGO3  
-                        If Not IsDBNull(rsClientiFornitori.Fields("CodIVA3").Value) Then
-                            If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA3").Value) = True Then
-                                Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile3").Value)
-                                Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta3").Value)
+                        If Not IsDBNull(rsTestate.Fields("CodIVA3").Value) Then
+                            If CodiceIVADaconsiderare(rsTestate.Fields("CodIVA3").Value) = True Then
+                                Imponibile = Imponibile + CLng(rsTestate.Fields("Imponibile3").Value)
+                                Imposta = Imposta + CLng(rsTestate.Fields("Imposta3").Value)
                             End If
                         End If
 
                         '//// RIGO4  
-                        If Not IsDBNull(rsClientiFornitori.Fields("CodIVA4").Value) Then
-                            If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA4").Value) = True Then
-                                Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile4").Value)
-                                Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta4").Value)
+                        If Not IsDBNull(rsTestate.Fields("CodIVA4").Value) Then
+                            If CodiceIVADaconsiderare(rsTestate.Fields("CodIVA4").Value) = True Then
+                                Imponibile = Imponibile + CLng(rsTestate.Fields("Imponibile4").Value)
+                                Imposta = Imposta + CLng(rsTestate.Fields("Imposta4").Value)
                             End If
                         End If
 
                         '//// RIGO5  
-                        If Not IsDBNull(rsClientiFornitori.Fields("CodIVA5").Value) Then
-                            If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA5").Value) = True Then
-                                Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile5").Value)
-                                Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta5").Value)
+                        If Not IsDBNull(rsTestate.Fields("CodIVA5").Value) Then
+                            If CodiceIVADaconsiderare(rsTestate.Fields("CodIVA5").Value) = True Then
+                                Imponibile = Imponibile + CLng(rsTestate.Fields("Imponibile5").Value)
+                                Imposta = Imposta + CLng(rsTestate.Fields("Imposta5").Value)
                             End If
                         End If
 
@@ -1947,14 +1947,14 @@ GestisciError:
                         If Not IsDBNull(RSCLIENTIFN.Fields("NumeroCivico").Value) Then Dato(10) = VBL(Dato(10) & " " & RSCLIENTIFN.Fields("NumeroCivico").Value, 40)
 
                         'DATA FATTURA
-                        If Not IsDBNull(rsClientiFornitori.Fields("datafattura").Value) Then Dato(11) = FormatDateTime(rsClientiFornitori.Fields("datafattura").Value)
-                        If Not IsDBNull(rsClientiFornitori.Fields("datafattura").Value) Then Dato(12) = FormatDateTime(rsClientiFornitori.Fields("datafattura").Value)
+                        If Not IsDBNull(rsTestate.Fields("datafattura").Value) Then Dato(11) = FormatDateTime(rsTestate.Fields("datafattura").Value)
+                        If Not IsDBNull(rsTestate.Fields("datafattura").Value) Then Dato(12) = FormatDateTime(rsTestate.Fields("datafattura").Value)
                         ' Slots 11 and 12 receive the same date. When the date is present, slot 11
                         ' is cleared so the date survives only in slot 12. When it is NULL, both
                         ' stay empty.
                         If Trim(Dato(12)) <> "" Then Dato(11) = ""
                         'NUMERO FATTURA
-                        If Not IsDBNull(rsClientiFornitori.Fields("numerofattura").Value) Then Dato(13) = VBL(rsClientiFornitori.Fields("numerofattura").Value, 10)
+                        If Not IsDBNull(rsTestate.Fields("numerofattura").Value) Then Dato(13) = VBL(rsTestate.Fields("numerofattura").Value, 10)
                         Dato(14) = ""
 
                         'Esportare gli elementi di FN
@@ -1970,9 +1970,9 @@ GestisciError:
                 End If
             End If
             frmModello.pgbTempo.Value = frmModello.pgbTempo.Value + 1
-            rsClientiFornitori.MoveNext()
+            rsTestate.MoveNext()
         End While
-        rsClientiFornitori.Close()
+        rsTestate.Close()
 
         '*************************************************************
         '// GRUPPO 3 DATI DELLE SERVIZI PRESTATI IN AMBITO SANITARIO (SE)
@@ -1983,35 +1983,35 @@ GestisciError:
         rptc = frmModello.rptcSE
 
         '// CARICO LE NOTE DI CREDITO RICEVUTE
-        rsClientiFornitori.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)='" & AnnoDAimportare & "' AND TIPODOC='N'", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
+        rsTestate.Open("SELECT * FROM TESTATEDOCACQ WHERE CODICEAZ=" & CodAnaAzienda & " AND YEAR(DATAOPERAZIONE)='" & AnnoDAimportare & "' AND TIPODOC='N'", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
-        If rsClientiFornitori.EOF = False Then
+        If rsTestate.EOF = False Then
             '// NUMERO RECORD MOLTO PICCOLO
-            rsClientiFornitori.MoveLast()
-            rsClientiFornitori.MoveFirst()
-            frmModello.pgbTempo.Maximum = rsClientiFornitori.RecordCount + 1
+            rsTestate.MoveLast()
+            rsTestate.MoveFirst()
+            frmModello.pgbTempo.Maximum = rsTestate.RecordCount + 1
             frmModello.pgbTempo.Value = frmModello.pgbTempo.Minimum
         End If
 
         ' SE reads received notes, type 'N', of foreign suppliers whose state has neither flag.
         ' Registry data comes from FORNITORI.
-        While rsClientiFornitori.EOF = False
+        While rsTestate.EOF = False
             ' '//SE E' UN FORNITORE ESTERO
-            If AnaEstera(rsClientiFornitori.Fields("codiceana").Value, "F") = True Then
+            If AnaEstera(rsTestate.Fields("codiceana").Value, "F") = True Then
                 'CONTROLLA SE IL FORNITORE E' INTRA O BL
-                If AnaEsteraBL_o_Intra(rsClientiFornitori.Fields("codiceana").Value, "F") = False Then
+                If AnaEsteraBL_o_Intra(rsTestate.Fields("codiceana").Value, "F") = False Then
                     Call SvuotaDato()
 
                     RSCLIENTIFN = New ADODB.Recordset
 
-                    RSCLIENTIFN.Open("SELECT * FROM FORNITORI WHERE CodiceAna=" & rsClientiFornitori.Fields("codiceana").Value & "", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
+                    RSCLIENTIFN.Open("SELECT * FROM FORNITORI WHERE CodiceAna=" & rsTestate.Fields("codiceana").Value & "", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
                     If RSCLIENTIFN.EOF = False Then
-                        PIVA = PIVAAna(rsClientiFornitori.Fields("codiceana").Value, "F")
+                        PIVA = PIVAAna(rsTestate.Fields("codiceana").Value, "F")
 
                         CFA = ""
                         If PIVA = "" Then
-                            CFA = CFAAna(rsClientiFornitori.Fields("codiceana").Value, "F")
+                            CFA = CFAAna(rsTestate.Fields("codiceana").Value, "F")
                         End If
 
                         'Calcolo Imponibile e imposta 
@@ -2019,42 +2019,42 @@ GestisciError:
                         Imposta = 0
 
                         '//// RIGO1
-                        If Not IsDBNull(rsClientiFornitori.Fields("CodIVA1").Value) Then
-                            If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA1").Value) = True Then
-                                Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile1").Value)
-                                Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta1").Value)
+                        If Not IsDBNull(rsTestate.Fields("CodIVA1").Value) Then
+                            If CodiceIVADaconsiderare(rsTestate.Fields("CodIVA1").Value) = True Then
+                                Imponibile = Imponibile + CLng(rsTestate.Fields("Imponibile1").Value)
+                                Imposta = Imposta + CLng(rsTestate.Fields("Imposta1").Value)
                             End If
                         End If
 
                         '//// RIGO2  
-                        If Not IsDBNull(rsClientiFornitori.Fields("CodIVA2").Value) Then
-                            If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA2").Value) = True Then
-                                Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile2").Value)
-                                Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta2").Value)
+                        If Not IsDBNull(rsTestate.Fields("CodIVA2").Value) Then
+                            If CodiceIVADaconsiderare(rsTestate.Fields("CodIVA2").Value) = True Then
+                                Imponibile = Imponibile + CLng(rsTestate.Fields("Imponibile2").Value)
+                                Imposta = Imposta + CLng(rsTestate.Fields("Imposta2").Value)
                             End If
                         End If
 
                         '//// RIGO3  
-                        If Not IsDBNull(rsClientiFornitori.Fields("CodIVA3").Value) Then
-                            If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA3").Value) = True Then
-                                Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile3").Value)
-                                Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta3").Value)
+                        If Not IsDBNull(rsTestate.Fields("CodIVA3").Value) Then
+                            If CodiceIVADaconsiderare(rsTestate.Fields("CodIVA3").Value) = True Then
+                                Imponibile = Imponibile + CLng(rsTestate.Fields("Imponibile3").Value)
+                                Imposta = Imposta + CLng(rsTestate.Fields("Imposta3").Value)
                             End If
                         End If
 
                         '//// RIGO4  
-                        If Not IsDBNull(rsClientiFornitori.Fields("CodIVA4").Value) Then
-                            If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA4").Value) = True Then
-                                Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile4").Value)
-                                Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta4").Value)
+                        If Not IsDBNull(rsTestate.Fields("CodIVA4").Value) Then
+                            If CodiceIVADaconsiderare(rsTestate.Fields("CodIVA4").Value) = True Then
+                                Imponibile = Imponibile + CLng(rsTestate.Fields("Imponibile4").Value)
+                                Imposta = Imposta + CLng(rsTestate.Fields("Imposta4").Value)
                             End If
                         End If
 
                         '//// RIGO5  
-                        If Not IsDBNull(rsClientiFornitori.Fields("CodIVA5").Value) Then
-                            If CodiceIVADaconsiderare(rsClientiFornitori.Fields("CodIVA5").Value) = True Then
-                                Imponibile = Imponibile + CLng(rsClientiFornitori.Fields("Imponibile5").Value)
-                                Imposta = Imposta + CLng(rsClientiFornitori.Fields("Imposta5").Value)
+                        If Not IsDBNull(rsTestate.Fields("CodIVA5").Value) Then
+                            If CodiceIVADaconsiderare(rsTestate.Fields("CodIVA5").Value) = True Then
+                                Imponibile = Imponibile + CLng(rsTestate.Fields("Imponibile5").Value)
+                                Imposta = Imposta + CLng(rsTestate.Fields("Imposta5").Value)
                             End If
                         End If
 
@@ -2082,12 +2082,12 @@ GestisciError:
                         End If
 
                         'DATA FATTURA
-                        If Not IsDBNull(rsClientiFornitori.Fields("datafattura").Value) Then Dato(12) = FormatDateTime(rsClientiFornitori.Fields("datafattura").Value)
+                        If Not IsDBNull(rsTestate.Fields("datafattura").Value) Then Dato(12) = FormatDateTime(rsTestate.Fields("datafattura").Value)
                         'DATAOPERAZIONE
-                        If Not IsDBNull(rsClientiFornitori.Fields("DataOperazione").Value) Then Dato(13) = FormatDateTime(rsClientiFornitori.Fields("DataOperazione").Value)
-                        If Not IsDBNull(rsClientiFornitori.Fields("DataOperazione").Value) Then Dato(14) = FormatDateTime(rsClientiFornitori.Fields("DataOperazione").Value)
+                        If Not IsDBNull(rsTestate.Fields("DataOperazione").Value) Then Dato(13) = FormatDateTime(rsTestate.Fields("DataOperazione").Value)
+                        If Not IsDBNull(rsTestate.Fields("DataOperazione").Value) Then Dato(14) = FormatDateTime(rsTestate.Fields("DataOperazione").Value)
                         'DOCUMENTO
-                        If Not IsDBNull(rsClientiFornitori.Fields("numerofattura").Value) Then Dato(14) = VBL(rsClientiFornitori.Fields("numerofattura").Value, 10)
+                        If Not IsDBNull(rsTestate.Fields("numerofattura").Value) Then Dato(14) = VBL(rsTestate.Fields("numerofattura").Value, 10)
 
                         'VALORE
                         Dato(15) = VBL(TogliSpazi(Imponibile), 9)
@@ -2103,9 +2103,9 @@ GestisciError:
                 End If
             End If
             frmModello.pgbTempo.Value = frmModello.pgbTempo.Value + 1
-            rsClientiFornitori.MoveNext()
+            rsTestate.MoveNext()
         End While
-        rsClientiFornitori.Close()
+        rsTestate.Close()
 
         System.Windows.Forms.Application.DoEvents()
         Call frmModello.CalcolaTotali(rptc)
