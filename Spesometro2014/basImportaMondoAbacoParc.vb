@@ -46,7 +46,7 @@ Module basImportaMondoAbacoParc
         Dim rptc As Janus.Windows.GridEX.GridEX
         Dim rsClientiFornitori As New ADODB.Recordset
         Dim rsLetturaTestata As New ADODB.Recordset
-        Dim RSCLIENTIFN As ADODB.Recordset
+        Dim rsAnag As ADODB.Recordset
 
         Dim AnnoDAimportare As String
         ' The year is a literal that every query of this routine inserts unquoted. Changing it
@@ -687,31 +687,31 @@ Module basImportaMondoAbacoParc
                         ' Foreign customers of flagged states get no row anywhere in this routine.
                         Call SvuotaDato()
 
-                        RSCLIENTIFN = New ADODB.RecordsetClass
-                        RSCLIENTIFN.Open("SELECT * FROM CLIENTI WHERE CodiceAna=" & rsClientiFornitori.Fields("codiceana").Value & "", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
+                        rsAnag = New ADODB.RecordsetClass
+                        rsAnag.Open("SELECT * FROM CLIENTI WHERE CodiceAna=" & rsClientiFornitori.Fields("codiceana").Value & "", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
                         ' The name is cut to 60 characters, the city to 40 and the state code to
                         ' 3; the state code is "000" when StatiEsteri has no match. The address, a
                         ' space and the house number are cut to 40 in total: "Via Roma" and "12"
                         ' give "Via Roma 12". A NULL field leaves its slot empty. CODICESTERO is
                         ' non-NULL here because AnaEstera already required it.
-                        If RSCLIENTIFN.EOF = False Then
+                        If rsAnag.EOF = False Then
 
                             'RAGIONE SOCIALE
-                            If Not IsDBNull(RSCLIENTIFN.Fields("RagioneSociale").Value) Then Dato(7) = VBL(RSCLIENTIFN.Fields("RagioneSociale").Value, 60)
+                            If Not IsDBNull(rsAnag.Fields("RagioneSociale").Value) Then Dato(7) = VBL(rsAnag.Fields("RagioneSociale").Value, 60)
                             'CITTA'
-                            If Not IsDBNull(RSCLIENTIFN.Fields("Comune").Value) Then Dato(8) = VBL(RSCLIENTIFN.Fields("Comune").Value, 40)
+                            If Not IsDBNull(rsAnag.Fields("Comune").Value) Then Dato(8) = VBL(rsAnag.Fields("Comune").Value, 40)
                             ' CODICE STATO
-                            Dato(9) = VBL(TogliSpazi(CodiceStato_da_CODICESTERO(CInt(RSCLIENTIFN.Fields("CODICESTERO").Value))), 3)
+                            Dato(9) = VBL(TogliSpazi(CodiceStato_da_CODICESTERO(CInt(rsAnag.Fields("CODICESTERO").Value))), 3)
                             'INDIRIZZO
-                            If Not IsDBNull(RSCLIENTIFN.Fields("Indirizzo").Value) Then Dato(10) = VBL(RSCLIENTIFN.Fields("Indirizzo").Value, 40)
+                            If Not IsDBNull(rsAnag.Fields("Indirizzo").Value) Then Dato(10) = VBL(rsAnag.Fields("Indirizzo").Value, 40)
                             'INDIRIZZO E NUMERO CIVICO
-                            If Not IsDBNull(RSCLIENTIFN.Fields("NumeroCivico").Value) Then Dato(10) = VBL(Dato(10) & " " & RSCLIENTIFN.Fields("NumeroCivico").Value, 40)
+                            If Not IsDBNull(rsAnag.Fields("NumeroCivico").Value) Then Dato(10) = VBL(Dato(10) & " " & rsAnag.Fields("NumeroCivico").Value, 40)
 
                         End If
                         Dato(11) = ""
 
-                        RSCLIENTIFN.Close()
+                        rsAnag.Close()
 
                         ' Slots 12-14 are cleared so that only the marker set below decides the
                         ' row type: slot 13 for a customer, slot 14 for a supplier.
@@ -1039,27 +1039,27 @@ Module basImportaMondoAbacoParc
                     If AnaEsteraBL_o_Intra(rsClientiFornitori.Fields("CODICEANA").Value, "F") = False Then
                         Call SvuotaDato()
 
-                        RSCLIENTIFN = New ADODB.RecordsetClass
+                        rsAnag = New ADODB.RecordsetClass
                         ' Registry data for suppliers comes from FORNITORI, not CLIENTI.
-                        RSCLIENTIFN.Open("SELECT * FROM FORNITORI WHERE CodiceAna=" & rsClientiFornitori.Fields("codiceana").Value & "", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
+                        rsAnag.Open("SELECT * FROM FORNITORI WHERE CodiceAna=" & rsClientiFornitori.Fields("codiceana").Value & "", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
-                        If RSCLIENTIFN.EOF = False Then
+                        If rsAnag.EOF = False Then
 
                             'RAGIONE SOCIALE
-                            If Not IsDBNull(RSCLIENTIFN.Fields("RagioneSociale").Value) Then Dato(7) = VBL(RSCLIENTIFN.Fields("RagioneSociale").Value, 60)
+                            If Not IsDBNull(rsAnag.Fields("RagioneSociale").Value) Then Dato(7) = VBL(rsAnag.Fields("RagioneSociale").Value, 60)
                             'CITTA'
-                            If Not IsDBNull(RSCLIENTIFN.Fields("Comune").Value) Then Dato(8) = VBL(RSCLIENTIFN.Fields("Comune").Value, 40)
+                            If Not IsDBNull(rsAnag.Fields("Comune").Value) Then Dato(8) = VBL(rsAnag.Fields("Comune").Value, 40)
                             ' CODICE STATO
-                            Dato(9) = VBL(TogliSpazi(CodiceStato_da_CODICESTERO(CInt(RSCLIENTIFN.Fields("CODICESTERO").Value))), 3)
+                            Dato(9) = VBL(TogliSpazi(CodiceStato_da_CODICESTERO(CInt(rsAnag.Fields("CODICESTERO").Value))), 3)
                             'INDIRIZZO
-                            If Not IsDBNull(RSCLIENTIFN.Fields("Indirizzo").Value) Then Dato(10) = VBL(RSCLIENTIFN.Fields("Indirizzo").Value, 40)
+                            If Not IsDBNull(rsAnag.Fields("Indirizzo").Value) Then Dato(10) = VBL(rsAnag.Fields("Indirizzo").Value, 40)
                             'INDIRIZZO E NUMERO CIVICO
-                            If Not IsDBNull(RSCLIENTIFN.Fields("NumeroCivico").Value) Then Dato(10) = VBL(Dato(10) & " " & RSCLIENTIFN.Fields("NumeroCivico").Value, 40)
+                            If Not IsDBNull(rsAnag.Fields("NumeroCivico").Value) Then Dato(10) = VBL(Dato(10) & " " & rsAnag.Fields("NumeroCivico").Value, 40)
 
                         End If
                         Dato(11) = ""
 
-                        RSCLIENTIFN.Close()
+                        rsAnag.Close()
 
                         Dato(12) = ""
                         Dato(13) = ""
@@ -1866,7 +1866,7 @@ GestisciError:
             frmModello.pgbTempo.Value = frmModello.pgbTempo.Minimum
         End If
 
-        Dim RSCLIENTIFN As ADODB.Recordset
+        Dim rsAnag As ADODB.Recordset
 
         ' FN rereads the FE document set and keeps only foreign customers whose state has neither
         ' the BL nor the IntraUE flag.
@@ -1877,13 +1877,13 @@ GestisciError:
                 If AnaEsteraBL_o_Intra(rsTestate.Fields("codiceana").Value, "C") = False Then
                     Call SvuotaDato()
 
-                    RSCLIENTIFN = New ADODB.Recordset
+                    rsAnag = New ADODB.Recordset
 
-                    RSCLIENTIFN.Open("SELECT * FROM CLIENTI WHERE CodiceAna=" & rsTestate.Fields("codiceana").Value & "", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
+                    rsAnag.Open("SELECT * FROM CLIENTI WHERE CodiceAna=" & rsTestate.Fields("codiceana").Value & "", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
                     ' Without a CLIENTI record the document is dropped entirely; it is not added
                     ' with empty registry slots. The same holds for FORNITORI in the SE section.
-                    If RSCLIENTIFN.EOF = False Then
+                    If rsAnag.EOF = False Then
                         PIVA = PIVAAna(rsTestate.Fields("codiceana").Value, "C")
 
                         CFA = ""
@@ -1936,15 +1936,15 @@ GestisciError:
                         End If
 
                         'RAGIONE SOCIALE
-                        If Not IsDBNull(RSCLIENTIFN.Fields("RagioneSociale").Value) Then Dato(7) = VBL(RSCLIENTIFN.Fields("RagioneSociale").Value, 60)
+                        If Not IsDBNull(rsAnag.Fields("RagioneSociale").Value) Then Dato(7) = VBL(rsAnag.Fields("RagioneSociale").Value, 60)
                         'CITTA'
-                        If Not IsDBNull(RSCLIENTIFN.Fields("Comune").Value) Then Dato(8) = VBL(RSCLIENTIFN.Fields("Comune").Value, 40)
+                        If Not IsDBNull(rsAnag.Fields("Comune").Value) Then Dato(8) = VBL(rsAnag.Fields("Comune").Value, 40)
                         ' CODICE STATO
-                        Dato(9) = VBL(TogliSpazi(CodiceStato_da_CODICESTERO(CInt(RSCLIENTIFN.Fields("CODICESTERO").Value))), 3)
+                        Dato(9) = VBL(TogliSpazi(CodiceStato_da_CODICESTERO(CInt(rsAnag.Fields("CODICESTERO").Value))), 3)
                         'INDIRIZZO
-                        If Not IsDBNull(RSCLIENTIFN.Fields("Indirizzo").Value) Then Dato(10) = VBL(RSCLIENTIFN.Fields("Indirizzo").Value, 40)
+                        If Not IsDBNull(rsAnag.Fields("Indirizzo").Value) Then Dato(10) = VBL(rsAnag.Fields("Indirizzo").Value, 40)
                         'INDIRIZZO E NUMERO CIVICO
-                        If Not IsDBNull(RSCLIENTIFN.Fields("NumeroCivico").Value) Then Dato(10) = VBL(Dato(10) & " " & RSCLIENTIFN.Fields("NumeroCivico").Value, 40)
+                        If Not IsDBNull(rsAnag.Fields("NumeroCivico").Value) Then Dato(10) = VBL(Dato(10) & " " & rsAnag.Fields("NumeroCivico").Value, 40)
 
                         'DATA FATTURA
                         If Not IsDBNull(rsTestate.Fields("datafattura").Value) Then Dato(11) = FormatDateTime(rsTestate.Fields("datafattura").Value)
@@ -1965,7 +1965,7 @@ GestisciError:
                         frmModello.AggiungiRiga(rptc, False, Dato(1), Dato(2), Dato(3), Dato(4), Dato(5), Dato(6), Dato(7), Dato(8), Dato(9), Dato(10), Dato(11), Dato(12), Dato(13), Dato(15), Dato(16))
                         System.Windows.Forms.Application.DoEvents()
                     End If
-                    RSCLIENTIFN.Close()
+                    rsAnag.Close()
 
                 End If
             End If
@@ -2002,11 +2002,11 @@ GestisciError:
                 If AnaEsteraBL_o_Intra(rsTestate.Fields("codiceana").Value, "F") = False Then
                     Call SvuotaDato()
 
-                    RSCLIENTIFN = New ADODB.Recordset
+                    rsAnag = New ADODB.Recordset
 
-                    RSCLIENTIFN.Open("SELECT * FROM FORNITORI WHERE CodiceAna=" & rsTestate.Fields("codiceana").Value & "", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
+                    rsAnag.Open("SELECT * FROM FORNITORI WHERE CodiceAna=" & rsTestate.Fields("codiceana").Value & "", BaseMondoAbacoParcellazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
 
-                    If RSCLIENTIFN.EOF = False Then
+                    If rsAnag.EOF = False Then
                         PIVA = PIVAAna(rsTestate.Fields("codiceana").Value, "F")
 
                         CFA = ""
@@ -2059,26 +2059,26 @@ GestisciError:
                         End If
 
                         'RAGIONE SOCIALE
-                        If Not IsDBNull(RSCLIENTIFN.Fields("RagioneSociale").Value) Then Dato(7) = VBL(RSCLIENTIFN.Fields("RagioneSociale").Value, 60)
+                        If Not IsDBNull(rsAnag.Fields("RagioneSociale").Value) Then Dato(7) = VBL(rsAnag.Fields("RagioneSociale").Value, 60)
                         'CITTA'
-                        If Not IsDBNull(RSCLIENTIFN.Fields("Comune").Value) Then Dato(8) = VBL(RSCLIENTIFN.Fields("Comune").Value, 40)
+                        If Not IsDBNull(rsAnag.Fields("Comune").Value) Then Dato(8) = VBL(rsAnag.Fields("Comune").Value, 40)
                         ' CODICE STATO
-                        Dato(9) = VBL(TogliSpazi(CodiceStato_da_CODICESTERO(CInt(RSCLIENTIFN.Fields("CODICESTERO").Value))), 3)
+                        Dato(9) = VBL(TogliSpazi(CodiceStato_da_CODICESTERO(CInt(rsAnag.Fields("CODICESTERO").Value))), 3)
                         'INDIRIZZO
-                        If Not IsDBNull(RSCLIENTIFN.Fields("Indirizzo").Value) Then Dato(10) = VBL(RSCLIENTIFN.Fields("Indirizzo").Value, 40)
+                        If Not IsDBNull(rsAnag.Fields("Indirizzo").Value) Then Dato(10) = VBL(rsAnag.Fields("Indirizzo").Value, 40)
                         'INDIRIZZO E NUMERO CIVICO
-                        If Not IsDBNull(RSCLIENTIFN.Fields("NumeroCivico").Value) Then Dato(10) = VBL(Dato(10) & " " & RSCLIENTIFN.Fields("NumeroCivico").Value, 40)
+                        If Not IsDBNull(rsAnag.Fields("NumeroCivico").Value) Then Dato(10) = VBL(Dato(10) & " " & rsAnag.Fields("NumeroCivico").Value, 40)
 
                         Dato(11) = ""
 
                         If Dato(6) = "037" Then
-                            Dato(11) = VBL(RSCLIENTIFN.Fields("PartitaIVA").Value, 11)
+                            Dato(11) = VBL(rsAnag.Fields("PartitaIVA").Value, 11)
                         End If
                         ' Only when the state code is "037" does slot 11 receive the supplier's
                         ' partita IVA from FORNITORI, cut to 11 characters. For any other code,
                         ' slot 11 stays empty.
                         If Dato(9) = "037" Then
-                            Dato(11) = VBL(RSCLIENTIFN.Fields("PartitaIVA").Value, 11)
+                            Dato(11) = VBL(rsAnag.Fields("PartitaIVA").Value, 11)
                         End If
 
                         'DATA FATTURA
@@ -2098,7 +2098,7 @@ GestisciError:
                         frmModello.AggiungiRiga(rptc, False, Dato(1), Dato(2), Dato(3), Dato(4), Dato(5), Dato(6), Dato(7), Dato(8), Dato(9), Dato(10), Dato(11), Dato(12), Dato(13), Dato(14), Dato(15), Dato(16))
                         System.Windows.Forms.Application.DoEvents()
                     End If
-                    RSCLIENTIFN.Close()
+                    rsAnag.Close()
 
                 End If
             End If
