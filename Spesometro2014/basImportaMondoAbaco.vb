@@ -2212,21 +2212,21 @@ Errore:
     Private Function PIVAAna(ByVal CodiceAna As String, ByVal Tipo As String) As String
         On Error GoTo Errore
 
-        Dim rstTestate As New ADODB.Recordset
+        Dim rstAnag As New ADODB.Recordset
 
         PIVAAna = ""
         Select Case Tipo
             Case "C"
-                rstTestate.Open("SELECT PartitaIVA FROM CLIENTI WHERE CodiceAna=" & CodiceAna & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
+                rstAnag.Open("SELECT PartitaIVA FROM CLIENTI WHERE CodiceAna=" & CodiceAna & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
             Case "F"
-                rstTestate.Open("SELECT PartitaIVA FROM FORNITORI WHERE CodiceAna=" & CodiceAna & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
+                rstAnag.Open("SELECT PartitaIVA FROM FORNITORI WHERE CodiceAna=" & CodiceAna & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
         End Select
-        If rstTestate.EOF = False Then
-            If Not IsDBNull(rstTestate.Fields("PartitaIVA").Value) Then
-                PIVAAna = rstTestate.Fields("PartitaIVA").Value
+        If rstAnag.EOF = False Then
+            If Not IsDBNull(rstAnag.Fields("PartitaIVA").Value) Then
+                PIVAAna = rstAnag.Fields("PartitaIVA").Value
             End If
         End If
-        rstTestate.Close()
+        rstAnag.Close()
 
         Exit Function
 Errore:
@@ -2241,21 +2241,21 @@ Errore:
     Private Function CFAAna(ByVal CodiceAna As String, ByVal Tipo As String) As String
         On Error GoTo Errore
 
-        Dim rstTestate As New ADODB.Recordset
+        Dim rstAnag As New ADODB.Recordset
 
         CFAAna = ""
         Select Case Tipo
             Case "C"
-                rstTestate.Open("SELECT CodiceFiscale FROM CLIENTI WHERE CodiceAna=" & CodiceAna & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
+                rstAnag.Open("SELECT CodiceFiscale FROM CLIENTI WHERE CodiceAna=" & CodiceAna & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
             Case "F"
-                rstTestate.Open("SELECT CodiceFiscale FROM FORNITORI WHERE CodiceAna=" & CodiceAna & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
+                rstAnag.Open("SELECT CodiceFiscale FROM FORNITORI WHERE CodiceAna=" & CodiceAna & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
         End Select
-        If rstTestate.EOF = False Then
-            If Not IsDBNull(rstTestate.Fields("CodiceFiscale").Value) Then
-                CFAAna = rstTestate.Fields("CodiceFiscale").Value
+        If rstAnag.EOF = False Then
+            If Not IsDBNull(rstAnag.Fields("CodiceFiscale").Value) Then
+                CFAAna = rstAnag.Fields("CodiceFiscale").Value
             End If
         End If
-        rstTestate.Close()
+        rstAnag.Close()
 
         Exit Function
 Errore:
@@ -2272,23 +2272,23 @@ Errore:
         ' domestic.
         On Error GoTo Errore
 
-        Dim rstTestate As New ADODB.Recordset
+        Dim rstAnag As New ADODB.Recordset
 
         AnaEstera = False
         Select Case Tipo
             Case "C"
-                rstTestate.Open("SELECT CODICESTERO FROM CLIENTI WHERE CodiceAna=" & CodiceAna & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
+                rstAnag.Open("SELECT CODICESTERO FROM CLIENTI WHERE CodiceAna=" & CodiceAna & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
             Case "F"
-                rstTestate.Open("SELECT CODICESTERO FROM FORNITORI WHERE CodiceAna=" & CodiceAna & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
+                rstAnag.Open("SELECT CODICESTERO FROM FORNITORI WHERE CodiceAna=" & CodiceAna & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
         End Select
-        If rstTestate.EOF = False Then
-            If Not IsDBNull(rstTestate.Fields("CODICESTERO").Value) Then
-                If Len(rstTestate.Fields("CODICESTERO").Value) > 0 Then
+        If rstAnag.EOF = False Then
+            If Not IsDBNull(rstAnag.Fields("CODICESTERO").Value) Then
+                If Len(rstAnag.Fields("CODICESTERO").Value) > 0 Then
                     AnaEstera = True
                 End If
             End If
         End If
-        rstTestate.Close()
+        rstAnag.Close()
 
         Exit Function
 Errore:
@@ -2306,20 +2306,20 @@ Errore:
         ' for IDs with no StatiEsteri row. Callers use True to leave the party out.
         On Error GoTo Errore
 
-        Dim rstTestate As New ADODB.Recordset
+        Dim rstAnag As New ADODB.Recordset
         Dim rstStatiEsteri As New ADODB.Recordset
 
         AnaEsteraBL_o_Intra = False
         Select Case Tipo
             Case "C"
-                rstTestate.Open("SELECT CODICESTERO FROM CLIENTI WHERE CodiceAna=" & CodiceAna & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
+                rstAnag.Open("SELECT CODICESTERO FROM CLIENTI WHERE CodiceAna=" & CodiceAna & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
             Case "F"
-                rstTestate.Open("SELECT CODICESTERO FROM FORNITORI WHERE CodiceAna=" & CodiceAna & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
+                rstAnag.Open("SELECT CODICESTERO FROM FORNITORI WHERE CodiceAna=" & CodiceAna & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
         End Select
-        If rstTestate.EOF = False Then
-            If Not IsDBNull(rstTestate.Fields("CODICESTERO").Value) Then
-                If Len(rstTestate.Fields("CODICESTERO").Value) > 0 Then
-                    rstStatiEsteri.Open("SELECT * FROM StatiEsteri WHERE ID=" & rstTestate.Fields("CODICESTERO").Value & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
+        If rstAnag.EOF = False Then
+            If Not IsDBNull(rstAnag.Fields("CODICESTERO").Value) Then
+                If Len(rstAnag.Fields("CODICESTERO").Value) > 0 Then
+                    rstStatiEsteri.Open("SELECT * FROM StatiEsteri WHERE ID=" & rstAnag.Fields("CODICESTERO").Value & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
                     If rstStatiEsteri.EOF = False Then
                         If rstStatiEsteri.Fields("BL").Value Then
                             AnaEsteraBL_o_Intra = True
@@ -2332,7 +2332,7 @@ Errore:
                 End If
             End If
         End If
-        rstTestate.Close()
+        rstAnag.Close()
 
         Exit Function
 Errore:
@@ -2343,16 +2343,16 @@ Errore:
     Private Function CodiceStato_da_CODICESTERO(ByVal CODICESTERO As Integer) As String
         On Error GoTo Errore
 
-        Dim rstTestate As New ADODB.Recordset
+        Dim rstStatiEsteri As New ADODB.Recordset
 
         ' Default returned when the ID has no StatiEsteri row.
         CodiceStato_da_CODICESTERO = "000"
 
-        rstTestate.Open("SELECT CodiceStato FROM StatiEsteri WHERE ID=" & CODICESTERO & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
-        If rstTestate.EOF = False Then
-            CodiceStato_da_CODICESTERO = rstTestate.Fields("CodiceStato").Value
+        rstStatiEsteri.Open("SELECT CodiceStato FROM StatiEsteri WHERE ID=" & CODICESTERO & "", BaseMondoAbacoFatturazione, ADODB.CursorTypeEnum.adOpenKeyset, ADODB.LockTypeEnum.adLockReadOnly)
+        If rstStatiEsteri.EOF = False Then
+            CodiceStato_da_CODICESTERO = rstStatiEsteri.Fields("CodiceStato").Value
         End If
-        rstTestate.Close()
+        rstStatiEsteri.Close()
 
         Exit Function
 Errore:
